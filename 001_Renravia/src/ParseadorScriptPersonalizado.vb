@@ -1,0 +1,264 @@
+Imports Renravia.Datos
+Imports Renravia.Utilidades
+Imports Microsoft.SqlServer.TransactSql.ScriptDom
+
+
+Public Class ParseadorScriptPersonalizado
+
+  ''' <summary>
+  ''' Only the SQL Server 2008 to 2019 parsers are mapped. Any other SqlVersion returns Nothing, the
+  ''' later Parse call on it throws, and the callers' Catch reports that through aError.
+  ''' </summary>
+  Public Shared Function GetParser(aVersion As SqlVersion) As TSqlParser
+    Dim lRes As TSqlParser = Nothing
+    Select Case aVersion
+      Case SqlVersion.Sql100
+        ' False is initialQuotedIdentifiers, so double-quoted text parses as a string literal
+        ' unless the script sets QUOTED_IDENTIFIER ON.
+        lRes = New TSql100Parser(False)
+      Case SqlVersion.Sql110
+        lRes = New TSql110Parser(False)
+      Case SqlVersion.Sql120
+        lRes = New TSql120Parser(False)
+      Case SqlVersion.Sql130
+        lRes = New TSql130Parser(False)
+      Case SqlVersion.Sql140
+        lRes = New TSql140Parser(False)
+      Case SqlVersion.Sql150
+        lRes = New TSql150Parser(False)
+    End Select
+    Return lRes
+  End Function
+
+  ''' <summary>Procesa un Stored Procedure de base con un parseador de la version 130 para comparar con el script de cliente
+  ''' y devuelve un Create Procedure con la versión de cliente, pero alterando el nombre a crear, por si el SP es cliente,
+  ''' evitando así que en la comparación salgan diferencias falsas debidas a la presencia o no de SET ANSI_NULLS y QUOTED_IDENTIFIERS recomendadas en la versión 130
+  ''' o si por el contrario, se trata de un update</summary>
+  ''' <param name="aVersion">Versión mínima del parseador requerida para procesar el script</param>
+  ''' <param name="aObjeto">Mínimo objeto a parsear, mostrado en caso de error</param>
+  ''' <param name="aScriptVacia">Script de base de datos sin modificar (versión sin cliente)</param>
+  ''' <param name="aScriptCliente">Script de base de datos de cliente</param>
+  ''' <param name="aError">Error de salida en caso de surgir</param>
+  ''' <returns>Script vacío, con los cambios de el de cliente, devuelve nothing en caso de excepción o no posibilidad de implementación</returns>
+  Public Shared Function ProcesaStoredProcedure(aVersion As SqlVersion, aObjeto As String, aScriptVacia As String, aScriptCliente As String, ByRef aError As String) As String
+    ' The output keeps the standard header, with its name and parameters and with CREATE turned
+    ' into ALTER, followed by the client text from its AS onward. Example: standard "CREATE
+    ' PROCEDURE dbo.p @a int AS SELECT 1" with client "CREATE PROCEDURE dbo.p_x @a int AS SELECT
+    ' 2" gives "ALTER PROCEDURE dbo.p @a int AS SELECT 2". On any failure it returns Nothing and
+    ' sets aError. On success aError keeps whatever it held, so check the result rather than
+    ' aError.
+    Dim lRes As String
+    Try
+
+      'Creamos los objetos necesarios para parsear
+      Dim lTRDrbCliente As New System.IO.StringReader(aScriptCliente)
+      Dim lTRDrbVacia As New System.IO.StringReader(aScriptVacia)
+      Dim lParserCliente As TSqlParser = ParseadorScriptPersonalizado.GetParser(aVersion)
+      ' The standard script is always parsed with the SQL Server 2008 grammar, whatever aVersion
+      ' is, so it must not use newer syntax.
+      Dim lParserVacia As New TSql100Parser(False)
+
+      Dim lErrors As IList(Of ParseError)
+      Dim lErrores2 As IList(Of ParseError)
+
+      lErrors = Nothing
+      lErrores2 = Nothing
+
+      'Comparamos los scripts con el parser de la versión 130 para limpiar el código
+      Dim lScriptCliente As TSqlScript = lParserCliente.Parse(lTRDrbCliente, lErrors)
+      Dim lScriptVacia As TSqlScript = lParserVacia.Parse(lTRDrbVacia, lErrores2)
+
+      'Procesamos errores
+      If Not lErrors Is Nothing AndAlso lErrors.Count > 0 Then Throw New Exception($"Script de cliente no válido. Objeto: {aObjeto}, Línea: {lErrors.First.Line}, Columna: {lErrors.First.Column}, Mensaje: {lErrors.First.Message}")
+      If Not lErrores2 Is Nothing AndAlso lErrores2.Count > 0 Then Throw New Exception($"Script estándar no válido. Objeto: {aObjeto}, Línea: {lErrores2.First.Line}, Columna: {lErrores2.First.Column}, Mensaje: {lErrores2.First.Message}")
+
+      'Validamos que los scripts sean compatibles
+      'Comprobamos que haya un batch
+      'Script limpio del cliente
+      If lScriptCliente.Batches.Count <> 1 Then Throw New Exception("Script de cliente no válido. Debe contener un único batch")
+      ' Only the first batch of the standard script is searched. An empty standard script makes
+      ' First throw, and that is reported through aError.
+      Dim listaStatementsScriptCliente As IList(Of TSqlStatement) = lScriptVacia.Batches.First().Statements
+      'La versión vacía debe ser una de sp_helptext, o un Create Procedure
+      Dim lVaciaCreate As CreateProcedureStatement = listaStatementsScriptCliente.Where(Function(ss) TypeOf (ss) Is CreateProcedureStatement).FirstOrDefault()
+      If lVaciaCreate Is Nothing Then
+        Throw New Exception("Script estándar no válido. No se encontró statement CREATE PROCEDURE")
+      End If
+
+      'Renravia recuperamos el create function del original, cambiando el nombre de la función por la del original, para evitar
+      'posibles diferencias debidas a un posible cambio de nombre en la función para que no sea cliente
+      Dim lVaciaCliente As CreateProcedureStatement = Nothing
+      Dim lSpCreate As New System.Text.StringBuilder
+      ' Each CREATE PROCEDURE in the client batch appends its own standard header plus a body, so
+      ' two such statements give two concatenated ALTERs.
+      For Each batch As TSqlBatch In lScriptCliente.Batches
+        For Each statement As TSqlStatement In batch.Statements
+
+          If TypeOf (statement) Is CreateProcedureStatement Then
+            lVaciaCliente = CType(statement, CreateProcedureStatement)
+
+            'Hemos encontrado el primer create, necesitamos renombrar
+            'Estado en el que se ha encontrado el CREATE
+            Dim lActual As CreateProcedureStatement = lVaciaCreate
+            ' Copying starts at token 0 of the whole script, not at the statement's first token,
+            ' so anything in that batch before CREATE is copied too. It stops at the first AS
+            ' token and does not append it; the client loop supplies the AS.
+            For ind As Integer = 0 To lActual.LastTokenIndex
+              Dim TipoToken As TSqlTokenType = lActual.ScriptTokenStream(ind).TokenType
+              If TipoToken = TSqlTokenType.As Then
+                Exit For
+              ElseIf TipoToken = TSqlTokenType.Create Then
+                'Añadimos un Alter en lugar de un Create para poder trabajar con la cadena
+                lSpCreate.Append("ALTER")
+              Else
+                lSpCreate.Append(lActual.ScriptTokenStream(ind).Text)
+              End If
+            Next
+
+            'Estado en el que se ha encontrado el As
+            lActual = lVaciaCliente
+            Dim lHaEmpezado As Boolean = False
+            ' Copying starts at the first AS or block comment token in the client stream, so a
+            ' block comment written before AS is kept. It ends at the statement's last token, so
+            ' anything after the statement is left out.
+            For ind As Integer = 0 To lActual.LastTokenIndex
+
+              Dim TipoToken As TSqlTokenType = lActual.ScriptTokenStream(ind).TokenType
+              If lHaEmpezado Then
+                lSpCreate.Append(lActual.ScriptTokenStream(ind).Text)
+              ElseIf TipoToken = TSqlTokenType.As Or TipoToken = TSqlTokenType.MultilineComment Then
+                lHaEmpezado = True
+                lSpCreate.Append(lActual.ScriptTokenStream(ind).Text)
+              End If
+
+            Next
+          End If
+
+        Next
+      Next
+
+      ' This is reached when the client batch has no CREATE PROCEDURE. Without it, an empty string
+      ' would be returned as a success.
+      If lVaciaCliente Is Nothing Then 'Esto no debería pasar nunca...
+        Throw New Exception("Script estándar no válido. No se encontró statement CREATE PROCEDURE")
+      End If
+
+      lRes = lSpCreate.ToString()
+
+    Catch ex As Exception
+      aError = ex.Message
+      lRes = Nothing
+    End Try
+    Return lRes
+
+  End Function
+
+  ''' <summary>Procesa una función de base con un parseador de la version 130 para comparar con el script de cliente
+  ''' y devuelve un Create Function con la versión de cliente, pero alterando el nombre a crear, por si la función es cliente,
+  ''' evitando así que en la comparación salgan diferencias falsas debidas a la presencia o no de SET ANSI_NULLS y QUOTED_IDENTIFIERS recomendadas en la versión 130
+  ''' o si por el contrario, se trata de un update</summary>
+  ''' <param name="aVersion">Versión mínima del parseador requerida para procesar el script</param>
+  ''' <param name="aObjeto">Mínimo objeto a parsear, mostrado en caso de error</param>
+  ''' <param name="aScriptVacia">Script de base de datos sin modificar (versión sin cliente)</param>
+  ''' <param name="aScriptCliente">Script de base de datos de cliente</param>
+  ''' <param name="aError">Error de salida en caso de surgir</param>
+  ''' <returns>Script vacío, con los cambios de el de cliente, devuelve nothing en caso de excepción o no posibilidad de implementación</returns>
+  Public Shared Function ProcesaFuncion(aVersion As SqlVersion, aObjeto As String, aScriptVacia As String, aScriptCliente As String, ByRef aError As String) As String
+    ' Same steps and failure handling as ProcesaStoredProcedure, applied to CREATE FUNCTION.
+    Dim lRes As String
+    Try
+
+      'Creamos los objetos necesarios para parsear
+      Dim lTRDrbCliente As New System.IO.StringReader(aScriptCliente)
+      Dim lTRDrbVacia As New System.IO.StringReader(aScriptVacia)
+      Dim lParserCliente As TSqlParser = ParseadorScriptPersonalizado.GetParser(aVersion)
+      Dim lParserVacia As New TSql100Parser(False)
+
+      Dim lErrors As IList(Of ParseError)
+      Dim lErrores2 As IList(Of ParseError)
+
+      lErrors = Nothing
+      lErrores2 = Nothing
+
+      'Comparamos los scripts con el parser de la versión 130 para limpiar el código
+      Dim lScriptCliente As TSqlScript = lParserCliente.Parse(lTRDrbCliente, lErrors)
+      Dim lScriptVacia As TSqlScript = lParserVacia.Parse(lTRDrbVacia, lErrores2)
+
+      'Procesamos errores
+      If Not lErrors Is Nothing AndAlso lErrors.Count > 0 Then Throw New Exception($"Script de cliente no válido. Objeto: {aObjeto}, Línea: {lErrors.First.Line}, Columna: {lErrors.First.Column}, Mensaje: {lErrors.First.Message}")
+      If Not lErrores2 Is Nothing AndAlso lErrores2.Count > 0 Then Throw New Exception($"Script estándar no válido. Objeto: {aObjeto}, Línea: {lErrores2.First.Line}, Columna: {lErrores2.First.Column}, Mensaje: {lErrores2.First.Message}")
+
+      'Validamos que los scripts sean compatibles
+      'Comprobamos que haya un batch
+      'Script limpio del cliente
+      If lScriptCliente.Batches.Count <> 1 Then Throw New Exception("Script de cliente no válido. Debe contener un único batch")
+      Dim listaStatementsScriptCliente As IList(Of TSqlStatement) = lScriptVacia.Batches.First().Statements
+      'La versión vacía debe ser una de sp_helptext, o un Create Function
+      Dim lVaciaCreate As CreateFunctionStatement = listaStatementsScriptCliente.Where(Function(ss) TypeOf (ss) Is CreateFunctionStatement).FirstOrDefault()
+      If lVaciaCreate Is Nothing Then
+        Throw New Exception("Script estándar no válido. No se encontró statement CREATE FUNCTION")
+      End If
+
+      'Renravia recuperamos el create function del original, cambiando el nombre de la función por la del original, para evitar
+      'posibles diferencias debidas a un posible cambio de nombre en la función para que no sea cliente
+      Dim lVaciaCliente As CreateFunctionStatement = Nothing
+      Dim lSpCreate As New System.Text.StringBuilder
+      For Each batch As TSqlBatch In lScriptCliente.Batches
+        For Each statement As TSqlStatement In batch.Statements
+
+          If TypeOf (statement) Is CreateFunctionStatement Then
+            lVaciaCliente = CType(statement, CreateFunctionStatement)
+
+            'Hemos encontrado el primer create, necesitamos renombrar
+            'Estado en el que se ha encontrado el CREATE
+            Dim lActual As CreateFunctionStatement = lVaciaCreate
+            ' For functions, the header up to AS includes the standard RETURNS clause and any WITH
+            ' options, so the client's versions of those are dropped.
+            For ind As Integer = 0 To lActual.LastTokenIndex
+              Dim TipoToken As TSqlTokenType = lActual.ScriptTokenStream(ind).TokenType
+              If TipoToken = TSqlTokenType.As Then
+                Exit For
+              ElseIf TipoToken = TSqlTokenType.Create Then
+                'Añadimos un Alter en lugar de un Create para poder trabajar con la cadena
+                lSpCreate.Append("ALTER")
+              Else
+                lSpCreate.Append(lActual.ScriptTokenStream(ind).Text)
+              End If
+            Next
+
+            'Estado en el que se ha encontrado el As
+            lActual = lVaciaCliente
+            Dim lHaEmpezado As Boolean = False
+            For ind As Integer = 0 To lActual.LastTokenIndex
+
+              Dim TipoToken As TSqlTokenType = lActual.ScriptTokenStream(ind).TokenType
+              If lHaEmpezado Then
+                lSpCreate.Append(lActual.ScriptTokenStream(ind).Text)
+              ElseIf TipoToken = TSqlTokenType.As Or TipoToken = TSqlTokenType.MultilineComment Then
+                lHaEmpezado = True
+                lSpCreate.Append(lActual.ScriptTokenStream(ind).Text)
+              End If
+
+            Next
+          End If
+
+        Next
+      Next
+
+      ' Without this, a client script with no CREATE FUNCTION would return an empty string as a
+      ' success.
+      If lVaciaCliente Is Nothing Then 'Esto no debería pasar nunca...
+        Throw New Exception("Script estándar no válido. No se encontró statement CREATE FUNCTION")
+      End If
+
+      lRes = lSpCreate.ToString()
+
+    Catch ex As Exception
+      aError = ex.Message
+      lRes = Nothing
+    End Try
+    Return lRes
+
+  End Function
+
+End Class
