@@ -1,6 +1,6 @@
 Public Class frmActualizacion
 
-    Private Sub ActualizaGrid(ByVal aMensaje As Global.Mensaje)
+    Private Sub ActualizaGrid(ByVal aMensaje As Mensaje)
         Try
             grdMensajes.Rows.Add()
             ' AllowUserToAddRows is False, so there is no placeholder row and the row just added

@@ -235,9 +235,9 @@ Public Class HotfixScriptContributor
                 Case "TableValuedFunction"
                     Dim funcTipo As FunctionType = createStep.SourceElement.GetMetadata(Of FunctionType)(TableValuedFunction.FunctionType)
                     Select Case funcTipo
-                        Case FunctionType.Inline
+                        Case FunctionType.InlineTableValuedFunction
                             tipo = "IF"
-                        Case FunctionType.MultiStatement
+                        Case FunctionType.MultiStatementTableValuedFunction
                             tipo = "TF"
                     End Select
                     execut = True
@@ -262,7 +262,7 @@ Public Class HotfixScriptContributor
                     ' batch, so they cannot sit inside IF ... BEGIN directly; wrapping the text in
                     ' EXEC('...') with quotes doubled lets it run conditionally. Only the first
                     ' chunk containing "CREATE " is wrapped, because execut is cleared afterwards.
-                    ssql = $"EXEC('{vbCrLf}" & Replace(ssql, "'", "''") & $"{vbCrLf}'){vbCrLf}"
+                    ssql = $"EXEC('{vbCrLf}" & ssql.Replace("'", "''") & $"{vbCrLf}'){vbCrLf}"
                     execut = False
                 End If
                 sb.AppendLine(ssql)
@@ -504,7 +504,7 @@ Public Class HotfixScriptContributor
                     sb.AppendLine("END")
                     impreso = True
                 ElseIf execut AndAlso ssql.Contains("CREATE ") Then
-                    ssql = $"EXEC('{vbCrLf}" & Replace(ssql, "'", "''") & $"{vbCrLf}'){vbCrLf}"
+                    ssql = $"EXEC('{vbCrLf}" & ssql.Replace("'", "''") & $"{vbCrLf}'){vbCrLf}"
                     execut = False
                 End If
                 sb.AppendLine(ssql)

@@ -149,7 +149,7 @@ Public Class ReferenciasFaltantesContributor
     ''' </summary>
     Public Shared Function GetColumnDataType(aSchema As String, aTable As String, aColumn As String) As String
         Try
-            For Each xml In xmlDacPacs
+            For Each xml As XmlDocument In xmlDacPacs
                 ' Obtiene el namespace del xml encontrado
                 Dim lXmlNamespaceManager As New XmlNamespaceManager(xml.NameTable)
                 ' model.xml elements live in this namespace, so XPath without the dac prefix would
@@ -210,7 +210,7 @@ Public Class ReferenciasFaltantesContributor
                 ByRef aReferencedTableName As String,
                 ByRef aReferencedTableColumns As List(Of String)) As XmlNode
         Try
-            For Each xml In xmlDacPacs
+            For Each xml As XmlDocument In xmlDacPacs
                 ' Obtiene el namespace del xml encontrado
                 Dim lXmlNamespaceManager As New XmlNamespaceManager(xml.NameTable)
                 lXmlNamespaceManager.AddNamespace("dac", DAC_XML_NAMESPACE)

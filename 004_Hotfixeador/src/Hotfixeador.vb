@@ -417,7 +417,7 @@ Public Class Hotfixeador
         Dim c
         ' Resources are looked up as "Hotfixeador." plus the name. An unknown name yields a
         ' null stream, and StreamReader then throws ArgumentNullException.
-        Using stream As Stream = Assembly.GetExecutingAssembly().GetManifestResourceStream("Hotfixeador." & nombre)
+        Using stream As Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("Hotfixeador." & nombre)
             Using sr As New StreamReader(stream)
                 c = sr.ReadToEnd
                 Return c

@@ -1,8 +1,6 @@
 Option Compare Text
 
 Imports System.Data.Common
-Imports Renravia.Datos.DataManager
-Imports Renravia.Datos.DataManager.DataManager_SQL
 Imports Renravia.Datos
 Imports Renravia.Utilidades
 Imports Renravia.Auditoria
