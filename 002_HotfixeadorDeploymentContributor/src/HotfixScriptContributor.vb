@@ -28,6 +28,61 @@ Public Class HotfixScriptContributor
     ''' </summary>
     Private pGenerador As Sql100ScriptGenerator = Nothing
 
+    ''' <summary>
+    ''' Solo actúa con Operate activo (lo activa el generador del hotfix). Cambia los pasos de creación por
+    ''' scripts que pueden ejecutarse de nuevo y quita los pasos SQLCMD, que la aplicación del hotfix no ejecuta.
+    ''' DacFx se traga las excepciones en la comparación, por eso se guardan en ContributorException.
+    ''' </summary>
+    Protected Overrides Sub OnExecute(context As DeploymentPlanContributorContext)
+        If Not Operate Then Return
+        Try
+            ContributorException = Nothing
+            InitializeContext(context)
+            Me.pGenerador = New Sql100ScriptGenerator()
+            'Objetos que cambian: un tipo que cambia se pasa a ZCambiaTipoDatoTabla
+            Dim cambiados As List(Of String) = Diferencias.Where(Function(d) d.UpdateAction = SchemaUpdateAction.Change AndAlso d.SourceObject IsNot Nothing).Select(Function(d) d.SourceObject.Name.ToString).ToList
+            Dim [step] As DeploymentStep = context.PlanHandle.Head
+            While [step] IsNot Nothing
+                Dim currentStep As DeploymentStep = [step]
+                [step] = [step].Next
+                Dim nuevo As DeploymentStep = Nothing
+                Dim quitar As Boolean = False
+                If TypeOf currentStep Is CreateElementStep Then
+                    Dim createStep As CreateElementStep = CType(currentStep, CreateElementStep)
+                    Dim cambiado As Boolean = cambiados.Contains(createStep.SourceElement.Name.ToString)
+                    Select Case createStep.SourceElement.ObjectType.Name
+                        Case "Table"
+                            nuevo = New DeploymentScriptStep(GetCreateTableScript(createStep))
+                        Case "DataType"
+                            nuevo = If(cambiado, GetDataTypeStep(GetListOfStatements(createStep)), New DeploymentScriptStep(GetDataTypeBeginEndScript(createStep)))
+                        Case "TableType"
+                            nuevo = If(cambiado, GetTableTypeStep(GetListOfStatements(createStep)), New DeploymentScriptStep(GetDataTypeBeginEndScript(createStep)))
+                        Case "Procedure", "View", "TableValuedFunction", "ScalarFunction"
+                            nuevo = New DeploymentScriptStep(GetBeginEndScript(createStep))
+                    End Select
+                ElseIf TypeOf currentStep Is DropElementStep Then
+                    'DacFx borra el tipo que cambia antes de crearlo de nuevo; ZCambiaTipoDatoTabla hace ambas cosas
+                    Dim tipo As TSqlObject = CType(currentStep, DropElementStep).TargetElement
+                    quitar = (tipo.ObjectType.Name.Equals("DataType") OrElse tipo.ObjectType.Name.Equals("TableType")) AndAlso cambiados.Contains(tipo.Name.ToString)
+                ElseIf TypeOf currentStep Is AlterElementStep Then
+                    'Desvincular/revincular las columnas de un tipo que cambia
+                    Dim tabla As TSqlObject = CType(currentStep, AlterElementStep).SourceElement
+                    quitar = GetListOfStatements(CType(currentStep, AlterElementStep)).Any(Function(s) TypeOf s Is AlterTableAlterColumnStatement AndAlso
+                        tabla.GetReferenced(Table.Columns).Where(Function(c) c.Name.Parts.Last.Equals(CType(s, AlterTableAlterColumnStatement).ColumnIdentifier.Value)).
+                        SelectMany(Function(c) c.GetReferenced(Column.DataType)).Any(Function(t) cambiados.Contains(t.Name.ToString)))
+                Else
+                    'Pasos SQLCMD de la cabecera (:setvar, :on error exit, comprobación de SQLCMD, USE [$(DatabaseName)])
+                    Dim texto As String = String.Join(vbLf, currentStep.GenerateTSQL)
+                    quitar = TypeOf currentStep Is SqlChangeDatabaseStep OrElse texto.Contains(":setvar") OrElse texto.Contains(":on error") OrElse texto.Contains("$(__IsSqlCmdEnabled)")
+                End If
+                If nuevo IsNot Nothing Then AddBefore(context.PlanHandle, currentStep, nuevo)
+                If nuevo IsNot Nothing OrElse quitar Then Remove(context.PlanHandle, currentStep)
+            End While
+        Catch ex As Exception
+            ContributorException = ex
+            Throw
+        End Try
+    End Sub
 
     Private Function GetDataTypeStep(statements As List(Of TSqlStatement)) As DeploymentScriptStep
         Try
