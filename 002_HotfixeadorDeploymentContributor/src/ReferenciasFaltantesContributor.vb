@@ -377,8 +377,7 @@ Public Class AlterTableAddTableElementStatementVisitor
                         ' Si existe la información en un dacpac, proporcionamos las
                         '   características de la FK
                         Dim lSchemaObjectName As SchemaObjectName = New SchemaObjectName()
-                        ' The referenced table is always placed in the constraint's own schema.
-                        lSchemaObjectName.Identifiers.Add(New Identifier() With {.Value = SchemaName})
+                        ' The package gives the referenced table with its schema, e.g. [dbo].[Pais].
                         lSchemaObjectName.Identifiers.Add(New Identifier() With {.Value = referencedTable})
                         lConstraint.ReferenceTableName = lSchemaObjectName
                         ' Columns are appended in the order listed in the package, which must line
