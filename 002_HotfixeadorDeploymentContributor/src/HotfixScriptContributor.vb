@@ -34,9 +34,9 @@ Public Class HotfixScriptContributor
     ''' DacFx se traga las excepciones en la comparación, por eso se guardan en ContributorException.
     ''' </summary>
     Protected Overrides Sub OnExecute(context As DeploymentPlanContributorContext)
+        ContributorException = Nothing
         If Not Operate Then Return
         Try
-            ContributorException = Nothing
             InitializeContext(context)
             Me.pGenerador = New Sql100ScriptGenerator()
             'Objetos que cambian: un tipo que cambia se pasa a ZCambiaTipoDatoTabla
