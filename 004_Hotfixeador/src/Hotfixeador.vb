@@ -111,24 +111,24 @@ Public Class Hotfixeador
         End If
 
         ' Paths below are built by concatenation, so the folder needs a trailing separator.
-        If Not aSqlFolder.EndsWith("\") Then
-            aSqlFolder = aSqlFolder + "\"
+        If Not aSqlFolder.EndsWith(Path.DirectorySeparatorChar) Then
+            aSqlFolder = aSqlFolder + Path.DirectorySeparatorChar
         End If
 
-        pHotFixInputPostSqlFile = aSqlFolder + "hotfixes\" + pHotFixVersion.Major.ToString + "." + pHotFixVersion.Minor.ToString + "." + pHotFixVersion.Build.ToString + ".sql"
+        pHotFixInputPostSqlFile = aSqlFolder + "hotfixes" + Path.DirectorySeparatorChar + pHotFixVersion.Major.ToString + "." + pHotFixVersion.Minor.ToString + "." + pHotFixVersion.Build.ToString + ".sql"
 
         If Not File.Exists(pHotFixInputPostSqlFile) Then
             Throw New InvalidOperationException(String.Format("No se encontró el archivo de scripts de hotfixes en la ruta esperada ({0})", pHotFixInputPostSqlFile))
         End If
 
-        pHotFixInputPreSqlFile = aSqlFolder + "hotfixes\" + pHotFixVersion.Major.ToString + "." + pHotFixVersion.Minor.ToString + "." + pHotFixVersion.Build.ToString + ".pre.sql"
+        pHotFixInputPreSqlFile = aSqlFolder + "hotfixes" + Path.DirectorySeparatorChar + pHotFixVersion.Major.ToString + "." + pHotFixVersion.Minor.ToString + "." + pHotFixVersion.Build.ToString + ".pre.sql"
 
 
         ' Without a single .pre.sql file the split pair is used. The structure file is
         ' required only for version 4, the data file always.
         If Not File.Exists(pHotFixInputPreSqlFile) Then
-            pHotFixInputPreSqlFileEstructura = aSqlFolder + "hotfixes\" + pHotFixVersion.Major.ToString + "." + pHotFixVersion.Minor.ToString + "." + pHotFixVersion.Build.ToString + ".pre.estructura.sql"
-            pHotFixInputPreSqlFileDatos = aSqlFolder + "hotfixes\" + pHotFixVersion.Major.ToString + "." + pHotFixVersion.Minor.ToString + "." + pHotFixVersion.Build.ToString + ".pre.datos.sql"
+            pHotFixInputPreSqlFileEstructura = aSqlFolder + "hotfixes" + Path.DirectorySeparatorChar + pHotFixVersion.Major.ToString + "." + pHotFixVersion.Minor.ToString + "." + pHotFixVersion.Build.ToString + ".pre.estructura.sql"
+            pHotFixInputPreSqlFileDatos = aSqlFolder + "hotfixes" + Path.DirectorySeparatorChar + pHotFixVersion.Major.ToString + "." + pHotFixVersion.Minor.ToString + "." + pHotFixVersion.Build.ToString + ".pre.datos.sql"
             If (Not File.Exists(pHotFixInputPreSqlFileEstructura)) Then
                 If aGenerarVersion4 Then
                     Throw New InvalidOperationException(String.Format("No se encontró el archivo de scripts previo de hotfixes en la ruta esperada ({0})", pHotFixInputPreSqlFile))
@@ -149,8 +149,8 @@ Public Class Hotfixeador
             ' Holds the scripts folder, not its "staticdata" subfolder.
             ' AñadeStaticDataAutomatico searches from this folder's parent.
             pStaticDataFolder = aSqlFolder
-            ' The output name must contain a '\' and its folder must already exist.
-            If aHotFixFileName Is Nothing OrElse Not Directory.Exists(aHotFixFileName.Substring(0, aHotFixFileName.LastIndexOf("\"c))) Then
+            ' The output name must include its folder, and that folder must already exist.
+            If aHotFixFileName Is Nothing OrElse Not Directory.Exists(Path.GetDirectoryName(aHotFixFileName)) Then
                 Throw New InvalidOperationException("No se encontró la ruta de scripts de hotfixes")
             Else
                 ' Optional: Nothing passes this check, and only a given path must exist.
@@ -169,6 +169,102 @@ Public Class Hotfixeador
             End If
         End If
 
+    End Sub
+
+    Public Sub Generar()
+        Try
+            okDiffs = New StringBuilder
+            koDiffs = New StringBuilder
+            Dim scriptEstructura As String = Nothing
+
+            ' Only version 4 carries the differences and the structure script, so only it compares.
+            If pGenerarVersion4 Then
+                Dim nombreBD As String
+                If pSourceDacPac IsNot Nothing AndAlso File.Exists(pSourceDacPac) Then
+                    pEsquemaOrigen = New SchemaCompareDacpacEndpoint(pSourceDacPac)
+                Else
+                    pEsquemaOrigen = New SchemaCompareDatabaseEndpoint(New Microsoft.Data.SqlClient.SqlConnectionStringBuilder(pSourceConnectionString) With {.ConnectTimeout = pSourceTimeOut}.ConnectionString)
+                End If
+                If pDestDacPac IsNot Nothing AndAlso File.Exists(pDestDacPac) Then
+                    pEsquemaDestino = New SchemaCompareDacpacEndpoint(pDestDacPac)
+                    nombreBD = Path.GetFileNameWithoutExtension(pDestDacPac)
+                Else
+                    pEsquemaDestino = New SchemaCompareDatabaseEndpoint(New Microsoft.Data.SqlClient.SqlConnectionStringBuilder(pTargetConnectionString) With {.ConnectTimeout = pTargetTimeOut}.ConnectionString)
+                    nombreBD = CType(pEsquemaDestino, SchemaCompareDatabaseEndpoint).DatabaseName
+                End If
+
+                pComparacion = New SchemaComparison(pEsquemaOrigen, pEsquemaDestino)
+                pComparacion.Options.AdditionalDeploymentContributors = "HotfixeadorDeploymentContributor.HotfixScriptContributor"
+                ' The contributor also runs inside Compare(); it stays idle until Operate is set.
+                HotfixScriptContributor.Operate = False
+                pResultado = pComparacion.Compare()
+                If Not pResultado.IsValid Then
+                    Throw New InvalidOperationException(String.Join(vbNewLine, pResultado.GetErrors.Select(Function(e) e.Message)))
+                End If
+
+                ' OK: what the contributor turns into a script that can run again (creations, changed
+                ' types) and the ALTER of code objects, which runs again as it is. KO: anything else,
+                ' drops and table changes included; left out of the script unless forced.
+                For Each diferencia As SchemaDifference In pResultado.Differences
+                    Dim objeto As TSqlObject = If(diferencia.SourceObject, diferencia.TargetObject)
+                    Dim tipo As String = objeto.ObjectType.Name
+                    Dim ok As Boolean = (diferencia.UpdateAction = SchemaUpdateAction.Add AndAlso tipo = "Table") OrElse (diferencia.UpdateAction <> SchemaUpdateAction.Delete AndAlso {"Procedure", "View", "TableValuedFunction", "ScalarFunction", "DataType", "TableType"}.Contains(tipo))
+                    AgregaDiferencia(ok, diferencia.UpdateAction.ToString, tipo, objeto.Name.ToString)
+                    For Each hijo As SchemaDifference In diferencia.Children.Where(Function(h) h.DifferenceType = SchemaDifferenceType.Object)
+                        Dim objetoHijo As TSqlObject = If(hijo.SourceObject, hijo.TargetObject)
+                        AgregaDiferencia(ok, diferencia.UpdateAction.ToString, tipo, objeto.Name.ToString, hijo.UpdateAction.ToString, objetoHijo.ObjectType.Name, objetoHijo.Name.ToString)
+                    Next
+                    If Not ok AndAlso Not pHotFixForce Then pResultado.Exclude(diferencia)
+                Next
+                If pHotFixErrorOnDifference AndAlso koDiffs.Length > 0 Then
+                    Throw New InvalidOperationException("Diferencias no admitidas en el hotfix:" & vbNewLine & koDiffs.ToString)
+                End If
+
+                HotfixScriptContributor.Diferencias = pResultado.Differences
+                HotfixScriptContributor.ContributorException = Nothing
+                HotfixScriptContributor.Operate = True
+                Dim generado As SchemaCompareScriptGenerationResult
+                Try
+                    generado = pResultado.GenerateScript(nombreBD)
+                Finally
+                    HotfixScriptContributor.Operate = False
+                End Try
+                ' DacFx swallows the contributor's exceptions, so it leaves them here.
+                If HotfixScriptContributor.ContributorException IsNot Nothing Then Throw HotfixScriptContributor.ContributorException
+                If Not generado.Success Then Throw New InvalidOperationException(generado.Message)
+                scriptEstructura = generado.Script
+            End If
+
+            ' AñadeStaticDataAutomatico reads the RENRAVIA_DATO extended properties of the source.
+            If pSourceDacPac IsNot Nothing AndAlso File.Exists(pSourceDacPac) Then
+                pSourceModel = New TSqlModel(pSourceDacPac)
+            Else
+                pSourceModel = pResultado.SourceModel
+            End If
+
+            For Each version As VersionHotfix In {VersionHotfix.HotfixVersionERP4, VersionHotfix.HotfixVersionERP5}
+                Dim esVersion4 As Boolean = (version = VersionHotfix.HotfixVersionERP4)
+                If Not If(esVersion4, pGenerarVersion4, pGenerarVersion5) Then Continue For
+                Dim writer As New StringBuilder
+                AñadeCabecera(writer, version)
+                AñadeScriptPreHotfix(writer, esVersion4)
+                If esVersion4 Then
+                    AñadeDiferencias(writer)
+                    writer.AppendLine(scriptEstructura)
+                End If
+                AñadeStaticData(writer)
+                AñadeStaticDataAutomatico(writer, version)
+                AñadePie(writer, version)
+                ' With both versions requested, version 5 goes beside version 4 with "_5" added to its name.
+                Dim fichero As String = pHotFixOutputFileName
+                If Not esVersion4 AndAlso pGenerarVersion4 Then
+                    fichero = Path.Combine(Path.GetDirectoryName(fichero), Path.GetFileNameWithoutExtension(fichero) & "_5" & Path.GetExtension(fichero))
+                End If
+                File.WriteAllText(fichero, writer.ToString)
+            Next
+        Catch ex As Exception
+            Throw New InvalidOperationException("HotFix.Generar:" & ex.Message, ex)
+        End Try
     End Sub
 
     Private Sub AgregaDiferencia(ByVal ok As Boolean, ByVal accion As String, ByVal tipo As String, ByVal nombre As String)
@@ -346,9 +442,11 @@ Public Class Hotfixeador
                 RevisarScriptHotfix(data)
             End If
             writer.AppendLine(data)
-            ' The actualizador_objetos static data always follows the post script.
-            Dim data2 As String = File.ReadAllText(pHotFixStaticDataActualizadorObjetosPath)
-            writer.AppendLine(data2)
+            ' The actualizador_objetos static data, when given, follows the post script.
+            If pHotFixStaticDataActualizadorObjetosPath IsNot Nothing Then
+                Dim data2 As String = File.ReadAllText(pHotFixStaticDataActualizadorObjetosPath)
+                writer.AppendLine(data2)
+            End If
         Catch ex As Exception
             Throw New InvalidOperationException("HotFix.AñadeStaticData:" & ex.Message, ex)
         End Try

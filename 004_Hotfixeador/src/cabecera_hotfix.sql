@@ -1,0 +1,1 @@
+-- Hotfix {1}.{0} - generado el {2}

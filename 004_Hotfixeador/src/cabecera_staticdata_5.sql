@@ -1,0 +1,1 @@
+-- Datos estáticos (versión 5)

@@ -1,0 +1,1 @@
+-- Fin del hotfix {1}.{0} (versión 5)

@@ -1,0 +1,1 @@
+-- Fin de datos estáticos (versión 5)
