@@ -24,6 +24,7 @@ Public Module Programa
 
 End Module
 
+<Collection("HotfixScriptContributor")>
 Public Class HotfixeadorTests
 
     ''' <summary>
