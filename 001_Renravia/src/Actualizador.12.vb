@@ -21,7 +21,7 @@ Partial Public Class Actualizador
 
             If aRows IsNot Nothing AndAlso aRows.Count > 0 Then
                 mNRegistrosTotales = aRows.Count
-                ActualizaEstado("Obteniendo diferencias Triggers")
+                ActualizaEstado("Obteniendo diferencias Triggers", 0)
                 Dim mTableT As DataTable = DameObjetosVacia("TR")
                 For Each mRow As DataRowView In aRows
                     Dim mName As String = mRow("Name").ToString
@@ -154,7 +154,7 @@ Partial Public Class Actualizador
         Try
             If aRows IsNot Nothing AndAlso aRows.Count > 0 Then
                 mNRegistrosTotales = aRows.Count
-                ActualizaEstado("Obteniendo diferencias Funciones")
+                ActualizaEstado("Obteniendo diferencias Funciones", 0)
                 ' TF, IF and FN are the sys.objects type codes for table-valued, inline
                 ' table-valued and scalar functions.
                 Dim mTableT As DataTable = DameObjetosVacia("TF,IF,FN")
@@ -343,7 +343,7 @@ Partial Public Class Actualizador
         Try
             If aRows IsNot Nothing AndAlso aRows.Count > 0 Then
                 mNRegistrosTotales = aRows.Count
-                ActualizaEstado("Obteniendo diferencias Vistas")
+                ActualizaEstado("Obteniendo diferencias Vistas", 0)
                 Dim mTableT As DataTable = DameObjetosVacia("V")
                 For Each mRow As DataRowView In aRows
                     Dim mName As String = mRow("Name").ToString

@@ -1,4 +1,4 @@
-Imports System.Data.SqlClient
+Imports Microsoft.Data.SqlClient
 Imports Microsoft.SqlServer.Management.Smo
 Imports Microsoft.SqlServer.Management.Common
 Imports Microsoft.SqlServer.Dac
@@ -61,7 +61,7 @@ Partial Public Class Actualizador
    Private Sub OnInfoMessage(ByVal sender As Object, ByVal args As SqlInfoMessageEventArgs)
       For Each vError As SqlError In args.Errors
          ' Any nonzero severity counts as an error; only severity 0 is a warning.
-         Dim vTipo As eTiposMensajesActualizador = If(vError.Class <> 0, eTiposMensajesActualizador.ERR, eTiposMensajesActualizador.WRN)
+         Dim vTipo As eTiposMensajesActualizador = If(vError.Class <> 0, eTiposMensajesActualizador.eError, eTiposMensajesActualizador.eAviso)
          ' Example: Class 16, Number 50000, State 1 gives "(16-50000-1) : " followed by the server
          ' text.
          AñadeMensaje(New Mensaje(vTipo, ePasosActualizador.ActualizacionDatos, "Hotfix", String.Format("({0}-{1}-{2}) : {3}", vError.Class, vError.Number, vError.State, vError.Message), "Hotfix"))

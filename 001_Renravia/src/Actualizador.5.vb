@@ -3,7 +3,7 @@
 Imports Microsoft.SqlServer.Management.Smo
 Imports Microsoft.SqlServer.Dac
 Imports VB = Microsoft.VisualBasic
-Imports Renravia.Utilidades
+Imports Util = Renravia.Utilidades.Util
 Imports System.Data.SqlClient
 Imports Microsoft.SqlServer.Management.Smo.Mail
 Imports Microsoft.SqlServer.Management.Sdk.Sfc

@@ -80,7 +80,7 @@ Partial Public Class Actualizador
                      vNombre <> "FUNCTION" And
                      vNombre <> "TABLE" And
                      vNombre <> "PROC"
-                vPos = InStr(vPos, vScript, "CREATE")
+                vPos = InStr(CInt(vPos), vScript, "CREATE")
                 If vPos = 0 Then
                     Exit Do
                 End If
@@ -376,7 +376,7 @@ Partial Public Class Actualizador
 
             For Each aMensaje As Mensaje In mensajes
                 ' Only the errors left after the last pass are reported.
-                AñadeMensaje(New Mensaje(aMensaje.Tipo, aMensaje.Paso, aMensaje.Objeto, aMensaje.k, aMensaje.Script))
+                AñadeMensaje(New Mensaje(aMensaje.Tipo, aMensaje.Paso, aMensaje.Objeto, aMensaje.MENSAJE, aMensaje.Script))
             Next
 
             If pModo = eModoEjecucion.eModoActualizar Then
@@ -410,7 +410,7 @@ Partial Public Class Actualizador
             Loop Until mensajes.Count = 0 Or mensajes.Count = NumMensajes
 
             For Each aMensaje As Mensaje In mensajes
-                AñadeMensaje(New Mensaje(aMensaje.Tipo, aMensaje.Paso, aMensaje.Objeto, aMensaje.k, aMensaje.Script))
+                AñadeMensaje(New Mensaje(aMensaje.Tipo, aMensaje.Paso, aMensaje.Objeto, aMensaje.MENSAJE, aMensaje.Script))
             Next
 
             mensajes.Clear()

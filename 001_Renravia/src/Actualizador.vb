@@ -107,7 +107,7 @@ Partial Public Class Actualizador
         ' When creating the database, data comparison and data update stay off. Otherwise they
         ' follow Actualizador.EsIC.
         If Not aCrearBBDD Then
-            vTmp = Actualizador.EsIC
+            vTmp = EsIC()
         End If
         ' The constructor fills the public Opciones, not pOpciones.
         With Opciones
@@ -147,11 +147,11 @@ Partial Public Class Actualizador
             ' If the open fails, an exception reaches the Catch. If this block is skipped,
             ' pInicializado stays False.
             If (Not aCrearBBDD AndAlso cn.State = ConnectionState.Open) Or aCrearBBDD Then
-                pCnVacia = New DataManager(vString)
+                pCnVacia = New DataManager(vString, eDBType.SQL, Nothing)
                 pCnVacia.Timeout = 5400
 
                 'Abrimos una conexión al servidor
-                pCnServer = New ServerConnection(New SqlClient.SqlConnection(pCnVacia.ConnectString))
+                pCnServer = New ServerConnection(New Microsoft.Data.SqlClient.SqlConnection(pCnVacia.ConnectString))
                 pSMO = New Server(pCnServer)
                 ' When creating, pSMOVacia stays Nothing and pNivelCompatibilidad keeps its
                 ' default value.
@@ -177,9 +177,9 @@ Partial Public Class Actualizador
                         ' created through the reference connection string.
                         If pSMO.Databases(pBBDDCliente) IsNot Nothing Then Throw New Exception("ERROR.La base de datos " & pBBDDCliente & " ya existe")
                         Dim vDb As New DatabaseHelper
-                        If Not vDb.CreaBaseDeDatos(pBBDDCliente, vString,, True) Then Throw New Exception("Error creando base de datos")
+                        If Not vDb.CreaBaseDeDatos(pBBDDCliente, vString, False, True) Then Throw New Exception("Error creando base de datos")
                     End If
-                    pCnCliente = New DataManager(vStringVacia, DataManager.eProveedor.NET, pAuditor, True)
+                    pCnCliente = New DataManager(vStringVacia, eDBType.SQL, pAuditor, True, Nothing)
                     pCnCliente.Timeout = 5400
                     ' When creating, pSMOCliente stays Nothing and no ANSI_WARNINGS setting is
                     ' sent.
@@ -187,7 +187,7 @@ Partial Public Class Actualizador
 
                         ' ANSI_WARNINGS is set on the client connection before any other work: ON
                         ' for version 5, OFF otherwise.
-                        If Actualizador.EsVersion5 Then
+                        If EsVersion5() Then
                             pCnCliente.ExecuteSql("SET ANSI_WARNINGS ON")
                         Else
                             pCnCliente.ExecuteSql("SET ANSI_WARNINGS OFF")

@@ -91,7 +91,7 @@ Public Class Comparador
                 cnString = "Data Source=" & pTxtOriSrv & ";Initial Catalog=" & pTxtOriBD & ";Persist Security Info=True;User ID=" & pTxtOriUser & ";Password=" & ptxtOriPwd
             End If
 
-            gCnOrigen = New DataManager(cnString, Renravia.Datos.DataManager.DataManagerMode.typeSQLServer, Nothing, 0)
+            gCnOrigen = New DataManager(cnString, Renravia.Datos.eDBType.SQL, Nothing, 0)
             ' Later steps read PrimaryKey, AutoIncrement and MaxLength from the loaded tables.
             gCnOrigen.FillSchema = True
             If pConexionWindows Then
@@ -100,7 +100,7 @@ Public Class Comparador
                 cnString = "Data Source=" & pTxtDesSrv & ";Initial Catalog=" & pTxtDesBD & ";Persist Security Info=True;User ID=" & pTxtDesUser & ";Password=" & pTxtDesPwd
             End If
 
-            gCnDestino = New DataManager(cnString, Renravia.Datos.DataManager.DataManagerMode.typeSQLServer, Nothing, 0)
+            gCnDestino = New DataManager(cnString, Renravia.Datos.eDBType.SQL, Nothing, 0)
             gCnDestino.FillSchema = True
 
             Return True

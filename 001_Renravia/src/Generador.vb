@@ -1,6 +1,6 @@
 Imports System.Collections.Specialized
-Imports System.Data.SqlClient
-Imports Renravia.Utilidades
+Imports Microsoft.Data.SqlClient
+Imports Util = Renravia.Utilidades.Util
 Imports Microsoft.SqlServer.Dac
 Imports Microsoft.SqlServer.Management.Common
 Imports Microsoft.SqlServer.Management.Sdk.Sfc

@@ -568,7 +568,7 @@ Module modPrincipal
                 End If
                 ' This mode needs no server, database or credentials. It neither calls Conecta nor
                 ' writes My.Settings; every value goes straight to Hotfixeador.
-                Dim vHotFixEador As Hotfixeador = New Hotfixeador(vStoreDeploy, vTableDeploy, vHotfixCodeType, vHotfixValor, vHotfixEntidad, vPathScriptsAEjecutar,
+                Dim vHotFixEador As Global.Hotfixeador.Hotfixeador = New Global.Hotfixeador.Hotfixeador(vStoreDeploy, vTableDeploy, vHotfixCodeType, vHotfixValor, vHotfixEntidad, vPathScriptsAEjecutar,
                                                                   vEliminarDesactivadas, gDebug, vScriptCreartTableStructure, vTableCreatetTableStructure, vScriptAlterScriptStatus,
                                                                   vTiempoDeployTables, vTiempoDeployScripts, vUtilizaTransacccionesSQLsPersonalizados, vUtilizaTransacccionesSQLsHotfix)
                 vHotFixEador.Generar()
@@ -681,6 +681,7 @@ Module modPrincipal
                 (gModo = eModoEjecucion.eModoActualizar AndAlso gModoConsola) Or
                 (gModo = eModoEjecucion.eModoCrear AndAlso gModoConsola) Or
                 gModo = eModoEjecucion.eModoDacPac Or
+                gModo = eModoEjecucion.eModoProcesosPersonalizados Or
                 gModo = eModoEjecucion.eModoAplicarHotfix Then
                 Console.Error.WriteLine(ex.Message)
                 exitCode = 1

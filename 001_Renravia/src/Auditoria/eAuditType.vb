@@ -32,6 +32,7 @@ Namespace Auditoria
     DataManagerReaderError = 24
     DataManagerDataAdapterError = 25
     CatchedError = 26
+    ProcessError = 27
   End Enum
 
 End Namespace
