@@ -33,7 +33,7 @@ Partial Public Class Actualizador
             ' raised during execution are lost.
             AddHandler vConneciton.InfoMessage, AddressOf OnInfoMessage
             ' With this flag, user errors from the server reach OnInfoMessage instead of throwing
-            ' an exception, so they are recorded as ERR messages.
+            ' an exception, so they are recorded as eError messages.
             vConneciton.FireInfoMessageEventOnUserErrors = True
 
             Dim vScript As String = File.ReadAllText(pFicheroHotfix)
