@@ -102,7 +102,7 @@ Partial Public Class Actualizador
                                 If pCnCliente.InTrans Then pCnCliente.RollbackTrans()
                                 ' A failure is logged per object and the loop goes on with the
                                 ' next row.
-                                aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "Trigger: " & mName, ex.Message, mFichero))
+                                aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "Trigger: " & mName, ex.Message, mSql))
                             End Try
                         Else
                             mRow("ActualizadorOK") = True
@@ -296,7 +296,7 @@ Partial Public Class Actualizador
                                 mActualizado = True
                             Catch ex As Exception
                                 If pCnCliente.InTrans Then pCnCliente.RollbackTrans()
-                                aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "Funcion: " & mName, ex.Message, mFichero))
+                                aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "Funcion: " & mName, ex.Message, mSql))
                             End Try
                         Else
                             mActualizado = True

@@ -223,6 +223,7 @@ Partial Public Class Actualizador
                         ' upgradeExisting True updates the existing database pBBDDCliente in
                         ' place.
                         oDacServices.Deploy(oDacpac, pBBDDCliente, True, opt)
+                        GuardaFinReal()
                     End If
                 End Using
             Catch ex As Exception

@@ -206,7 +206,7 @@ Partial Public Class Actualizador
                         vOk2 = True
                     ElseIf vValorCampoVacia Is Nothing And vValorCampoCliente IsNot Nothing Then
                         vOk2 = True
-                    ElseIf vValorCampoVacia IsNot Nothing And vValorCampoCliente Is Nothing Then
+                    ElseIf vValorCampoVacia Is Nothing And vValorCampoCliente Is Nothing Then
                         vOk2 = True
                     Else
                         If Not vValorCampoCliente.Equals(vValorCampoVacia) Then

@@ -86,7 +86,7 @@ Partial Public Class Actualizador
                             If pCnCliente.InTrans Then pCnCliente.RollbackTrans()
                             ' Failures go into aMensajes, not through AñadeMensaje. This method
                             ' raises no NuevoMensaje event and adds nothing to Mensajes.
-                            aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "XML Schema Collection: " & lNombre, ex.Message, lError))
+                            aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "XML Schema Collection: " & lNombre, ex.Message, lScript))
                         End Try
                     Else
                         xmlr("ActualizadorOK") = True

@@ -52,7 +52,7 @@ Public Class DatabaseHelper
                 ElseIf db1.CompatibilityLevel.Equals(CompatibilityLevel.Version100) Then
                     consulta = "EXEC dbo.sp_dbcmptlevel @dbname=N'" & nombreTexto & "', @new_cmptlevel=100"
                 Else
-                    consulta = "EXEC dbo.sp_dbcmptlevel @dbname=N'" & nombreTexto & "', @new_cmptlevel=" & db1.CompatibilityLevel.ToString
+                    consulta = "EXEC dbo.sp_dbcmptlevel @dbname=N'" & nombreTexto & "', @new_cmptlevel=" & CInt(db1.CompatibilityLevel)
                 End If
                 .ExecuteNonQuery(consulta)
                 consulta = "ALTER DATABASE [" & nombreId & "] SET PAGE_VERIFY TORN_PAGE_DETECTION WITH NO_WAIT"

@@ -286,7 +286,7 @@ Public Class frmComparacion
                             End If
 
                             'Añade el (valor original)
-                            Dim vRowOriginal As DataRow = gActualizador.DiferenciasVacia.Select("Tabla = " & Util.SQLString(row("Tabla")) & " AND ClaveOrigen = " & Util.SQLString(row("ClaveOrigen")))(0)
+                            Dim vRowOriginal As DataRow = gActualizador.DiferenciasVacia.Select("Tabla = " & Util.SQLString(row("Tabla")) & " AND ClaveOrigen = " & Util.SQLString(row("ClaveOrigen")) & " AND Campo = " & Util.SQLString(row("Campo")))(0)
                             Dim vNodOri As New TreeNode
                             Dim vNodDes As New TreeNode
                             ' The Name comes from the record, not the field, so all fields of one

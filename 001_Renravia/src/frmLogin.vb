@@ -163,7 +163,7 @@ Public Class frmLogin
                 Exit Sub
             End If
 
-            If gModo <> eModoEjecucion.eModoCrear And gModo <> eModoEjecucion.eModoCliente Then
+            If gModo <> eModoEjecucion.eModoCrear And gModo <> eModoEjecucion.eModoCliente And gModo <> eModoEjecucion.eModoGeneracionVacia Then
                 'Se comprueba que se tiene acceso a las 2 Bases de Datos
                 Try
                     If chkWindows.Checked Then

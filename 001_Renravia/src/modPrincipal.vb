@@ -543,6 +543,7 @@ Module modPrincipal
                 Try
                     gActualizador.PreparaFichero(vFicheroDacPac)
                     gActualizador.AplicarDacPac(vFicheroDacPac, vAplicarScript)
+                    If vAplicarScript Then Console.WriteLine(gActualizador.DacPacScript)
                 Catch ex As Exception
                     mMensajeError = ex.Message
                 Finally
