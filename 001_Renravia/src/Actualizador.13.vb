@@ -469,10 +469,12 @@ Partial Public Class Actualizador
                                 ' Advance to Metadata child
                                 reader.Read()
 
-                                If reader.NodeType = XmlNodeType.Element AndAlso
-                                    reader.Name = "Metadata" Then
+                                ' Every variable is a Metadata child of this one CustomData.
+                                While reader.NodeType = XmlNodeType.Element AndAlso
+                                    reader.Name = "Metadata"
                                     dacPacVariables.Add(reader.GetAttribute("Name"), reader.GetAttribute("Value"))
-                                End If
+                                    reader.Read()
+                                End While
                             End If
 
                             ' Skip the rest of the file once the Model element is reached

@@ -233,11 +233,12 @@ Public Class Aplicador
                     pScript = ""
 
                     ' Passes the package's folder, e.g. C:\tmp\abc\x.dacpac gives
-                    ' dacPacPath="C:\tmp\abc"; the path must contain a backslash.
-                    lOpt.AdditionalDeploymentContributorArguments = "dacPacPath=""" + pFichero.Substring(0, pFichero.LastIndexOf("\"c)) + """"
+                    ' dacPacPath="C:\tmp\abc".
+                    lOpt.AdditionalDeploymentContributorArguments = "dacPacPath=""" + Path.GetDirectoryName(pFichero) + """"
 
                     If pDacPacScript Then
                         pScript = ds.GenerateDeployScript(pDacPac, pDatabase, lOpt)
+                        Console.WriteLine(pScript)
                     Else
                         ' upgradeExisting is True, so an existing target database is updated in
                         ' place.
@@ -334,11 +335,12 @@ Public Class Aplicador
                                     reader.GetAttribute("Type") = "SqlCmdVariable") Then
                                 ' Leer el elemento de la variable SQLCMD
                                 reader.Read()
-                                ' The element right after CustomData must be Metadata; a repeated
-                                ' variable name throws from Dictionary.Add.
-                                If reader.NodeType = XmlNodeType.Element AndAlso reader.Name = "Metadata" Then
+                                ' Every variable is a Metadata child of this one CustomData; a
+                                ' repeated variable name throws from Dictionary.Add.
+                                While reader.NodeType = XmlNodeType.Element AndAlso reader.Name = "Metadata"
                                     result.Add(reader.GetAttribute("Name"), reader.GetAttribute("Value"))
-                                End If
+                                    reader.Read()
+                                End While
                             End If
 
                             ' Scanning stops at the first Model element, so only variables

@@ -304,9 +304,9 @@ Public Class ParseadorScriptPersonalizado
                         'Statement de cabecera del procedimiento o función. Cogemos desde el inicio hasta el primer AS
                         For lToken As Integer = 0 To createProcedureStatement1.LastTokenIndex
                             Select Case createProcedureStatement1.ScriptTokenStream.Item(lToken).TokenType
-                                Case 13 'TSqlTokenType.As
+                                Case TSqlTokenType.As
                                     Exit For
-                                Case 35 'TSqlTokenType.Create
+                                Case TSqlTokenType.Create
                                     sb.Append("ALTER")
                                 Case Else
                                     sb.Append(createProcedureStatement1.ScriptTokenStream(lToken).Text)
@@ -314,7 +314,7 @@ Public Class ParseadorScriptPersonalizado
                         Next
                         'Cogemos a partir del primer AS
                         Dim lInicioDefinicion As Boolean = False
-                        ' The customer's body is copied from the first token of type 13 or 46 in
+                        ' The customer's body is copied from the first AS or block comment in
                         ' its own script through the statement's last token. Everything before
                         ' that, the customer's own header and parameters, is dropped and replaced
                         ' by the standard header built above.
@@ -326,7 +326,7 @@ Public Class ParseadorScriptPersonalizado
                                 Select Case lTipoToken
                                     ' The first token of either type starts the body and is kept.
                                     ' Every later token is appended unchanged, whatever its type.
-                                    Case 13, 46
+                                    Case TSqlTokenType.As, TSqlTokenType.MultilineComment
                                         lInicioDefinicion = True
                                         sb.Append(createProcedureStatement2.ScriptTokenStream(lToken).Text)
                                 End Select
@@ -410,9 +410,9 @@ Public Class ParseadorScriptPersonalizado
                         'Statement de cabecera del procedimiento o función. Cogemos desde el inicio hasta el primer AS
                         For lToken As Integer = 0 To createFunctionStatement1.LastTokenIndex
                             Select Case createFunctionStatement1.ScriptTokenStream.Item(lToken).TokenType
-                                Case 13 'TSqlTokenType.As
+                                Case TSqlTokenType.As
                                     Exit For
-                                Case 35 'TSqlTokenType.Create
+                                Case TSqlTokenType.Create
                                     sb.Append("ALTER")
                                 Case Else
                                     sb.Append(createFunctionStatement1.ScriptTokenStream(lToken).Text)
@@ -426,7 +426,7 @@ Public Class ParseadorScriptPersonalizado
                                 sb.Append(createFunctionStatement2.ScriptTokenStream(lToken).Text)
                             Else
                                 Select Case lTipoToken
-                                    Case 13, 46
+                                    Case TSqlTokenType.As, TSqlTokenType.MultilineComment
                                         lInicioDefinicion = True
                                         sb.Append(createFunctionStatement2.ScriptTokenStream(lToken).Text)
                                 End Select

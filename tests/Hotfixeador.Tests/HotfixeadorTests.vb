@@ -8,13 +8,17 @@ Imports Xunit
 ''' </summary>
 Public Module Programa
 
-    Public Function Ejecutar(ParamArray argumentos As String()) As (Salida As String, Codigo As Integer)
+    Public Function Iniciar(ParamArray argumentos As String()) As Process
         Dim inicio As New ProcessStartInfo("dotnet") With {.RedirectStandardOutput = True, .RedirectStandardError = True}
         inicio.ArgumentList.Add(Path.Combine(AppContext.BaseDirectory, "Hotfixeador.dll"))
         For Each argumento As String In argumentos
             inicio.ArgumentList.Add(argumento)
         Next
-        Using proceso As Process = Process.Start(inicio)
+        Return Process.Start(inicio)
+    End Function
+
+    Public Function Ejecutar(ParamArray argumentos As String()) As (Salida As String, Codigo As Integer)
+        Using proceso As Process = Iniciar(argumentos)
             Dim errores = proceso.StandardError.ReadToEndAsync()
             Dim salida As String = proceso.StandardOutput.ReadToEnd()
             proceso.WaitForExit()
