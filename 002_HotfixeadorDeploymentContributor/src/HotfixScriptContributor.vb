@@ -71,9 +71,11 @@ Public Class HotfixScriptContributor
                         tabla.GetReferenced(Table.Columns).Where(Function(c) c.Name.Parts.Last.Equals(CType(s, AlterTableAlterColumnStatement).ColumnIdentifier.Value)).
                         SelectMany(Function(c) c.GetReferenced(Column.DataType)).Any(Function(t) cambiados.Contains(t.Name.ToString)))
                 Else
-                    'Pasos SQLCMD de la cabecera (:setvar, :on error exit, comprobación de SQLCMD, USE [$(DatabaseName)])
+                    'Pasos SQLCMD de la cabecera (:setvar, :on error exit, comprobación de SQLCMD, USE [$(DatabaseName)]);
+                    'en los demás pasos (comprobación de las restricciones nuevas) se quitan los lotes con variables SQLCMD
                     Dim texto As String = String.Join(vbLf, currentStep.GenerateTSQL)
                     quitar = TypeOf currentStep Is SqlChangeDatabaseStep OrElse texto.Contains(":setvar") OrElse texto.Contains(":on error") OrElse texto.Contains("$(__IsSqlCmdEnabled)")
+                    If Not quitar AndAlso texto.Contains("$(") Then nuevo = New DeploymentScriptStep(currentStep.GenerateTSQL.Where(Function(l) Not l.Contains("$(")))
                 End If
                 If nuevo IsNot Nothing Then AddBefore(context.PlanHandle, currentStep, nuevo)
                 If nuevo IsNot Nothing OrElse quitar Then Remove(context.PlanHandle, currentStep)

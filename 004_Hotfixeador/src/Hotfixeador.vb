@@ -221,7 +221,6 @@ Public Class Hotfixeador
                 End If
 
                 HotfixScriptContributor.Diferencias = pResultado.Differences
-                HotfixScriptContributor.ContributorException = Nothing
                 HotfixScriptContributor.Operate = True
                 Dim generado As SchemaCompareScriptGenerationResult
                 Try
@@ -238,8 +237,10 @@ Public Class Hotfixeador
             ' AñadeStaticDataAutomatico reads the RENRAVIA_DATO extended properties of the source.
             If pSourceDacPac IsNot Nothing AndAlso File.Exists(pSourceDacPac) Then
                 pSourceModel = New TSqlModel(pSourceDacPac)
-            Else
+            ElseIf pResultado IsNot Nothing Then
                 pSourceModel = pResultado.SourceModel
+            Else
+                pSourceModel = TSqlModel.LoadFromDatabase(New Microsoft.Data.SqlClient.SqlConnectionStringBuilder(pSourceConnectionString) With {.ConnectTimeout = pSourceTimeOut}.ConnectionString)
             End If
 
             For Each version As VersionHotfix In {VersionHotfix.HotfixVersionERP4, VersionHotfix.HotfixVersionERP5}

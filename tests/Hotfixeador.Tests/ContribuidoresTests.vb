@@ -43,7 +43,7 @@ Public Class ContribuidoresTests
             "CREATE TYPE dbo.Codigo FROM varchar(20) NOT NULL",
             "CREATE TYPE dbo.Importe FROM decimal(18, 2) NULL",
             "CREATE TABLE dbo.Existente (Id int NOT NULL CONSTRAINT PK_Existente PRIMARY KEY, Cod dbo.Codigo NOT NULL)",
-            "CREATE TABLE dbo.Nueva (Id int NOT NULL CONSTRAINT PK_Nueva PRIMARY KEY, Nombre nvarchar(50) NULL)",
+            "CREATE TABLE dbo.Nueva (Id int NOT NULL CONSTRAINT PK_Nueva PRIMARY KEY, Nombre nvarchar(50) NULL, CONSTRAINT FK_Nueva_Existente FOREIGN KEY (Id) REFERENCES dbo.Existente (Id))",
             "CREATE PROCEDURE dbo.DameNueva AS SELECT Id, 'x' AS Txt FROM dbo.Nueva")
         Dim resultado As SchemaComparisonResult = Comparar(origen, destino, "HotfixeadorDeploymentContributor.HotfixScriptContributor")
 
@@ -57,6 +57,7 @@ Public Class ContribuidoresTests
         Assert.DoesNotContain(":setvar", hotfix)
         Assert.DoesNotContain(":on error", hotfix)
         Assert.DoesNotContain("$(", hotfix)
+        Assert.Contains("ALTER TABLE [dbo].[Nueva] WITH CHECK CHECK CONSTRAINT [FK_Nueva_Existente];", hotfix)
         ' New table; on a database that has the table, each missing column is added
         Assert.Contains("IF NOT EXISTS(SELECT 1 FROM sys.objects WHERE type=N'U' AND name=N'Nueva') BEGIN", hotfix)
         Assert.Contains("IF NOT EXISTS(SELECT 1 FROM sys.columns WHERE object_id=OBJECT_ID('Nueva') AND name ='Nombre') BEGIN", hotfix)
