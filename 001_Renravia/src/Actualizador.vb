@@ -131,9 +131,9 @@ Partial Public Class Actualizador
             ' vString always targets the reference database, even when the client database is
             ' created from it later.
             If aConexionWindows Then
-                vString = "Data Source=" & aServidor & ";Initial Catalog=" & aBBDDVacia & ";Trusted_Connection=Yes;"
+                vString = "Data Source=" & aServidor & ";Initial Catalog=" & aBBDDVacia & ";Trusted_Connection=Yes;TrustServerCertificate=True;Encrypt=False"
             Else
-                vString = "Data Source=" & aServidor & ";Initial Catalog=" & aBBDDVacia & ";Persist Security Info=True;User ID=" & aUsuario & ";Password=" & aContraseña
+                vString = "Data Source=" & aServidor & ";Initial Catalog=" & aBBDDVacia & ";Persist Security Info=True;User ID=" & aUsuario & ";Password=" & aContraseña & ";TrustServerCertificate=True;Encrypt=False"
             End If
 
             Dim cn As New SqlClient.SqlConnection(vString)
@@ -167,9 +167,9 @@ Partial Public Class Actualizador
                 If pModo <> eModoEjecucion.eModoGeneracionVacia Then
                     If aConexionWindows Then
                         ' Despite its name, vStringVacia connects to the client database.
-                        vStringVacia = "Data Source=" & aServidor & ";Initial Catalog=" & aBBDDCliente & ";Trusted_Connection=Yes;"
+                        vStringVacia = "Data Source=" & aServidor & ";Initial Catalog=" & aBBDDCliente & ";Trusted_Connection=Yes;TrustServerCertificate=True;Encrypt=False"
                     Else
-                        vStringVacia = "Data Source=" & aServidor & ";Initial Catalog=" & aBBDDCliente & ";Persist Security Info=True;User ID=" & aUsuario & ";Password=" & aContraseña
+                        vStringVacia = "Data Source=" & aServidor & ";Initial Catalog=" & aBBDDCliente & ";Persist Security Info=True;User ID=" & aUsuario & ";Password=" & aContraseña & ";TrustServerCertificate=True;Encrypt=False"
                     End If
 
                     If pModo = eModoEjecucion.eModoCrear Then
@@ -295,10 +295,9 @@ Partial Public Class Actualizador
             Return pCnCliente.AdtToken.LogToFile.LogToFileOn
         End Get
         Set(ByVal value As Boolean)
-            ' Every assignment, whatever its value, deletes the previous log file and turns file
-            ' logging on.
+            ' Every assignment deletes the previous log file; file logging is turned on or off as given.
             If My.Computer.FileSystem.FileExists(pCnCliente.AdtToken.LogToFile.LogFilename) Then My.Computer.FileSystem.DeleteFile(pCnCliente.AdtToken.LogToFile.LogFilename)
-            pCnCliente.AdtToken.LogToFile.LogToFileOn = True
+            pCnCliente.AdtToken.LogToFile.LogToFileOn = value
         End Set
     End Property
 

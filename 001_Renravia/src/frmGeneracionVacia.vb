@@ -299,7 +299,7 @@ Public Class frmGeneracionVacia
 
     ''' <summary>
     ''' When called from a thread that did not create the label, it calls itself again on the form's
-    ''' thread through Me.Invoke. Invoke blocks until the text is set.
+    ''' thread through Me.BeginInvoke, which does not wait: that thread may be waiting for the caller.
     ''' </summary>
     Private Sub SetText(ByVal aLbl As Label, ByVal aText As String)
         ' InvokeRequired required compares the thread ID of the
@@ -307,7 +307,7 @@ Public Class frmGeneracionVacia
         ' If these threads are different, it returns true.
         If aLbl.InvokeRequired Then
             Dim d As New SetTextCallback(AddressOf SetText)
-            Me.Invoke(d, New Object() {aLbl, aText})
+            Me.BeginInvoke(d, New Object() {aLbl, aText})
         Else
             aLbl.Text = aText
         End If
@@ -319,7 +319,7 @@ Public Class frmGeneracionVacia
         ' If these threads are different, it returns true.
         If aPB.InvokeRequired Then
             Dim d As New SetProgressCallback(AddressOf SetProgress)
-            Me.Invoke(d, New Object() {aPB, aValue})
+            Me.BeginInvoke(d, New Object() {aPB, aValue})
         Else
             ' Value must lie within Minimum and Maximum, 0 to 100 by default. A value such as 120
             ' throws ArgumentOutOfRangeException.

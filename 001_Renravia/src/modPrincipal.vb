@@ -794,9 +794,9 @@ Module modPrincipal
             ' The first connection always targets BBDDVacia. In the /g, /dacpac, /cp and /ah modes
             ' that is the client database, because Main copied it there.
             If My.Settings.ConexionWindows Then
-                mStringConexion = "Data Source=" & My.Settings.Servidor & ";Initial Catalog=" & My.Settings.BBDDVacia & ";Trusted_Connection=Yes;"
+                mStringConexion = "Data Source=" & My.Settings.Servidor & ";Initial Catalog=" & My.Settings.BBDDVacia & ";Trusted_Connection=Yes;TrustServerCertificate=True;Encrypt=False"
             Else
-                mStringConexion = "Data Source=" & My.Settings.Servidor & ";Initial Catalog=" & My.Settings.BBDDVacia & ";Persist Security Info=True;User ID=" & My.Settings.Usuario & ";Password=" & My.Settings.Contraseña
+                mStringConexion = "Data Source=" & My.Settings.Servidor & ";Initial Catalog=" & My.Settings.BBDDVacia & ";Persist Security Info=True;User ID=" & My.Settings.Usuario & ";Password=" & My.Settings.Contraseña & ";TrustServerCertificate=True;Encrypt=False"
             End If
 
             Dim cn = New SqlConnection(mStringConexion)
@@ -813,9 +813,9 @@ Module modPrincipal
                 ' not assigned.
                 If gModo <> eModoEjecucion.eModoGeneracionVacia Then
                     If My.Settings.ConexionWindows Then
-                        mStringConexion = "Data Source=" & My.Settings.Servidor & ";Initial Catalog=" & My.Settings.BBDDCliente & ";Trusted_Connection=Yes;"
+                        mStringConexion = "Data Source=" & My.Settings.Servidor & ";Initial Catalog=" & My.Settings.BBDDCliente & ";Trusted_Connection=Yes;TrustServerCertificate=True;Encrypt=False"
                     Else
-                        mStringConexion = "Data Source=" & My.Settings.Servidor & ";Initial Catalog=" & My.Settings.BBDDCliente & ";Persist Security Info=True;User ID=" & My.Settings.Usuario & ";Password=" & My.Settings.Contraseña
+                        mStringConexion = "Data Source=" & My.Settings.Servidor & ";Initial Catalog=" & My.Settings.BBDDCliente & ";Persist Security Info=True;User ID=" & My.Settings.Usuario & ";Password=" & My.Settings.Contraseña & ";TrustServerCertificate=True;Encrypt=False"
                     End If
                     gCnCliente = New DataManager(mStringConexion, 0, Nothing, True, Nothing)
                 End If

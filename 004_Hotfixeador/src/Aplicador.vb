@@ -46,9 +46,9 @@ Public Class Aplicador
         Dim result As String = Nothing
 
         If pConexionWindows Then
-            result = "Data Source=" & pServer & ";Initial Catalog=" & pDatabase & ";Trusted_Connection=Yes"
+            result = "Data Source=" & pServer & ";Initial Catalog=" & pDatabase & ";Trusted_Connection=Yes;TrustServerCertificate=True;Encrypt=False"
         Else
-            result = "Data Source=" & pServer & ";Initial Catalog=" & pDatabase & ";Persist Security Info=True;User ID=" & pUser & ";Password=" & pPassword
+            result = "Data Source=" & pServer & ";Initial Catalog=" & pDatabase & ";Persist Security Info=True;User ID=" & pUser & ";Password=" & pPassword & ";TrustServerCertificate=True;Encrypt=False"
         End If
 
         Return result

@@ -1,6 +1,6 @@
 ' Stand-in for the TaskPane sample controls (TaskPane, TaskFrame, BlendFill, BlendStyle) that
 ' 001's frmPrincipal uses. The original library can't be had here; this holds only the members
-' the form calls: a pane that stacks its frames, and frames that paint their caption.
+' the form calls: a pane that is a plain Panel (the form places its frames), and frames that paint their caption.
 Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Windows.Forms

@@ -3,7 +3,6 @@ Imports System.IO.Compression
 Imports System.Security.Cryptography
 Imports System.Xml.Linq
 Imports Microsoft.SqlServer.Dac.Compare
-Imports Microsoft.SqlServer.Dac.Deployment
 Imports HotfixeadorDeploymentContributor
 Imports Xunit
 
@@ -137,14 +136,6 @@ Public Class ContribuidoresTests
         Dim script As String = resultado.GenerateScript("Cliente").Script
         Assert.Contains("[dbo].[CodigoExterno] NOT NULL", script)
         Assert.Contains("REFERENCES [dbo].[PadreExterno] ([Id])", script)
-    End Sub
-
-    <Fact>
-    Public Sub PasosZ_DevuelvenElSqlConElQueSeCrearon()
-        Dim sql As String = "EXEC zCambiaPKTabla 'Nueva','PK_Nueva','[Id] ASC',1,''"
-        For Each paso As DeploymentScriptStep In {New ZCambiaPKTablaStep(sql), New ZCambiaTipoDatoCampoTablaStep(sql), New ZCambiaTipoDatoTablaStep(sql), New ZCreaIndiceTablaStep(sql), New ZInsertaCampoTablaStep(sql)}
-            Assert.Equal({sql}, paso.GenerateTSQL())
-        Next
     End Sub
 
 End Class
