@@ -157,7 +157,7 @@ Public Class HotfixScriptContributor
             ' Drops the trailing comma. A table type always has at least one column, so the string
             ' is not empty here.
             definicionSTR = definicionSTR.Substring(0, definicionSTR.Length - 1)
-            Dim paso As String = $"EXEC ZCambiaTipoDatoTabla '{nombre}','{definicionSTR}','{nulo}',0,'{nuevoDefault}' "
+            Dim paso As String = $"EXEC ZCambiaTipoDatoTabla '{nombre}','{definicionSTR.Replace("'", "''")}','{nulo}',0,'{nuevoDefault}' "
 
             Return New DeploymentScriptStep(paso)
         Catch ex As Exception
@@ -555,10 +555,12 @@ Public Class HotfixScriptContributor
             Dim impreso As Boolean = False
             Dim execut As Boolean = False
             tipo = "U"
+            Dim finIf As Integer = -1
             sb.AppendLine($"IF NOT EXISTS(SELECT 1 FROM sys.objects WHERE type=N'{tipo}' AND name=N'{createStep.SourceElement.Name.Parts.Last.ToString}') BEGIN")
             For Each ssql As String In createStep.GenerateTSQL
                 If impreso = False AndAlso ssql.Equals("GO") Then
                     sb.AppendLine("END")
+                    finIf = sb.Length
                     impreso = True
                 ElseIf execut AndAlso ssql.Contains("CREATE ") Then
                     ssql = $"EXEC('{vbCrLf}" & ssql.Replace("'", "''") & $"{vbCrLf}'){vbCrLf}"
@@ -567,6 +569,10 @@ Public Class HotfixScriptContributor
                 sb.AppendLine(ssql)
             Next
             If impreso = False Then sb.AppendLine("END")
+            ' The ELSE has to follow the END in the same batch, so what came after a GO goes after it.
+            If finIf < 0 Then finIf = sb.Length
+            Dim resto As String = sb.ToString(finIf, sb.Length - finIf)
+            sb.Length = finIf
             ' When the table already exists, each column is either added or has its type changed,
             ' and then the primary key is reapplied.
             sb.AppendLine("ELSE BEGIN")
@@ -601,6 +607,7 @@ Public Class HotfixScriptContributor
 
             If primaryKey IsNot Nothing Then sb.AppendLine(GetZCambiaPKTablaScript(tabDef, primaryKey))
             sb.AppendLine("END")
+            sb.Append(resto)
             Return sb.ToString
         Catch ex As Exception
             Throw New InvalidOperationException("HotfixScriptContributor.GetBeginEndScript:" & ex.Message, ex)

@@ -304,11 +304,13 @@ Public Class CreateTableStatementVisitor
                                     c.Name.Parts.Last.Equals(ColumnName)).FirstOrDefault
                     If lmvColumnModel Is Nothing Then Throw New ArgumentException($"Columna {SchemaName}.{TableName}.{ColumnName} no encontrada en el modelo.")
 
+                    ' A column no package holds as a simple column (a computed one) keeps no type.
+                    If referenciaExterna Is Nothing Then Continue For
                     Dim lSchemaObjectName As SchemaObjectName = New SchemaObjectName()
-                    ' Expects a result with at least one dot. A Nothing result or a name without a
-                    ' dot throws here and stops the deployment.
-                    lSchemaObjectName.Identifiers.Add(New Identifier() With {.Value = referenciaExterna.Split("."c)(0)})
-                    lSchemaObjectName.Identifiers.Add(New Identifier() With {.Value = referenciaExterna.Split("."c)(1)})
+                    ' A user type comes as [schema].[type], a built-in one as [type] with any length.
+                    For Each lParte As String In referenciaExterna.Split("."c)
+                        lSchemaObjectName.Identifiers.Add(New Identifier() With {.Value = lParte})
+                    Next
                     lmvColumn.DataType = New UserDataTypeReference()
                     lmvColumn.DataType.Name = lSchemaObjectName
                     AddMessage(New ExtensibilityError($"ZenneDorDeployment:Scriptado de {TableName}.{ColumnName} procesado correctamente", Severity.Message))

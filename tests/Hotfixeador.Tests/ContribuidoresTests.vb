@@ -37,10 +37,12 @@ Public Class ContribuidoresTests
         Dim carpeta As String = Dacpacs.CarpetaTemporal()
         Dim destino As String = Dacpacs.Construir(Path.Combine(carpeta, "destino.dacpac"),
             "CREATE TYPE dbo.Codigo FROM varchar(10) NOT NULL",
+            "CREATE TYPE dbo.Lista AS TABLE (Id int NOT NULL)",
             "CREATE TABLE dbo.Existente (Id int NOT NULL CONSTRAINT PK_Existente PRIMARY KEY, Cod dbo.Codigo NOT NULL)")
         Dim origen As String = Dacpacs.Construir(Path.Combine(carpeta, "origen.dacpac"),
             "CREATE TYPE dbo.Codigo FROM varchar(20) NOT NULL",
             "CREATE TYPE dbo.Importe FROM decimal(18, 2) NULL",
+            "CREATE TYPE dbo.Lista AS TABLE (Id int NOT NULL, Tipo char(1) NOT NULL DEFAULT 'A')",
             "CREATE TABLE dbo.Existente (Id int NOT NULL CONSTRAINT PK_Existente PRIMARY KEY, Cod dbo.Codigo NOT NULL)",
             "CREATE TABLE dbo.Nueva (Id int NOT NULL CONSTRAINT PK_Nueva PRIMARY KEY, Nombre nvarchar(50) NULL, CONSTRAINT FK_Nueva_Existente FOREIGN KEY (Id) REFERENCES dbo.Existente (Id))",
             "CREATE PROCEDURE dbo.DameNueva AS SELECT Id, 'x' AS Txt FROM dbo.Nueva")
@@ -67,6 +69,7 @@ Public Class ContribuidoresTests
         ' New type, and a changed type with no drop, unbind or rebind left of DacFx's
         Assert.Contains("IF NOT EXISTS(SELECT 1 FROM sys.types WHERE name=N'Importe' AND is_table_type=0) BEGIN", hotfix)
         Assert.Contains("EXEC ZCambiaTipoDatoTabla 'Codigo','VARCHAR (20)','NOT NULL',0,''", hotfix)
+        Assert.Contains("EXEC ZCambiaTipoDatoTabla 'Lista','[Id] INT NOT NULL,[Tipo] CHAR (1) DEFAULT ''A'' NOT NULL','',0,''", hotfix)
         Assert.DoesNotContain("DROP TYPE", hotfix)
         Assert.DoesNotContain("ALTER COLUMN", hotfix)
     End Sub
@@ -128,7 +131,7 @@ Public Class ContribuidoresTests
         Dim estandar As String = Dacpacs.Construir(Path.Combine(carpeta, "estandar", "Completo.dacpac"),
             "CREATE TYPE dbo.CodigoExterno FROM varchar(15) NOT NULL",
             "CREATE TABLE dbo.PadreExterno (Id int NOT NULL CONSTRAINT PK_PadreExterno PRIMARY KEY)",
-            "CREATE TABLE dbo.Hijo (Id int NOT NULL CONSTRAINT PK_Hijo PRIMARY KEY, Cod dbo.CodigoExterno NOT NULL, PadreId int NULL, CONSTRAINT FK_Hijo_Padre FOREIGN KEY (PadreId) REFERENCES dbo.PadreExterno (Id))")
+            "CREATE TABLE dbo.Hijo (Id int NOT NULL CONSTRAINT PK_Hijo PRIMARY KEY, Cod dbo.CodigoExterno NOT NULL, PadreId int NULL, Doble AS (Id * 2), CONSTRAINT FK_Hijo_Padre FOREIGN KEY (PadreId) REFERENCES dbo.PadreExterno (Id))")
         Dim cliente As String = ConReferenciasExternas(estandar, Path.Combine(carpeta, "cliente.dacpac"), "[dbo].[CodigoExterno]", "[dbo].[PadreExterno]")
         Dim vacio As String = Dacpacs.Construir(Path.Combine(carpeta, "vacio.dacpac"))
 
@@ -136,6 +139,7 @@ Public Class ContribuidoresTests
         Dim script As String = resultado.GenerateScript("Cliente").Script
         Assert.Contains("[dbo].[CodigoExterno] NOT NULL", script)
         Assert.Contains("REFERENCES [dbo].[PadreExterno] ([Id])", script)
+        Assert.Contains("[Doble]   AS                    (Id * 2)", script)
     End Sub
 
 End Class
