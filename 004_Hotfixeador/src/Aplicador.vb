@@ -136,8 +136,8 @@ Public Class Aplicador
 
             ' The publish file is looked for beside the package with the same base name, and
             ' otherwise as Externos.publish.xml in the same folder.
-            If File.Exists(pFichero.Replace(".dacpac", ".publish.xml")) Then
-                pFicheroXml = pFichero.Replace(".dacpac", ".publish.xml")
+            If File.Exists(Path.ChangeExtension(pFichero, ".publish.xml")) Then
+                pFicheroXml = Path.ChangeExtension(pFichero, ".publish.xml")
             ElseIf File.Exists(Path.Combine(Path.GetDirectoryName(pFichero), "Externos.publish.xml")) Then
                 pFicheroXml = Path.Combine(Path.GetDirectoryName(pFichero), "Externos.publish.xml")
             End If

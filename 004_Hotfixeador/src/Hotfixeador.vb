@@ -419,13 +419,13 @@ Public Class Hotfixeador
             If (Not pHotFixInputPreSqlFile Is Nothing) AndAlso File.Exists(pHotFixInputPreSqlFile) Then
                 Dim contenido = File.ReadAllText(pHotFixInputPreSqlFile)
                 writer.AppendLine(contenido)
-            ElseIf (Not pHotFixInputPreSqlFileEstructura Is Nothing) AndAlso File.Exists(pHotFixInputPreSqlFileEstructura) Then
+            ElseIf (Not pHotFixInputPreSqlFileDatos Is Nothing) AndAlso File.Exists(pHotFixInputPreSqlFileDatos) Then
                 If (aVersion4) Then
                     Dim contenidoEstructura = File.ReadAllText(pHotFixInputPreSqlFileEstructura)
                     writer.AppendLine(contenidoEstructura)
                 End If
-                ' The data file is appended whenever the structure file exists, whether or not
-                ' version 4 is being built.
+                ' The data file goes into both versions; the constructor requires the structure
+                ' file only for version 4.
                 Dim contenidoDatos = File.ReadAllText(pHotFixInputPreSqlFileDatos)
                 writer.AppendLine(contenidoDatos)
             End If

@@ -116,11 +116,10 @@ Public Class ModificadorProcesos
             ' attempted, and one exception is raised at the end if any of them failed.
             Dim lErrores As Boolean = False
             For Each DacObject As TSqlObject In objetosDac
-                ' The lookup uses only the last part of the name, so OBJECT_ID resolves it in the
-                ' connection's default schema. Quotes are doubled to keep the name inside the
-                ' literal. When the object does not exist on the server, no row comes back and the
-                ' object is skipped.
-                Dim lScriptCliente As String = Valor(String.Format("SELECT definition FROM sys.sql_modules where object_id=OBJECT_ID('{0}')", DacObject.Name.Parts.Last().Replace("'", "''")))
+                ' The lookup uses the schema-qualified name. Quotes are doubled to keep the name
+                ' inside the literal. When the object does not exist on the server, no row comes
+                ' back and the object is skipped.
+                Dim lScriptCliente As String = Valor(String.Format("SELECT definition FROM sys.sql_modules where object_id=OBJECT_ID('{0}')", DacObject.Name.ToString().Replace("'", "''")))
                 If lScriptCliente IsNot Nothing Then
                     Dim lScriptProyecto As String = DacObject.GetScript
                     Dim lScriptResultado As String = Nothing
@@ -237,6 +236,19 @@ Public Class ParseadorScriptPersonalizado
     End Function
 
     ''' <summary>
+    ''' Index of the AS that starts the body: the last AS before the body's first token. An AS of
+    ''' the header (a parameter's, EXECUTE AS) comes before it.
+    ''' </summary>
+    Private Shared Function AsDelCuerpo(ByVal aCreate As ProcedureStatementBodyBase) As Integer
+        Dim lCuerpo As TSqlFragment = If(If(CType(aCreate.StatementList, TSqlFragment), aCreate.MethodSpecifier), TryCast(TryCast(aCreate, FunctionStatementBody)?.ReturnType, SelectFunctionReturnType)?.SelectStatement)
+        Dim lToken As Integer = lCuerpo.FirstTokenIndex - 1
+        While aCreate.ScriptTokenStream(lToken).TokenType <> TSqlTokenType.As
+            lToken -= 1
+        End While
+        Return lToken
+    End Function
+
+    ''' <summary>
     ''' Procesa script de cliente, reemplazando la cabecera del procedimiento por la del procedimiento estándar
     ''' </summary>
     ''' <param name="aVersion">Versión de SqlServer</param>
@@ -259,18 +271,14 @@ Public Class ParseadorScriptPersonalizado
             sr = New IO.StringReader(aScriptCliente)
             sr2 = New IO.StringReader(aScriptVacia)
             parser = GetParser(aVersion)
-            Dim parserSQL100 As TSql100Parser = New TSql100Parser(False)
 
             'Parseamos ambos textos
             errores = Nothing
             errores2 = Nothing
-            ' The customer script is parsed with the grammar that matches the connected server, so
+            ' Both scripts are parsed with the grammar that matches the connected server, so
             ' syntax that server accepts will parse.
             tsqlScript = parser.Parse(sr, errores)
-            ' The standard script is always parsed with the SQL Server 2008 grammar, whatever the
-            ' server version. Newer syntax in the package's script therefore fails here as an
-            ' invalid standard script.
-            tSqlScript2 = parserSQL100.Parse(sr2, errores2)
+            tSqlScript2 = parser.Parse(sr2, errores2)
 
             'Comprobamos errores
             If errores IsNot Nothing AndAlso errores.Count > 0 Then
@@ -301,35 +309,31 @@ Public Class ParseadorScriptPersonalizado
                 For Each lStatement As TSqlStatement In lBatch.Statements
                     If TypeOf lStatement Is CreateProcedureStatement Then
                         createProcedureStatement2 = lStatement
-                        'Statement de cabecera del procedimiento o función. Cogemos desde el inicio hasta el primer AS
-                        For lToken As Integer = 0 To createProcedureStatement1.LastTokenIndex
+                        'Statement de cabecera del procedimiento o función. Cogemos desde el inicio hasta el AS del cuerpo
+                        For lToken As Integer = 0 To AsDelCuerpo(createProcedureStatement1) - 1
                             Select Case createProcedureStatement1.ScriptTokenStream.Item(lToken).TokenType
-                                Case TSqlTokenType.As
-                                    Exit For
                                 Case TSqlTokenType.Create
                                     sb.Append("ALTER")
                                 Case Else
                                     sb.Append(createProcedureStatement1.ScriptTokenStream(lToken).Text)
                             End Select
                         Next
-                        'Cogemos a partir del primer AS
+                        'Cogemos a partir del AS del cuerpo
                         Dim lInicioDefinicion As Boolean = False
-                        ' The customer's body is copied from the first AS or block comment in
-                        ' its own script through the statement's last token. Everything before
-                        ' that, the customer's own header and parameters, is dropped and replaced
-                        ' by the standard header built above.
-                        For lToken As Integer = 0 To createProcedureStatement2.LastTokenIndex
+                        ' The customer's body is copied from the first block comment or the AS of
+                        ' the body in its own statement through its last token. Everything else,
+                        ' comments before CREATE and the customer's own header and parameters, is
+                        ' dropped and replaced by the standard header built above.
+                        Dim lAsCuerpo As Integer = AsDelCuerpo(createProcedureStatement2)
+                        For lToken As Integer = createProcedureStatement2.FirstTokenIndex To createProcedureStatement2.LastTokenIndex
                             Dim lTipoToken As TSqlTokenType = createProcedureStatement2.ScriptTokenStream(lToken).TokenType
                             If lInicioDefinicion Then
                                 sb.Append(createProcedureStatement2.ScriptTokenStream(lToken).Text)
-                            Else
-                                Select Case lTipoToken
-                                    ' The first token of either type starts the body and is kept.
-                                    ' Every later token is appended unchanged, whatever its type.
-                                    Case TSqlTokenType.As, TSqlTokenType.MultilineComment
-                                        lInicioDefinicion = True
-                                        sb.Append(createProcedureStatement2.ScriptTokenStream(lToken).Text)
-                                End Select
+                            ElseIf lToken = lAsCuerpo OrElse lTipoToken = TSqlTokenType.MultilineComment Then
+                                ' The first of these starts the body and is kept. Every later token
+                                ' is appended unchanged, whatever its type.
+                                lInicioDefinicion = True
+                                sb.Append(createProcedureStatement2.ScriptTokenStream(lToken).Text)
                             End If
                         Next
                     End If
@@ -372,13 +376,12 @@ Public Class ParseadorScriptPersonalizado
             sr = New IO.StringReader(aScriptCliente)
             sr2 = New IO.StringReader(aScriptVacia)
             parser = GetParser(aVersion)
-            Dim parserSQL100 As TSql100Parser = New TSql100Parser(False)
 
             'Parseamos ambos textos
             errores = Nothing
             errores2 = Nothing
             tsqlScript = parser.Parse(sr, errores)
-            tSqlScript2 = parserSQL100.Parse(sr2, errores2)
+            tSqlScript2 = parser.Parse(sr2, errores2)
 
             'Comprobamos errores
             If errores IsNot Nothing AndAlso errores.Count > 0 Then
@@ -407,29 +410,27 @@ Public Class ParseadorScriptPersonalizado
                 For Each lStatement As TSqlStatement In lBatch.Statements
                     If TypeOf lStatement Is CreateFunctionStatement Then
                         createFunctionStatement2 = lStatement
-                        'Statement de cabecera del procedimiento o función. Cogemos desde el inicio hasta el primer AS
-                        For lToken As Integer = 0 To createFunctionStatement1.LastTokenIndex
+                        'Statement de cabecera del procedimiento o función. Cogemos desde el inicio hasta el AS del cuerpo
+                        For lToken As Integer = 0 To AsDelCuerpo(createFunctionStatement1) - 1
                             Select Case createFunctionStatement1.ScriptTokenStream.Item(lToken).TokenType
-                                Case TSqlTokenType.As
-                                    Exit For
                                 Case TSqlTokenType.Create
                                     sb.Append("ALTER")
                                 Case Else
                                     sb.Append(createFunctionStatement1.ScriptTokenStream(lToken).Text)
                             End Select
                         Next
-                        'Cogemos a partir del primer AS
+                        'Cogemos a partir del AS del cuerpo
                         Dim lInicioDefinicion As Boolean = False
-                        For lToken As Integer = 0 To createFunctionStatement2.LastTokenIndex
+                        Dim lAsCuerpo As Integer = AsDelCuerpo(createFunctionStatement2)
+                        For lToken As Integer = createFunctionStatement2.FirstTokenIndex To createFunctionStatement2.LastTokenIndex
                             Dim lTipoToken As TSqlTokenType = createFunctionStatement2.ScriptTokenStream(lToken).TokenType
                             If lInicioDefinicion Then
                                 sb.Append(createFunctionStatement2.ScriptTokenStream(lToken).Text)
-                            Else
-                                Select Case lTipoToken
-                                    Case TSqlTokenType.As, TSqlTokenType.MultilineComment
-                                        lInicioDefinicion = True
-                                        sb.Append(createFunctionStatement2.ScriptTokenStream(lToken).Text)
-                                End Select
+                            ElseIf lToken = lAsCuerpo OrElse lTipoToken = TSqlTokenType.MultilineComment Then
+                                ' The first of these starts the body and is kept. Every later token
+                                ' is appended unchanged, whatever its type.
+                                lInicioDefinicion = True
+                                sb.Append(createFunctionStatement2.ScriptTokenStream(lToken).Text)
                             End If
                         Next
                     End If

@@ -236,8 +236,9 @@ Module Program
 
             Console.WriteLine(Assembly.GetExecutingAssembly.GetName.Name + If(Is64BitEnvironment(), " (x64) ", " (x86) ") + " - v" + Assembly.GetExecutingAssembly.GetName.Version.ToString)
 
-            For Each argumento As String In args
-                Console.WriteLine(argumento)
+            ' The value after /p is the password, which is not shown.
+            For nContador = 0 To args.Length - 1
+                Console.WriteLine(If(nContador > 0 AndAlso String.Compare(args(nContador - 1), "/p", True) = 0, "********", args(nContador)))
             Next
 
             ' Options meant for one mode are accepted in any mode and simply go unused by the

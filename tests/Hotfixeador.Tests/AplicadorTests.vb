@@ -13,8 +13,8 @@ Public Class AplicadorTests
     <Fact>
     Public Sub Dacpac_ConDosVariablesSqlCmd_LlegaAlServidorAusente()
         ' A DACPAC with two SQLCMD variables, written as DacFx writes them: one CustomData in the
-        ' model's Header holding a Metadata element per variable.
-        Dim ruta As String = Dacpacs.Construir(Path.Combine(Dacpacs.CarpetaTemporal(), "Dos.dacpac"), "CREATE TABLE dbo.T (Id int NOT NULL)")
+        ' model's Header holding a Metadata element per variable. Its extension is in capitals.
+        Dim ruta As String = Dacpacs.Construir(Path.Combine(Dacpacs.CarpetaTemporal(), "Dos.DACPAC"), "CREATE TABLE dbo.T (Id int NOT NULL)")
         Using paquete As Package = Package.Open(ruta, FileMode.Open)
             Dim parte As PackagePart = paquete.GetPart(New Uri("/model.xml", UriKind.Relative))
             Dim modelo As String
@@ -43,10 +43,11 @@ Public Class AplicadorTests
 
     <Fact>
     Public Sub Cp_SinServidor_TerminaConElErrorDeConexion()
-        Dim r = Programa.Ejecutar("/cp", "/s", ServidorAusente, "/b", "Prueba", "/u", "sa", "/p", "x")
+        Dim r = Programa.Ejecutar("/cp", "/s", ServidorAusente, "/b", "Prueba", "/u", "sa", "/p", "Clave.De.Prueba")
 
         Assert.Equal(1, r.Codigo)
         Assert.Contains("A network-related or instance-specific error occurred while establishing a connection to SQL Server", r.Salida)
+        Assert.DoesNotContain("Clave.De.Prueba", r.Salida)
     End Sub
 
     <Fact>
@@ -61,6 +62,17 @@ Public Class AplicadorTests
         Dim funcion As String = Global.Hotfixeador.ParseadorScriptPersonalizado.ProcesaFuncion(Microsoft.SqlServer.TransactSql.ScriptDom.SqlVersion.Sql150, "F",
             "CREATE FUNCTION dbo.F (@a int, @b int) RETURNS int AS BEGIN RETURN 0 END", "CREATE FUNCTION dbo.F (@a int) RETURNS int AS BEGIN RETURN @a END", errorFuncion)
         Assert.Equal("ALTER FUNCTION dbo.F (@a int, @b int) RETURNS int AS BEGIN RETURN @a END", funcion)
+
+        ' An AS in the header (a parameter's, EXECUTE AS), a comment before the customer's CREATE,
+        ' and standard syntax newer than SQL Server 2008 (THROW, OFFSET).
+        proceso = Global.Hotfixeador.ParseadorScriptPersonalizado.ProcesaStoredProcedure(Microsoft.SqlServer.TransactSql.ScriptDom.SqlVersion.Sql150, "P",
+            "CREATE PROCEDURE dbo.P @a AS int WITH EXECUTE AS OWNER AS THROW 50000, 'x', 1", "/* cliente */" & vbLf & "CREATE PROCEDURE dbo.P @a AS int AS SELECT @a", errorProceso)
+        Assert.Equal("ALTER PROCEDURE dbo.P @a AS int WITH EXECUTE AS OWNER AS SELECT @a", proceso)
+        funcion = Global.Hotfixeador.ParseadorScriptPersonalizado.ProcesaFuncion(Microsoft.SqlServer.TransactSql.ScriptDom.SqlVersion.Sql150, "F",
+            "CREATE FUNCTION dbo.F (@a AS int) RETURNS TABLE AS RETURN (SELECT @a AS x ORDER BY 1 OFFSET 0 ROWS)", "/* cliente */" & vbLf & "CREATE FUNCTION dbo.F (@a AS int) RETURNS TABLE AS RETURN (SELECT 2 AS x)", errorFuncion)
+        Assert.Equal("ALTER FUNCTION dbo.F (@a AS int) RETURNS TABLE AS RETURN (SELECT 2 AS x)", funcion)
+        Assert.Null(errorProceso)
+        Assert.Null(errorFuncion)
     End Sub
 
     <Fact>

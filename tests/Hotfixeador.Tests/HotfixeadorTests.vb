@@ -80,6 +80,13 @@ Public Class HotfixeadorTests
         Assert.StartsWith("-- Hotfix 1.2.3.4 (versión 5)", texto5)
         Assert.Contains("INSERT INTO dbo.Pais VALUES ('ES', N'España')", texto5)
         Assert.DoesNotContain("CREATE TABLE", texto5)
+
+        ' Version 5 alone, with only the data file of the split pre-script pair.
+        File.Delete(Path.Combine(scripts, "hotfixes", "1.2.3.pre.sql"))
+        File.WriteAllText(Path.Combine(scripts, "hotfixes", "1.2.3.pre.datos.sql"), "PRINT 'pre datos 1.2.3'")
+        r = Programa.Ejecutar("/hotfix", "/sd", origen, "/dd", scripts, "/hv", "1.2.3", "/fs", fichero, "/gv5")
+        Assert.True(r.Codigo = 0, r.Salida)
+        Assert.Contains("PRINT 'pre datos 1.2.3'", File.ReadAllText(fichero))
     End Sub
 
     <Fact>
