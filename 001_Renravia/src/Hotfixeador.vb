@@ -301,7 +301,7 @@ Public Class Hotfixeador
             If pHotFixInputPreSqlFile IsNot Nothing AndAlso File.Exists(pHotFixInputPreSqlFile) Then
                 Dim stpre As String = File.ReadAllText(pHotFixInputPreSqlFile)
                 writer.AppendLine(stpre)
-            ElseIf pHotFixInputPreSqlFileEstructura IsNot Nothing AndAlso File.Exists(pHotFixInputPreSqlFileEstructura) Then
+            ElseIf pHotFixInputPreSqlFileDatos IsNot Nothing AndAlso File.Exists(pHotFixInputPreSqlFileDatos) Then
                 If aVersion4 Then
                     Dim stpre As String = File.ReadAllText(pHotFixInputPreSqlFileEstructura)
                     writer.AppendLine(stpre)
@@ -324,9 +324,11 @@ Public Class Hotfixeador
             End If
 
             writer.AppendLine(script)
-            'Scripts del actualizador_objetos
-            Dim staticdatoactobj As String = File.ReadAllText(pHotFixStaticDataActualizadorObjetosPath)
-            writer.AppendLine(staticdatoactobj)
+            'Scripts del actualizador_objetos, cuando se informan
+            If pHotFixStaticDataActualizadorObjetosPath IsNot Nothing Then
+                Dim staticdatoactobj As String = File.ReadAllText(pHotFixStaticDataActualizadorObjetosPath)
+                writer.AppendLine(staticdatoactobj)
+            End If
         Catch ex As Exception
             Throw New InvalidOperationException("HotFix.AñadeStaticData:" & ex.Message, ex)
         End Try

@@ -30,6 +30,19 @@ Public Class ParseadorScriptPersonalizado
     Return lRes
   End Function
 
+  ''' <summary>
+  ''' Index of the AS that starts the body: the last AS before the body's first token. An AS of the
+  ''' header (a parameter's, EXECUTE AS) comes before it.
+  ''' </summary>
+  Private Shared Function AsDelCuerpo(aCreate As ProcedureStatementBodyBase) As Integer
+    Dim lCuerpo As TSqlFragment = If(If(CType(aCreate.StatementList, TSqlFragment), aCreate.MethodSpecifier), TryCast(TryCast(aCreate, FunctionStatementBody)?.ReturnType, SelectFunctionReturnType)?.SelectStatement)
+    Dim lToken As Integer = lCuerpo.FirstTokenIndex - 1
+    While aCreate.ScriptTokenStream(lToken).TokenType <> TSqlTokenType.As
+      lToken -= 1
+    End While
+    Return lToken
+  End Function
+
   ''' <summary>Procesa un Stored Procedure de base con un parseador de la version 130 para comparar con el script de cliente
   ''' y devuelve un Create Procedure con la versión de cliente, pero alterando el nombre a crear, por si el SP es cliente,
   ''' evitando así que en la comparación salgan diferencias falsas debidas a la presencia o no de SET ANSI_NULLS y QUOTED_IDENTIFIERS recomendadas en la versión 130
@@ -54,9 +67,8 @@ Public Class ParseadorScriptPersonalizado
       Dim lTRDrbCliente As New System.IO.StringReader(aScriptCliente)
       Dim lTRDrbVacia As New System.IO.StringReader(aScriptVacia)
       Dim lParserCliente As TSqlParser = ParseadorScriptPersonalizado.GetParser(aVersion)
-      ' The standard script is always parsed with the SQL Server 2008 grammar, whatever aVersion
-      ' is, so it must not use newer syntax.
-      Dim lParserVacia As New TSql100Parser(False)
+      ' The standard script is parsed with the same grammar, the server's, as the client script.
+      Dim lParserVacia As TSqlParser = ParseadorScriptPersonalizado.GetParser(aVersion)
 
       Dim lErrors As IList(Of ParseError)
       Dim lErrores2 As IList(Of ParseError)
@@ -101,11 +113,12 @@ Public Class ParseadorScriptPersonalizado
             'Estado en el que se ha encontrado el CREATE
             Dim lActual As CreateProcedureStatement = lVaciaCreate
             ' Copying starts at token 0 of the whole script, not at the statement's first token,
-            ' so anything in that batch before CREATE is copied too. It stops at the first AS
-            ' token and does not append it; the client loop supplies the AS.
+            ' so anything in that batch before CREATE is copied too. It stops at the AS of the
+            ' body and does not append it; the client loop supplies the AS.
+            Dim lAsCuerpo As Integer = AsDelCuerpo(lActual)
             For ind As Integer = 0 To lActual.LastTokenIndex
               Dim TipoToken As TSqlTokenType = lActual.ScriptTokenStream(ind).TokenType
-              If TipoToken = TSqlTokenType.As Then
+              If ind = lAsCuerpo Then
                 Exit For
               ElseIf TipoToken = TSqlTokenType.Create Then
                 'Añadimos un Alter en lugar de un Create para poder trabajar con la cadena
@@ -118,15 +131,16 @@ Public Class ParseadorScriptPersonalizado
             'Estado en el que se ha encontrado el As
             lActual = lVaciaCliente
             Dim lHaEmpezado As Boolean = False
-            ' Copying starts at the first AS or block comment token in the client stream, so a
-            ' block comment written before AS is kept. It ends at the statement's last token, so
-            ' anything after the statement is left out.
-            For ind As Integer = 0 To lActual.LastTokenIndex
+            ' Copying starts at the AS of the body, or at a block comment after CREATE, so a block
+            ' comment written before that AS is kept and one before CREATE is not. It ends at the
+            ' statement's last token, so anything after the statement is left out.
+            lAsCuerpo = AsDelCuerpo(lActual)
+            For ind As Integer = lActual.FirstTokenIndex To lActual.LastTokenIndex
 
               Dim TipoToken As TSqlTokenType = lActual.ScriptTokenStream(ind).TokenType
               If lHaEmpezado Then
                 lSpCreate.Append(lActual.ScriptTokenStream(ind).Text)
-              ElseIf TipoToken = TSqlTokenType.As Or TipoToken = TSqlTokenType.MultilineComment Then
+              ElseIf ind = lAsCuerpo Or TipoToken = TSqlTokenType.MultilineComment Then
                 lHaEmpezado = True
                 lSpCreate.Append(lActual.ScriptTokenStream(ind).Text)
               End If
@@ -172,7 +186,7 @@ Public Class ParseadorScriptPersonalizado
       Dim lTRDrbCliente As New System.IO.StringReader(aScriptCliente)
       Dim lTRDrbVacia As New System.IO.StringReader(aScriptVacia)
       Dim lParserCliente As TSqlParser = ParseadorScriptPersonalizado.GetParser(aVersion)
-      Dim lParserVacia As New TSql100Parser(False)
+      Dim lParserVacia As TSqlParser = ParseadorScriptPersonalizado.GetParser(aVersion)
 
       Dim lErrors As IList(Of ParseError)
       Dim lErrores2 As IList(Of ParseError)
@@ -214,9 +228,10 @@ Public Class ParseadorScriptPersonalizado
             Dim lActual As CreateFunctionStatement = lVaciaCreate
             ' For functions, the header up to AS includes the standard RETURNS clause and any WITH
             ' options, so the client's versions of those are dropped.
+            Dim lAsCuerpo As Integer = AsDelCuerpo(lActual)
             For ind As Integer = 0 To lActual.LastTokenIndex
               Dim TipoToken As TSqlTokenType = lActual.ScriptTokenStream(ind).TokenType
-              If TipoToken = TSqlTokenType.As Then
+              If ind = lAsCuerpo Then
                 Exit For
               ElseIf TipoToken = TSqlTokenType.Create Then
                 'Añadimos un Alter en lugar de un Create para poder trabajar con la cadena
@@ -229,12 +244,13 @@ Public Class ParseadorScriptPersonalizado
             'Estado en el que se ha encontrado el As
             lActual = lVaciaCliente
             Dim lHaEmpezado As Boolean = False
-            For ind As Integer = 0 To lActual.LastTokenIndex
+            lAsCuerpo = AsDelCuerpo(lActual)
+            For ind As Integer = lActual.FirstTokenIndex To lActual.LastTokenIndex
 
               Dim TipoToken As TSqlTokenType = lActual.ScriptTokenStream(ind).TokenType
               If lHaEmpezado Then
                 lSpCreate.Append(lActual.ScriptTokenStream(ind).Text)
-              ElseIf TipoToken = TSqlTokenType.As Or TipoToken = TSqlTokenType.MultilineComment Then
+              ElseIf ind = lAsCuerpo Or TipoToken = TSqlTokenType.MultilineComment Then
                 lHaEmpezado = True
                 lSpCreate.Append(lActual.ScriptTokenStream(ind).Text)
               End If

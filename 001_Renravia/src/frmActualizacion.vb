@@ -36,6 +36,9 @@ Public Class frmActualizacion
     Private Sub frmActualizacion_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         AddHandler gActualizador.NuevoMensaje, AddressOf ActualizaGrid
     End Sub
+    Private Sub frmActualizacion_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+        RemoveHandler gActualizador.NuevoMensaje, AddressOf ActualizaGrid
+    End Sub
 
     Private Sub grdMensajes_RowEnter(sender As Object, e As DataGridViewCellEventArgs) Handles grdMensajes.RowEnter
         Try

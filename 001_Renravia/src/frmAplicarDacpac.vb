@@ -212,11 +212,11 @@ Public Class frmAplicarDacpac
                     lOptions.SqlCommandVariableValues.Add(iKVP.Key, iKVP.Value)
                 Next
                 lOptions.TreatVerificationErrorsAsWarnings = True
-                ' pReport is never cleared, so on failure RunWorkerCompleted shows the previous
-                ' report, or "" if none has been made yet.
+                ' On failure pReport is cleared below, so RunWorkerCompleted shows no report.
                 pReport = lDacServices.GenerateDeployReport(package, pBD, lOptions)
             End Using
         Catch ex As Exception
+            pReport = ""
             MsgBox(ex.Message, MsgBoxStyle.OkOnly, "bwApply_DoWork")
         Finally
             If lPrevious.HasValue Then

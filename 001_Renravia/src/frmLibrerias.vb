@@ -270,7 +270,7 @@ Public Class frmLibrerias
     Function Codificar64(ByVal aFilename As String) As String
         Dim lFicheroBase64 As String = ""
 
-        Using lStream As New System.IO.FileStream(aFilename, System.IO.FileMode.Open)
+        Using lStream As New System.IO.FileStream(aFilename, System.IO.FileMode.Open, System.IO.FileAccess.Read)
             lFicheroBase64 = Convert.ToBase64String(New System.IO.BinaryReader(lStream).ReadBytes(lStream.Length))
             lStream.Close()
         End Using
@@ -362,7 +362,7 @@ lError:
 
     ''' <summary>
     ''' Writes each cell edit straight to the table by IdDoc. Columns not listed below are never
-    ''' saved.
+    ''' saved. The row is the grid row's own data row, so a sorted grid edits the right one.
     ''' </summary>
     Private Sub grdLibrerias_CellValueChanged(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles grdLibrerias.CellValueChanged
         Dim lSQL As String, lValue As Object, lValueB As Boolean
@@ -371,21 +371,21 @@ lError:
 
             If e.RowIndex = -1 Then Exit Sub
 
-            lSQL = "UPDATE Renravia_Librerias_Ficheros SET " & grdLibrerias.Columns(e.ColumnIndex).Name & "=%v WHERE IdDoc=" & grdLibrerias.DataSource.Rows(e.RowIndex)("IdDoc")
+            lSQL = "UPDATE Renravia_Librerias_Ficheros SET " & grdLibrerias.Columns(e.ColumnIndex).Name & "=%v WHERE IdDoc=" & grdLibrerias.Rows(e.RowIndex).DataBoundItem.Row("IdDoc")
 
             Select Case grdLibrerias.Columns(e.ColumnIndex).Name
                 Case "Orden"
                     ' Formatted with two decimals and any decimal comma swapped for a dot, so the
                     ' SQL number is valid under a Spanish locale. For example, 25 becomes "25,00"
                     ' and then "25.00".
-                    lSQL = lSQL.Replace("%v", Replace(Format(grdLibrerias.DataSource.Rows(e.RowIndex)("Orden"), "0.00"), ",", "."))
+                    lSQL = lSQL.Replace("%v", Replace(Format(grdLibrerias.Rows(e.RowIndex).DataBoundItem.Row("Orden"), "0.00"), ",", "."))
                     pCn.ExecuteSqlWithError(lSQL)
                 Case "NombreFichero", "Directorio", "NombreFicheroFinal"
-                    lValue = grdLibrerias.DataSource.Rows(e.RowIndex)(e.ColumnIndex)
+                    lValue = grdLibrerias.Rows(e.RowIndex).DataBoundItem.Row(e.ColumnIndex)
                     lSQL = lSQL.Replace("%v", Util.SQLString(lValue))
                     pCn.ExecuteSqlWithError(lSQL)
                 Case "Registrar", "Actualizar", "NoComprobarVersion"
-                    lValueB = grdLibrerias.DataSource.Rows(e.RowIndex)(e.ColumnIndex)
+                    lValueB = grdLibrerias.Rows(e.RowIndex).DataBoundItem.Row(e.ColumnIndex)
                     lSQL = lSQL.Replace("%v", Util.SQLBoolean(lValueB))
                     pCn.ExecuteSqlWithError(lSQL)
             End Select

@@ -134,6 +134,7 @@ Public Class frmLogin
                 Dim SQL As New SqlCommand("SELECT ISNULL(MAX(Valor),'') FROM LORNEVAN_Configuracion WHERE Parametro = 'TIPO_BBDD'", Conexion2)
                 Dim TipoBBDD As String = CStr(SQL.ExecuteScalar)
                 SQL.Dispose()
+                Conexion2.Close()
 
                 If TipoBBDD.ToUpper = "IC" Then
                     MsgBox("La base de datos cliente no existe. Compruebe los datos introducidos")
@@ -150,6 +151,7 @@ Public Class frmLogin
                     End If
                 End If
             End If
+            If Conexion2 IsNot Nothing Then Conexion2.Close()
 
             If (Not EncontradoBBDDVacia) And EncontradoBBDDCliente Then
                 If txtBBDDVacia.Text.Length = 0 Then

@@ -587,9 +587,8 @@ Public Class frmPrincipal
         Try
             Me.dlgSaveFile.Filter = "*.txt|*.txt"
             Me.dlgSaveFile.FilterIndex = 0
-            Me.dlgSaveFile.ShowDialog()
-            ' A cancelled dialog leaves FileName as it was, which is blank on first use, and then
-            ' nothing is written.
+            ' A cancelled dialog writes nothing, even when FileName still holds an earlier choice.
+            If Me.dlgSaveFile.ShowDialog() <> DialogResult.OK Then Exit Sub
             If Not Renravia.Utilidades.Util.IsBlank(Me.dlgSaveFile.FileName) Then
                 ' FileMode.Create overwrites an existing file of the same name.
                 Dim pFile As IO.FileStream = New IO.FileStream(Me.dlgSaveFile.FileName, FileMode.Create)

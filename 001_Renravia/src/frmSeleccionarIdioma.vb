@@ -19,6 +19,7 @@ Public Class frmSeleccionarIdioma
             Return pIdIdioma
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, "botAceptar_Click")
+            Return -1
         End Try
     End Function
     Private Sub botAceptar_Click(sender As System.Object, e As System.EventArgs) Handles botAceptar.Click

@@ -320,7 +320,8 @@ Module modPrincipal
                     If vContraseña Is Nothing Then Throw New Exception("Contraseña no especificada")
                 End If
                 ' Conecta takes server, databases and credentials only from My.Settings, so these
-                ' must be assigned before it runs. Save also keeps them on disk for later runs.
+                ' must be assigned before it runs. Save also keeps them, but the password, on disk
+                ' for later runs.
                 My.Settings.Servidor = vServidor
                 My.Settings.BBDDCliente = vBBDDCliente
                 ' In this mode the /b database serves as both databases and /v is ignored. Conecta
@@ -806,6 +807,7 @@ Module modPrincipal
             If aCrearBBDD = False Then cn.Open()
 
             If (aCrearBBDD = False AndAlso cn.State = ConnectionState.Open) Or aCrearBBDD = True Then
+                cn.Close()
                 gCnVacia = New DataManager(mStringConexion, 0, Nothing, True, Nothing)
                 ' Only gCnVacia gets this timeout here; gCnCliente is not given one.
                 gCnVacia.Timeout = 5400    'Noventa minutos para los timeout

@@ -12,6 +12,8 @@ Module Programa
     Class Resultado
         Public Codigo As Integer
         Public Errores As String
+        ''' <summary>The user settings the run saved.</summary>
+        Public Ajustes As String
     End Class
 
     Function Ejecuta(ParamArray aArgumentos() As String) As Resultado
@@ -34,7 +36,8 @@ Module Programa
                     Throw New TimeoutException("Renravia.exe " & String.Join(" ", aArgumentos) & " no terminó")
                 End If
                 vProceso.WaitForExit()
-                Return New Resultado With {.Codigo = vProceso.ExitCode, .Errores = vErrores.Result.Trim()}
+                Dim vAjustes As String = String.Concat(If(Directory.Exists(vDatos), Directory.GetFiles(vDatos, "user.config", SearchOption.AllDirectories), {}).Select(AddressOf File.ReadAllText))
+                Return New Resultado With {.Codigo = vProceso.ExitCode, .Errores = vErrores.Result.Trim(), .Ajustes = vAjustes}
             End Using
         Finally
             If Directory.Exists(vDatos) Then Directory.Delete(vDatos, True)
@@ -56,11 +59,16 @@ Module Programa
         Assert.Equal(1, vResultado.Codigo)
     End Sub
 
-    ''' <summary>Past every argument check, the program stops at the connection to the server.</summary>
+    ''' <summary>
+    ''' Past every argument check, the program stops at the connection to the server, having saved
+    ''' the connection's settings but the password.
+    ''' </summary>
     Sub ErrorDeConexion(ParamArray aArgumentos() As String)
-        Dim vResultado = Ejecuta(aArgumentos.Concat({"/s", ServidorSinEscucha(), "/b", "x", "/u", "u", "/p", "p"}).ToArray())
+        Dim vResultado = Ejecuta(aArgumentos.Concat({"/s", ServidorSinEscucha(), "/b", "x", "/u", "Usuario.De.Prueba", "/p", "Clave.De.Prueba"}).ToArray())
         Assert.StartsWith("Snix_Connect", vResultado.Errores)
         Assert.Equal(1, vResultado.Codigo)
+        Assert.Contains("Usuario.De.Prueba", vResultado.Ajustes)
+        Assert.DoesNotContain("Clave.De.Prueba", vResultado.Ajustes)
     End Sub
 
 End Module

@@ -24,7 +24,9 @@ Public Class ReglasTests
 
         Assert.Equal("{ d '2024-03-05' }", Util.SqlFecha(New Date(2024, 3, 5)))
         Assert.Equal("{ ts '2024-03-05 14:07:09.250' }", Util.SqlFecha(New Date(2024, 3, 5, 14, 7, 9, 250)))
+        Assert.Equal("{ ts '2024-03-05 14:07:09.000' }", Util.SqlFecha(New Date(2024, 3, 5, 14, 7, 9)))
         Assert.Equal("Null", Util.SqlFecha(DBNull.Value))
+        Assert.Equal("Null", Util.SqlFecha(Nothing))
         Assert.Equal("", Util.SqlFecha("no es fecha"))
     End Sub
 
@@ -53,6 +55,12 @@ Public Class ReglasTests
                      ParseadorScriptPersonalizado.ProcesaStoredProcedure(SqlVersion.Sql150, "dbo.p", "CREATE PROCEDURE dbo.p @a int AS SELECT 1", "CREATE PROCEDURE dbo.p_x @a int /* cliente */ AS SELECT 2", vError))
         Assert.Equal("ALTER FUNCTION dbo.f() RETURNS int AS BEGIN RETURN 2 END",
                      ParseadorScriptPersonalizado.ProcesaFuncion(SqlVersion.Sql130, "dbo.f", "CREATE FUNCTION dbo.f() RETURNS int AS BEGIN RETURN 1 END", "CREATE FUNCTION dbo.f_x() RETURNS bigint AS BEGIN RETURN 2 END", vError))
+        ' An AS in the header (a parameter's, EXECUTE AS), a comment before the client's CREATE,
+        ' and standard syntax newer than SQL Server 2008 (THROW, OFFSET).
+        Assert.Equal("ALTER PROCEDURE dbo.p @a AS int WITH EXECUTE AS OWNER AS SELECT @a",
+                     ParseadorScriptPersonalizado.ProcesaStoredProcedure(SqlVersion.Sql150, "dbo.p", "CREATE PROCEDURE dbo.p @a AS int WITH EXECUTE AS OWNER AS THROW 50000, 'x', 1", "/* cliente */" & vbLf & "CREATE PROCEDURE dbo.p_x @a AS int AS SELECT @a", vError))
+        Assert.Equal("ALTER FUNCTION dbo.f (@a AS int) RETURNS TABLE AS RETURN (SELECT 2 AS x)",
+                     ParseadorScriptPersonalizado.ProcesaFuncion(SqlVersion.Sql150, "dbo.f", "CREATE FUNCTION dbo.f (@a AS int) RETURNS TABLE AS RETURN (SELECT @a AS x ORDER BY 1 OFFSET 0 ROWS)", "/* cliente */" & vbLf & "CREATE FUNCTION dbo.f_x (@a AS int) RETURNS TABLE AS RETURN (SELECT 2 AS x)", vError))
         Assert.Null(vError)
     End Sub
 

@@ -102,15 +102,18 @@ Namespace My
             End Set
         End Property
         
-        <Global.System.Configuration.UserScopedSettingAttribute(),  _
-         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        ''' <summary>
+        ''' Kept in memory for this run only: unlike the settings around it, the password is never
+        ''' written to the user's settings file.
+        ''' </summary>
+        Private pContraseña As String = ""
+        
         Public Property Contraseña() As String
             Get
-                Return CType(Me("Contraseña"),String)
+                Return pContraseña
             End Get
             Set
-                Me("Contraseña") = value
+                pContraseña = value
             End Set
         End Property
         

@@ -5,9 +5,9 @@ Public Class Util
     Public Shared Function SqlFecha(aFec) As String
         Dim vFec As String
         Try
-            If IsBlank(aFec.ToString) Then
+            If IsBlank(aFec) Then
                 vFec = "Null"
-            ElseIf CDate(aFec).Millisecond = 0 Then
+            ElseIf CDate(aFec).TimeOfDay = TimeSpan.Zero Then
                 vFec = "{ d '" & Format(aFec, "yyyy-MM-dd") & "' }"
             Else
                 vFec = "{ ts '" & Format(aFec, "yyyy-MM-dd HH:mm:ss.fff") & "' }"
