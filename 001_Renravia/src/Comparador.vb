@@ -82,8 +82,10 @@ Public Class Comparador
             ' previous run.
             gCnOrigen = Nothing
             gCnDestino = Nothing
-            dsOrigen = Nothing
-            dsDestino = Nothing
+            ' The datasets start empty, so a side where no configured table loads still reports each
+            ' table as missing.
+            dsOrigen = New DataSet
+            dsDestino = New DataSet
             Dim cnString As String = Nothing
             If pConexionWindows Then
                 cnString = "Data Source=" & pTxtOriSrv & ";Initial Catalog=" & pTxtOriBD & ";Trusted_Connection=Yes;"
@@ -341,7 +343,7 @@ Public Class Comparador
                 End If
                 Dim oDRC As DataRow
                 For Each oDRC In dsEstructura.Tables("Campos").Select("Tabla = " & SQLString(oDR("Tabla")))
-                    If dsOrigen.Tables(oDR("Tabla")).columns(oDRC("Campo")) Is Nothing Then
+                    If dsOrigen.Tables(oDR("Tabla")) IsNot Nothing AndAlso dsOrigen.Tables(oDR("Tabla")).columns(oDRC("Campo")) Is Nothing Then
                         aError = aError & "CompruebaEstructura: El campo " & oDRC("Campo") & " de la tabla " & oDR("Tabla") & " no existe en la bbdd " & Me.pTxtOriBD & vbCrLf
                     End If
                     ' Key fields must exist in the destination as well, because records are
@@ -406,7 +408,7 @@ Public Class Comparador
             Dim totalReg As Integer = 0
 
             For Each oDR As Object In dsEstructura.Tables("Tablas").Rows
-                totalReg = totalReg + dsOrigen.Tables(oDR("Tabla")).rows.count
+                If dsOrigen.Tables(oDR("Tabla")) IsNot Nothing Then totalReg = totalReg + dsOrigen.Tables(oDR("Tabla")).rows.count
                 If dsDestino.Tables(oDR("Tabla")) IsNot Nothing Then totalReg = totalReg + dsDestino.Tables(oDR("Tabla")).rows.count
             Next
 
@@ -502,8 +504,9 @@ Public Class Comparador
 
     End Sub
     ''' <summary>
-    ''' aPrimera True searches dsDestino and False searches dsOrigen. The row passed in always
-    ''' belongs to the other dataset, and its references are resolved there.
+    ''' aPrimera True searches dsDestino and False searches dsOrigen. The row passed in normally
+    ''' belongs to the other dataset, and its references are resolved there. A row of the searched
+    ''' dataset finds itself.
     ''' </summary>
     Private Function DameRegistroDestino(ByVal aDtDiferencias As DataTable, ByVal aRow As DataRow, ByVal aPrimera As Boolean) As DataRow
 
@@ -717,21 +720,25 @@ Public Class Comparador
                                 ByVal aValorOrigen As String, ByVal aValorDestino As String, ByVal aPrimera As Boolean, ByVal aTipoDiferencia As eTiposDiferencias)
 
         Try
-            ' The second pass calls this with source and destination swapped. Record types are
-            ' mapped back so every row is stored from the source database's point of view.
+            ' The second pass calls this with source and destination swapped. Record, field and
+            ' table types are mapped back so every row is stored from the source database's point
+            ' of view.
             If Not aPrimera And aTipoDiferencia = eTiposDiferencias.RegistroNoEncontradoEnDestino Then
                 aTipoDiferencia = eTiposDiferencias.RegistroNoEncontradoEnOrigen
             End If
             If Not aPrimera And aTipoDiferencia = eTiposDiferencias.RegistroErrorIntegridadEnOrigen Then
                 aTipoDiferencia = eTiposDiferencias.RegistroErrorIntegridadEnDestino
             End If
-            ' These two checks run one after the other. With aPrimera False, either field type
-            ' therefore ends as CampoNoEncontradoEnDestino. Table types are never remapped.
+            ' With aPrimera False the two field types swap, and so do the two table types.
             If Not aPrimera And aTipoDiferencia = eTiposDiferencias.CampoNoEncontradoEnDestino Then
                 aTipoDiferencia = eTiposDiferencias.CampoNoEncontradoEnOrigen
-            End If
-            If Not aPrimera And aTipoDiferencia = eTiposDiferencias.CampoNoEncontradoEnOrigen Then
+            ElseIf Not aPrimera And aTipoDiferencia = eTiposDiferencias.CampoNoEncontradoEnOrigen Then
                 aTipoDiferencia = eTiposDiferencias.CampoNoEncontradoEnDestino
+            End If
+            If Not aPrimera And aTipoDiferencia = eTiposDiferencias.TablaNoEncontradaEnDestino Then
+                aTipoDiferencia = eTiposDiferencias.TablaNoEncontradaEnOrigen
+            ElseIf Not aPrimera And aTipoDiferencia = eTiposDiferencias.TablaNoEncontradaEnOrigen Then
+                aTipoDiferencia = eTiposDiferencias.TablaNoEncontradaEnDestino
             End If
             Dim rs() As DataRow = Nothing
 
@@ -926,11 +933,13 @@ Public Class Comparador
                                                 End If
                                             End If
                                         Next
-                                        ' Both lookups run in the row's own dataset. The
-                                        ' counterpart's value is then mapped back to the other
-                                        ' dataset through DameRegistroDestino.
+                                        ' The row's own value is looked up in its own dataset and
+                                        ' the counterpart's value in the counterpart's dataset, as
+                                        ' the ids may differ between the two databases. The
+                                        ' counterpart's related row is then taken through
+                                        ' DameRegistroDestino, which finds it by its key.
                                         Dim drDestOri() As DataRow = dtOrigen.DataSet.Tables(tbDestOri).Select(restDestOri)
-                                        Dim drDestDes() As DataRow = dtOrigen.DataSet.Tables(tbDestOri).Select(restDestDes)
+                                        Dim drDestDes() As DataRow = drDestino.Table.DataSet.Tables(tbDestOri).Select(restDestDes)
                                         Dim drDestinoVal2 As DataRow = Nothing
                                         ' The row's own reference points nowhere in its own
                                         ' dataset.
@@ -943,14 +952,14 @@ Public Class Comparador
                                         End If
                                         If drDestinoVal2 Is Nothing Then
                                             If drDestOri.Length = 1 Then
-                                                'no exite en origen, puede ser que no exista o que sea mal
-                                                If drDestino Is Nothing Then
+                                                'no exite en destino, puede ser que no exista o que sea mal
+                                                If DameRegistroDestino(dtDiferencias, drDestOri(0), aPrimera) Is Nothing Then
                                                     'existe en origen y no en destino, sera que no exista en destino
-                                                    AñadeDiferencia(dtDiferencias, drDestOri(0).Table.TableName, "<Todos>", DameClave(dr), "NULL", _
+                                                    AñadeDiferencia(dtDiferencias, drDestOri(0).Table.TableName, "<Todos>", DameClave(drDestOri(0)), "NULL", _
                                                         "<Registro completo>", "<Registro no existente>", aPrimera, eTiposDiferencias.RegistroNoEncontradoEnDestino)
-                                                    AñadeDiferencia(dtDiferencias, dtOrigen.TableName, oDrCampo("Campo"), DameClave(dr), "NULL", _
-                                                    SQLResultado(val1.GetType.Name, val1), SQLResultado(Val2.GetType.Name, Val2), aPrimera, eTiposDiferencias.RegistroNoCoincidente)
                                                 End If
+                                                AñadeDiferencia(dtDiferencias, dtOrigen.TableName, oDrCampo("Campo"), DameClave(dr), DameClave(drDestino), _
+                                                SQLResultado(val1.GetType.Name, val1), SQLResultado(Val2.GetType.Name, Val2), aPrimera, eTiposDiferencias.RegistroNoCoincidente)
                                             End If
                                         Else
                                             ' Fields that are also value-compared compare every
@@ -1234,7 +1243,7 @@ Public Class Comparador
                                         script1 = ""
                                         Exit For
                                     Else
-                                        Dim DrRDestino As DataRow = DameRegistroDestino(Nothing, DrRModelo(0), aDesdeOrigen)
+                                        Dim DrRDestino As DataRow = DameRegistroDestino(dsDiferencias.Tables("Diferencias"), DrRModelo(0), aDesdeOrigen)
                                         If DrRDestino Is Nothing Then
                                             aError = aError & "No se pudo generar script de la tabla " & oDrCampo("tabla") & ", campo " & oDrCampo("Campo") & " , registro " & oDrDiferencia(cab) & " ,por faltar datos en la base de datos destino." & vbCrLf
                                             script1 = ""
@@ -1329,8 +1338,8 @@ Public Class Comparador
                         Case eTiposDiferencias.RegistroNoCoincidente, eTiposDiferencias.CampoNoEncontradoEnDestino
                             Dim tipo As Type = Nothing
                             ' The destination column type is preferred. The source type is used
-                            ' when the table does not exist in the destination.
-                            If dsDes.Tables.Contains(oDReg("Tabla")) Then
+                            ' when the table or the column does not exist in the destination.
+                            If dsDes.Tables.Contains(oDReg("Tabla")) AndAlso dsDes.Tables(oDReg("Tabla")).Columns.Contains(oDReg("Campo").ToString) Then
                                 tipo = CType(CType(CType(dsDes.Tables(oDReg("Tabla")), DataTable).Columns(oDReg("Campo").ToString), DataColumn).DataType, Type)
                             Else
                                 tipo = CType(CType(CType(dsOri.Tables(oDReg("Tabla")), DataTable).Columns(oDReg("Campo").ToString), DataColumn).DataType, Type)
@@ -1419,8 +1428,9 @@ Public Class Comparador
                                 End If
 
                             End Try
+                            ' The copy is updated only where it has the column.
                             If Not (oDRRegDestino Is Nothing) Then
-                                If Not valor Is DBNull.Value Then
+                                If Not valor Is DBNull.Value AndAlso dsDes.Tables(oDReg("tabla")).Columns.Contains(oDReg("Campo").ToString) Then
                                     If CType(CType(dsDes.Tables(oDReg("tabla")), DataTable).columns(oDReg("Campo")), DataColumn).DataType Is GetType(Boolean) Then
                                         oDRRegDestino.Item(CStr(oDReg("Campo"))) = CBool(valor)
                                     Else
@@ -1440,8 +1450,9 @@ Public Class Comparador
 
                                     End If
                                 End If
-                            ElseIf ods Is Nothing OrElse ods.Length = 0 Then
-                                ' No target row was found anywhere, so the update is dropped.
+                            ElseIf ods Is Nothing OrElse ods.Length = 0 OrElse dsDes.Tables.Contains(oDReg("Tabla")) Then
+                                ' No target row was found anywhere, or none of the rows found is in
+                                ' the copy, so the update is dropped.
                                 scriptA1 = ""
                             End If
 
@@ -1475,10 +1486,10 @@ Public Class Comparador
 
                                 scriptA1 = "INSERT INTO " & oDReg("Tabla") & "("
 
-                                ' The source row is read again from the database with the stored
-                                ' source key. If it is gone, Rows(0) throws and no scripts are
-                                ' returned.
-                                Dim oDRReg As DataRow = gCnOrigen.DataTable("select * from " & oDReg("Tabla") & " WHERE " & oDReg(cab), CStr(oDReg("Tabla"))).Rows(0)
+                                ' The source row is read again from the table it was loaded from (the
+                                ' zVersion_ copy in original mode) with the stored source key. If it
+                                ' is gone, Rows(0) throws and no scripts are returned.
+                                Dim oDRReg As DataRow = gCnOrigen.DataTable("select * from " & IIf(pTipoTablaOrigen = eTipoTablasComparar.eTipoTablasOriginal, "zVersion_", "") & oDReg("Tabla") & " WHERE " & oDReg(cab), CStr(oDReg("Tabla"))).Rows(0)
                                 Dim str_flds As String = ""
 
                                 For Each oDrCampo As DataRow In dsEstructura.Tables("Campos").Select("Tabla=" & SQLString(oDReg("Tabla")))
