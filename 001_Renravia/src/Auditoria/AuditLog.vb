@@ -70,7 +70,7 @@ Namespace Auditoria
 
       Select Case aAuditType
          Case eAuditType.DataManagerExecuteSQLError, eAuditType.DataManagerReadError, eAuditType.DataManagerExecuteStoredError  'Los errores los tratamos de forma especial
-            If Array.IndexOf(vFiltrosLog, _AuditToken.Filter.ToLower) >= 0 Then Return True Else Return False
+            If Array.IndexOf(vFiltrosLog, aAuditType.ToString.ToLower) >= 0 Then Return True Else Return False
          Case eAuditType.ProcessRun
             ' Once a type filter is set, ProcessRun entries are always dropped.
             Return False

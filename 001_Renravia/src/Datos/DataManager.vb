@@ -388,7 +388,10 @@ Public Class DataManager : Inherits MarshalByRefObject
     ''' </summary>
     Public Sub ExecuteSQLInstruction(ByVal aSql As String)
         Try
-            _Data.Command(aSql).ExecuteNonQuery()
+            Dim cm As IDbCommand = _Data.Command(aSql)
+            If Not InTrans AndAlso cm.Connection.State = ConnectionState.Closed Then cm.Connection.Open()
+            cm.ExecuteNonQuery()
+            If Not InTrans And Not KeepOpen Then cm.Connection.Dispose()
         Catch ex As Exception
         End Try
 
@@ -664,7 +667,9 @@ Public Class DataManager : Inherits MarshalByRefObject
                 Return False
             End If
 
+            ' A message another connection stored since the reset is not this call's.
             Do While ErrorMessage <> Nothing
+                ErrorMessage = Nothing
             Loop
 
             If Not InTrans AndAlso lCommand.Connection.State = ConnectionState.Closed Then lCommand.Connection.Open()
@@ -710,7 +715,9 @@ Public Class DataManager : Inherits MarshalByRefObject
                 Return False
             End If
 
+            ' A message another connection stored since the reset is not this call's.
             Do While ErrorMessage <> Nothing
+                ErrorMessage = Nothing
             Loop
 
             If Not InTrans AndAlso lCommand.Connection.State = ConnectionState.Closed Then lCommand.Connection.Open()

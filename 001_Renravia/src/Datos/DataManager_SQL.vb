@@ -177,8 +177,9 @@ Partial Public Class DataManager
                 _InTrans = True
 
             Catch ex As Exception
-                ' Any failure leaves InTrans False, so a retry is allowed.
-                _InTrans = False
+                ' A failure to open leaves InTrans False, so a retry is allowed; a transaction
+                ' already open stays open.
+                If _Trans Is Nothing Then _InTrans = False
                 Throw New Exception("Error abriendo transacción. " & ex.Message)
             End Try
         End Sub
@@ -265,7 +266,15 @@ Partial Public Class DataManager
                 Else
                     If lCommand.Connection.State = ConnectionState.Closed Then lCommand.Connection.Open()
                 End If
-                Return lCommand.ExecuteXmlReader
+                ' ExecuteXmlReader takes no CommandBehavior, so the XML is copied out and a
+                ' standalone connection released before the copy is returned.
+                Dim lXml As New System.IO.StringWriter
+                Dim lFragmento As System.Xml.ConformanceLevel = System.Xml.ConformanceLevel.Fragment
+                Using lReader As System.Xml.XmlReader = lCommand.ExecuteXmlReader, lWriter As System.Xml.XmlWriter = System.Xml.XmlWriter.Create(lXml, New System.Xml.XmlWriterSettings With {.ConformanceLevel = lFragmento})
+                    lWriter.WriteNode(lReader, True)
+                End Using
+                If Not _InTrans And Not _KeepOpen Then lCommand.Connection.Dispose()
+                Return System.Xml.XmlReader.Create(New System.IO.StringReader(lXml.ToString), New System.Xml.XmlReaderSettings With {.ConformanceLevel = lFragmento})
             Catch ex As Exception
                 Throw New Exception("Error creando DataReader. " & ex.Message)
             End Try
@@ -276,7 +285,8 @@ Partial Public Class DataManager
             Try
 
                 lCommand = New SqlCommand() With {.Connection = CType(Connection(), SqlClient.SqlConnection)}
-                lCommand.Connection.Open()
+                If lCommand.Connection.State = ConnectionState.Closed Then lCommand.Connection.Open()
+                If Not _InTrans And Not _KeepOpen Then lCommand.Connection.Dispose()
 
                 Return True
             Catch ex As Exception
@@ -601,14 +611,19 @@ Partial Public Class DataManager
         ''' <summary>Devulve el numero de registros a partir de una SQL</summary>
         ''' <param name="aSql">Instruccion SQL</param>
         Public Function CuentaRegistros(ByVal aSql As String) As Integer Implements IData.CuentaRegistros
+            Dim lCommand As SqlCommand = Nothing
             Try
                 ' The statement becomes a derived table, for example "SELECT * FROM T" becomes
                 ' "SELECT COUNT(*) NUM FROM (SELECT * FROM T) NUM". SQL Server then rejects ORDER
                 ' BY in aSql unless it has TOP.
                 Dim strSql As String = String.Format("SELECT COUNT(*) NUM FROM ({0}) NUM", aSql)
-                Return New SqlCommand(strSql, CType(Connection(True), SqlClient.SqlConnection)).ExecuteScalar()
+                lCommand = New SqlCommand(strSql, CType(Connection(True), SqlClient.SqlConnection))
+                If _InTrans Then lCommand.Transaction = _Trans
+                Return lCommand.ExecuteScalar()
             Catch ex As Exception
                 Throw New Exception(ex.Message, ex)
+            Finally
+                If Not lCommand Is Nothing AndAlso (Not _InTrans And Not _KeepOpen) Then lCommand.Connection.Dispose()
             End Try
         End Function
     End Class
