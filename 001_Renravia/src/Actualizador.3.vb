@@ -332,22 +332,27 @@ Partial Public Class Actualizador
                     " bbddTmp AS (    SELECT SUBSTRING(physical_name,1,1) Drive, type    FROM sys.master_files     WHERE DB_NAME(database_id) = '" & tmp & "'    GROUP BY SUBSTRING(physical_name,1,1),type  )  " & _
                     "  SELECT tmp.Drive, SUM(cli.SizeMB) SizeMB_BBDDCli, MAX(T.SizeMB) SizeMB_FreeSpace   " & _
                     "FROM bbddTmp tmp   INNER JOIN bbddCli  cli ON tmp.type=cli.type  INNER JOIN @TabDrives T ON T.Drive =tmp.Drive GROUP BY tmp.Drive   "
-                dt = cnSize.DataTable(strSQL)
-                For Each r As DataRow In dt.Rows
-                    ' The rule is twice the client size in free space. A 10,000 MB client database
-                    ' on one drive asks for 20,000 MB. Failing the rule only adds an error
-                    ' message; it does not stop the method.
-                    If (r("SizeMB_BBDDCli") * 2) > r("SizeMB_FreeSpace") Then
-                        Dim mens As String
-                        mens = String.Format("Espacio insuficiente en la unidad {0}:. Espacio libre: {1} MB." & vbNewLine & _
-                                             "Se aconseja disponer de {2} MB para una correcta actualización.", r("Drive"), CType(r("SizeMB_FreeSpace"), Long).ToString("#,##0"), (2 * CType(r("SizeMB_BBDDCli"), Long)).ToString("#,##0"))
+                ' The temporary database is dropped in the Finally, even when the query or the
+                ' loop fails.
+                Try
+                    dt = cnSize.DataTable(strSQL)
+                    For Each r As DataRow In dt.Rows
+                        ' The rule is twice the client size in free space. A 10,000 MB client database
+                        ' on one drive asks for 20,000 MB. Failing the rule only adds an error
+                        ' message; it does not stop the method.
+                        If (r("SizeMB_BBDDCli") * 2) > r("SizeMB_FreeSpace") Then
+                            Dim mens As String
+                            mens = String.Format("Espacio insuficiente en la unidad {0}:. Espacio libre: {1} MB." & vbNewLine & _
+                                                 "Se aconseja disponer de {2} MB para una correcta actualización.", r("Drive"), CType(r("SizeMB_FreeSpace"), Long).ToString("#,##0"), (2 * CType(r("SizeMB_BBDDCli"), Long)).ToString("#,##0"))
 
-                        AñadeMensaje(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ComprobacionesPrevias, "ComprobacionesPrevias", mens, ""))
-                    End If
-                Next
+                            AñadeMensaje(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ComprobacionesPrevias, "ComprobacionesPrevias", mens, ""))
+                        End If
+                    Next
 
-                strSQL = "USE MASTER; drop database [" & tmp & "]"
-                cnSize.ExecuteSql(strSQL)
+                Finally
+                    strSQL = "USE MASTER; drop database [" & tmp & "]"
+                    cnSize.ExecuteSql(strSQL)
+                End Try
             End If
 
             ' The hook runs only when pBBDDVacia defines zActualizador_ComprobacionesPrevias.

@@ -270,7 +270,7 @@ Partial Public Class Actualizador
                     ' Each index is dropped from the client database right after its rebuild
                     ' script is inserted, one row at a time.
                     pCnCliente.ExecuteSqlWithError(" INSERT INTO zActualizador_Scripts_Clientes (IdScript, CodigoScript, Ejecutar, Notas, Orden, Actualizador) " & _
-                                                  " SELECT ISNULL(MAX(IdScript),0)+1 as mIdScript," & SQLString(dr("Script").ToString) & ",1,'Creado por el Actualizador [" & dr("xType").ToString & "." & dr("Name").ToString & "]', ISNULL(MAX(Orden),0)+1 as mOrden,1 FROM zActualizador_Scripts_Clientes ")
+                                                  " SELECT ISNULL(MAX(IdScript),0)+1 as mIdScript,N" & SQLString(dr("Script").ToString) & ",1,'Creado por el Actualizador [" & dr("xType").ToString & "." & dr("Name").ToString & "]', ISNULL(MAX(Orden),0)+1 as mOrden,1 FROM zActualizador_Scripts_Clientes ")
                     cuenta += 1
 
                     ' Borramos los indices personalizados

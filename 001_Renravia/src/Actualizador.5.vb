@@ -54,11 +54,13 @@ Partial Public Class Actualizador
         If wHayTablaUps = 0 Then
             ' The helper objects are dropped and then recreated from the reference database's SMO
             ' definitions. Scripting an SMO object produces CREATE statements, which would fail if
-            ' the object were still there.
+            ' the object were still there. zInsertaCampoTabla is recreated right after its drop,
+            ' because the ValorNet step calls it.
             Try
                 pCnCliente.ExecuteSqlWithError("IF  EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[ZCambiaTipoDatoTabla]') AND type in (N'P', N'PC')) DROP PROCEDURE [dbo].[ZCambiaTipoDatoTabla]")
                 pCnCliente.ExecuteSqlWithError("IF  EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[ZCambiaTipoDatoCampoTabla]') AND type in (N'P', N'PC')) DROP PROCEDURE [dbo].[ZCambiaTipoDatoCampoTabla]")
                 pCnCliente.ExecuteSqlWithError("IF  EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[zInsertaCampoTabla]') AND type in (N'P', N'PC')) DROP PROCEDURE [dbo].[zInsertaCampoTabla]")
+                pCnCliente.ExecuteSqlWithError(pSMOVacia.StoredProcedures.Item("zInsertaCampoTabla").Script)
 
                 ' Perfiles.ValorNet is added only when it is missing, so repeated runs leave it
                 ' alone. It goes after IdDoc when that column exists, and at the end of the table
@@ -71,7 +73,6 @@ Partial Public Class Actualizador
                 pCnCliente.ExecuteSqlWithError(pSMOVacia.UserDefinedFunctions.Item("Traducir").Script)
                 pCnCliente.ExecuteSqlWithError(pSMOVacia.StoredProcedures.Item("ZCambiaTipoDatoTabla").Script)
                 pCnCliente.ExecuteSqlWithError(pSMOVacia.StoredProcedures.Item("ZCambiaTipoDatoCampoTabla").Script)
-                pCnCliente.ExecuteSqlWithError(pSMOVacia.StoredProcedures.Item("zInsertaCampoTabla").Script)
 
 
                 'Ejecutar Scripts Versiones intermedias
@@ -219,6 +220,7 @@ Partial Public Class Actualizador
 
 
                 End While
+                wCorrecto = True
 
             Catch ex As Exception
                 ' In console mode the error is rethrown with the method name. Otherwise it is
@@ -237,6 +239,7 @@ Partial Public Class Actualizador
                 pCnCliente.ExecuteSqlWithError("IF  EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[ZCambiaTipoDatoTabla]') AND type in (N'P', N'PC')) DROP PROCEDURE [dbo].[ZCambiaTipoDatoTabla]")
                 pCnCliente.ExecuteSqlWithError("IF  EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[ZCambiaTipoDatoCampoTabla]') AND type in (N'P', N'PC')) DROP PROCEDURE [dbo].[ZCambiaTipoDatoCampoTabla]")
                 pCnCliente.ExecuteSqlWithError("IF  EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[zInsertaCampoTabla]') AND type in (N'P', N'PC')) DROP PROCEDURE [dbo].[zInsertaCampoTabla]")
+                pCnCliente.ExecuteSqlWithError(pSMOVacia.StoredProcedures.Item("zInsertaCampoTabla").Script)
 
                 pCnCliente.ExecuteSqlWithError("IF NOT EXISTS(SELECT 1 FROM sys.columns WHERE object_id=OBJECT_ID('Perfiles') AND name='ValorNet') BEGIN IF NOT EXISTS(SELECT 1 FROM sys.columns WHERE object_id=OBJECT_ID('Perfiles') AND name='IdDoc') BEGIN EXEC('ALTER TABLE Perfiles ADD ValorNet VARCHAR(255) NULL') END ELSE BEGIN EXEC('EXEC zInsertaCampoTabla ''Perfiles'',''ValorNet'',''VARCHAR(255)'',1,''IdDoc''') END END")
                 pCnCliente.ExecuteSqlWithError("IF  EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[Traducir]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')) DROP FUNCTION [dbo].[Traducir]")
@@ -246,7 +249,6 @@ Partial Public Class Actualizador
                 pCnCliente.ExecuteSqlWithError(pSMOVacia.UserDefinedFunctions.Item("Traducir").Script)
                 pCnCliente.ExecuteSqlWithError(pSMOVacia.StoredProcedures.Item("ZCambiaTipoDatoTabla").Script)
                 pCnCliente.ExecuteSqlWithError(pSMOVacia.StoredProcedures.Item("ZCambiaTipoDatoCampoTabla").Script)
-                pCnCliente.ExecuteSqlWithError(pSMOVacia.StoredProcedures.Item("zInsertaCampoTabla").Script)
 
                 ' This branch checks the customer database itself, because the reference database
                 ' has the tracking table but not the scripts log.
@@ -394,6 +396,7 @@ Partial Public Class Actualizador
 
                     Next
                 End If
+                wCorrecto = True
 
 
             Catch ex As Exception
@@ -410,6 +413,7 @@ Partial Public Class Actualizador
                 pCnCliente.ExecuteSqlWithError("IF  EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[ZCambiaTipoDatoTabla]') AND type in (N'P', N'PC')) DROP PROCEDURE [dbo].[ZCambiaTipoDatoTabla]")
                 pCnCliente.ExecuteSqlWithError("IF  EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[ZCambiaTipoDatoCampoTabla]') AND type in (N'P', N'PC')) DROP PROCEDURE [dbo].[ZCambiaTipoDatoCampoTabla]")
                 pCnCliente.ExecuteSqlWithError("IF  EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[zInsertaCampoTabla]') AND type in (N'P', N'PC')) DROP PROCEDURE [dbo].[zInsertaCampoTabla]")
+                pCnCliente.ExecuteSqlWithError(pSMOVacia.StoredProcedures.Item("zInsertaCampoTabla").Script)
 
                 pCnCliente.ExecuteSqlWithError("IF NOT EXISTS(SELECT 1 FROM sys.columns WHERE object_id=OBJECT_ID('Perfiles') AND name='ValorNet') BEGIN IF NOT EXISTS(SELECT 1 FROM sys.columns WHERE object_id=OBJECT_ID('Perfiles') AND name='IdDoc') BEGIN EXEC('ALTER TABLE Perfiles ADD ValorNet VARCHAR(255) NULL') END ELSE BEGIN EXEC('EXEC zInsertaCampoTabla ''Perfiles'',''ValorNet'',''VARCHAR(255)'',1,''IdDoc''') END END")
                 pCnCliente.ExecuteSqlWithError("IF  EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[Traducir]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')) DROP FUNCTION [dbo].[Traducir]")
@@ -419,7 +423,6 @@ Partial Public Class Actualizador
                 pCnCliente.ExecuteSqlWithError(pSMOVacia.UserDefinedFunctions.Item("Traducir").Script)
                 pCnCliente.ExecuteSqlWithError(pSMOVacia.StoredProcedures.Item("ZCambiaTipoDatoTabla").Script)
                 pCnCliente.ExecuteSqlWithError(pSMOVacia.StoredProcedures.Item("ZCambiaTipoDatoCampoTabla").Script)
-                pCnCliente.ExecuteSqlWithError(pSMOVacia.StoredProcedures.Item("zInsertaCampoTabla").Script)
 
                 Dim wHayTablaUpsCliente As Integer
                 Dim wTablaPasosUpsCliente As Integer
@@ -635,6 +638,7 @@ Partial Public Class Actualizador
 
                     Next
                 End If
+                wCorrecto = True
 
             Catch ex As Exception
                 If pModoConsola Then

@@ -66,6 +66,10 @@ Partial Public Class Actualizador
 
         Loop
 
+        ' The or-alter form is read as a plain CREATE. "OR ALTER" becomes spaces of the same
+        ' length, so no position moves.
+        vScript = System.Text.RegularExpressions.Regex.Replace(vScript, "CREATE\s+OR\s+ALTER\s", Function(m) "CREATE" & Space(m.Length - Len("CREATE")))
+
         Try
 
             vPos = 1

@@ -59,10 +59,11 @@ Partial Public Class Actualizador
                 lActual += 1
                 r("ActualizadorOK") = bOk
 
-                ' Only in create mode, store this foreign key's extended property scripts under
-                ' "FKName.PropertyName". A repeated key makes Dictionary.Add throw, and the outer
-                ' catch then stops every remaining row.
-                If bOk AndAlso gModo = eModoEjecucion.eModoCrear AndAlso Not CBool(r("Borrar_Si_Existe")) Then
+                ' Only in create mode, and unless the row is marked Borrar_Si_Existe (a view
+                ' without that column marks none), store this foreign key's extended property
+                ' scripts under "FKName.PropertyName". A repeated key makes Dictionary.Add throw,
+                ' and the outer catch then stops every remaining row.
+                If bOk AndAlso gModo = eModoEjecucion.eModoCrear AndAlso (Not r.Row.Table.Columns.Contains("Borrar_Si_Existe") OrElse Not CBool(r("Borrar_Si_Existe"))) Then
                     Dim sTableName As String
                     Dim tableFK As ForeignKey
                     sTableName = CType(pCnVacia.Valor("SELECT OBJECT_NAME(parent_object_id) FROM sys.foreign_keys WHERE name = " & SQLString(sName)), String)
@@ -214,14 +215,15 @@ Partial Public Class Actualizador
             Next
         Catch ex As Exception
             If pModoConsola Then
+                ScripterBD.Options.NoCollation = bCollationOptionOrg
                 Throw New Exception("Actualizador.ActualizaDefault:" & ex.Message)
             Else
                 MsgBox("ActualizaDefault:" & ex.Message)
             End If
         End Try
 
-        ' This restore runs after the catch. In console mode the rethrow skips it, leaving
-        ' NoCollation set to True.
+        ' This restore runs after the catch. In console mode the catch restores it before the
+        ' rethrow.
         ScripterBD.Options.NoCollation = bCollationOptionOrg
     End Sub
 

@@ -147,6 +147,8 @@ Partial Public Class Actualizador
             ' If the open fails, an exception reaches the Catch. If this block is skipped,
             ' pInicializado stays False.
             If (Not aCrearBBDD AndAlso cn.State = ConnectionState.Open) Or aCrearBBDD Then
+                ' The test connection has done its check and is released.
+                cn.Dispose()
                 pCnVacia = New DataManager(vString, eDBType.SQL, Nothing)
                 pCnVacia.Timeout = 5400
 

@@ -67,9 +67,10 @@ Partial Public Class Actualizador
                         lScript = lr.Select("Objeto = " & SQLString(lNombre))(0)("Script")
                         Try
                             pCnCliente.BeginTrans()
-                            ' The existence check accepts any schema except sys. The drop is
-                            ' guarded because the customer may not have the collection yet.
-                            pCnCliente.ExecuteSqlWithError("IF EXISTS (SELECT 1 FROM .sys.xml_schema_collections xmlesq" & vbTab & " INNER JOIN .sys.schemas esq ON esq.schema_id = xmlesq.schema_id  WHERE esq.name<>'sys' AND xmlesq.name=" & SQLString(lNombre) & ")BEGIN DROP XML SCHEMA COLLECTION [dbo].[" & Replace(lNombre, "]", "]]") & "] END ")
+                            ' The collection is looked for in any schema except sys and dropped
+                            ' from the schema it is in. The drop is guarded because the customer
+                            ' may not have the collection yet.
+                            pCnCliente.ExecuteSqlWithError("DECLARE @Drop nvarchar(max) SELECT @Drop = N'DROP XML SCHEMA COLLECTION ' + QUOTENAME(esq.name) + N'.' + QUOTENAME(xmlesq.name) FROM .sys.xml_schema_collections xmlesq" & vbTab & " INNER JOIN .sys.schemas esq ON esq.schema_id = xmlesq.schema_id  WHERE esq.name<>'sys' AND xmlesq.name=" & SQLString(lNombre) & " IF @Drop IS NOT NULL EXEC(@Drop) ")
                             pCnCliente.ExecuteSqlWithError(lANSI_NULLS)
                             pCnCliente.ExecuteSqlWithError(lQuotedIdentifier)
                             pCnCliente.ExecuteSqlWithError(lScript)
@@ -96,7 +97,7 @@ Partial Public Class Actualizador
                 End If
                 If gModo = eModoEjecucion.eModoCrear Then
                     'Recuperamos sus extended properties para ponerlas
-                    If Not CBool(xmlr("Borrar_Si_Existe")) Then
+                    If Not xmlr.DataView.Table.Columns.Contains("Borrar_Si_Existe") OrElse Not CBool(xmlr("Borrar_Si_Existe")) Then
                         Dim xmlCollection As XmlSchemaCollection = pSMOVacia.XmlSchemaCollections(lNombre)
                         For Each lExt As ExtendedProperty In xmlCollection.ExtendedProperties
                             Dim ext As String = xmlCollection.Name & "." & lExt.Name
@@ -208,6 +209,7 @@ Partial Public Class Actualizador
 
             ' This third pass turns off keys, indexes and bindings, and sets PrimaryObject to
             ' False. That leaves only the default and check statements, without the CREATE TABLE.
+            ' PrimaryObject is set back to True once this pass is scripted.
             ScripterBD.Options.Default = False
             ScripterBD.Options.DriAllConstraints = False
             ScripterBD.Options.DriPrimaryKey = False
@@ -228,6 +230,7 @@ Partial Public Class Actualizador
             ScripterBD.Options.Bindings = False
 
             Dim Constraints2 As Specialized.StringCollection = pSMO.Databases(aBBDD).Tables(aTabla).Script(ScripterBD.Options)
+            ScripterBD.Options.PrimaryObject = True
             'Buscamos las columnas implícitas
             Dim strSql As String
             ' This finds columns with no default of their own (cdefault = 0) whose type carries a
