@@ -19,7 +19,7 @@ Partial Public Class Actualizador
         Dim ok As Boolean
 
         ' These scripter options are shared, so their values are saved here and restored after the
-        ' Try.
+        ' Try, or before the console-mode rethrow.
         Dim tmpOpciones1 As Boolean = ScripterBD.Options.Bindings
         Dim tmpOpciones2 As Boolean = ScripterBD.Options.Default
         Dim tmpOpciones3 As Boolean = ScripterBD.Options.NoCollation
@@ -145,7 +145,7 @@ Partial Public Class Actualizador
                                             pCnCliente.ExecuteSqlWithError("EXEC zCambiaTipoDatoTabla " & SQLString(TipoDato) & " , " & SQLString(tipo))
 
                                         Catch ex1 As Exception
-                                            aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "Tipo de Dato: " & TipoDato, ex.Message, Unir(scriptTablaVacia, "")))
+                                            aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "Tipo de Dato: " & TipoDato, ex1.Message, Unir(scriptTablaVacia, "")))
                                             ok = False
                                         End Try
 
@@ -188,6 +188,9 @@ Partial Public Class Actualizador
             ' In console mode the error is rethrown with the method name as a prefix. Otherwise it
             ' is shown in a message box and the method returns.
             If pModoConsola Then
+                ScripterBD.Options.Bindings = tmpOpciones1
+                ScripterBD.Options.Default = tmpOpciones2
+                ScripterBD.Options.NoCollation = tmpOpciones3
                 Throw New Exception("Actualizador.ActualizaTipoDatoTabla:" & ex.Message)
             Else
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Actualizador.ActualizaTipoDatoTabla")

@@ -343,8 +343,8 @@ Partial Public Class Actualizador
 
                                 If Len(vSql) > 0 Then
                                     ' The right join keeps every client row. Rows with no match in
-                                    ' the source have a NULL key and are deleted.
-                                    pCnCliente.ExecuteSqlWithError("Delete Tbd From [" & vDondeVa & "]..[" & vNombre & "] Tbo Right Join [" & vNombre & "] Tbd On " & vSql & " Where Tbd.[" & vCamposDelete & "] Is Null")
+                                    ' the source have a NULL source key and are deleted.
+                                    pCnCliente.ExecuteSqlWithError("Delete Tbd From [" & vDondeVa & "]..[" & vNombre & "] Tbo Right Join [" & vNombre & "] Tbd On " & vSql & " Where Tbo.[" & vCamposDelete & "] Is Null")
                                 End If
 
                                 pCnCliente.ExecuteSqlWithError("Alter Table [" & vNombre & "] Enable Trigger All")
@@ -371,11 +371,14 @@ Partial Public Class Actualizador
 
                         Dim vEp As ExtendedProperty
 
-                        For Each vEp In vTable.ExtendedProperties
-                            Dim vNameProp = vTable.Name + "." + vEp.Name
-                            Dim vScriptProp As StringCollection = vEp.Script(ScripterBD.Options)
-                            pScriptsPropiedadesExtendidas.Add(vNameProp, vScriptProp)
-                        Next
+                        ' A table missing from the reference database has nothing to collect.
+                        If vTable IsNot Nothing Then
+                            For Each vEp In vTable.ExtendedProperties
+                                Dim vNameProp = vTable.Name + "." + vEp.Name
+                                Dim vScriptProp As StringCollection = vEp.Script(ScripterBD.Options)
+                                pScriptsPropiedadesExtendidas.Add(vNameProp, vScriptProp)
+                            Next
+                        End If
                     End If
                 Next
             End If
@@ -517,11 +520,15 @@ Partial Public Class Actualizador
                     If gModo = eModoEjecucion.eModoCrear AndAlso Not CBool(vRow.Item("Borrar_Si_Existe")) Then
                         Dim vProc = pSMOVacia.StoredProcedures(vNombre)
                         Dim vEp As ExtendedProperty
-                        For Each vEp In vProc.ExtendedProperties
-                            Dim vNameProp = vProc.Name + "." + vEp.Name
-                            Dim vScriptProp As StringCollection = vEp.Script(ScripterBD.Options)
-                            pScriptsPropiedadesExtendidas.Add(vNameProp, vScriptProp)
-                        Next
+                        ' A procedure missing from the reference database has nothing to
+                        ' collect.
+                        If vProc IsNot Nothing Then
+                            For Each vEp In vProc.ExtendedProperties
+                                Dim vNameProp = vProc.Name + "." + vEp.Name
+                                Dim vScriptProp As StringCollection = vEp.Script(ScripterBD.Options)
+                                pScriptsPropiedadesExtendidas.Add(vNameProp, vScriptProp)
+                            Next
+                        End If
                     End If
                     vContador = vContador + 1
                 Next

@@ -116,18 +116,21 @@ Partial Public Class Actualizador
                     If gModo = eModoEjecucion.eModoCrear AndAlso Not CBool(mRow("Borrar_Si_Existe")) Then
                         ' SMO reaches triggers through their parent table, so the table name is
                         ' read from the reference database. This runs even when the trigger was
-                        ' kept, not recreated.
+                        ' kept, not recreated. A trigger missing from the reference database
+                        ' has no parent table there and nothing to collect.
                         Dim mTrigger As String = pCnVacia.Valor(String.Format("SELECT OBJECT_NAME(parent_id) FROM sys.triggers WHERE name={0}", Util.SQLString(mName)))
-                        Dim mSmoTrigger As Trigger = pSMOVacia.Tables(mTrigger).Triggers(mName)
-                        For Each mEP As ExtendedProperty In mSmoTrigger.ExtendedProperties
-                            ' The key has the form object.property, for example
-                            ' "MyTrigger.MS_Description".
-                            Dim mKey As String = mSmoTrigger.Name & "." & mEP.Name
-                            Dim mValue As System.Collections.Specialized.StringCollection = mEP.Script(ScripterBD.Options)
-                            ' Dictionary.Add throws if the key is already present. That exception
-                            ' reaches the outer Catch and stops the remaining rows.
-                            pScriptsPropiedadesExtendidas.Add(mKey, mValue)
-                        Next
+                        If mTrigger IsNot Nothing Then
+                            Dim mSmoTrigger As Trigger = pSMOVacia.Tables(mTrigger).Triggers(mName)
+                            For Each mEP As ExtendedProperty In mSmoTrigger.ExtendedProperties
+                                ' The key has the form object.property, for example
+                                ' "MyTrigger.MS_Description".
+                                Dim mKey As String = mSmoTrigger.Name & "." & mEP.Name
+                                Dim mValue As System.Collections.Specialized.StringCollection = mEP.Script(ScripterBD.Options)
+                                ' Dictionary.Add throws if the key is already present. That exception
+                                ' reaches the outer Catch and stops the remaining rows.
+                                pScriptsPropiedadesExtendidas.Add(mKey, mValue)
+                            Next
+                        End If
                     End If
                     mNRegistros += 1
                 Next
@@ -313,14 +316,16 @@ Partial Public Class Actualizador
                     End If
                     mNRegistros += 1
                     ' Extended properties are collected only for functions that were updated or
-                    ' kept.
+                    ' kept, and that the reference database holds.
                     If mActualizado AndAlso gModo = eModoEjecucion.eModoCrear AndAlso Not CBool(mRow("Borrar_Si_Existe")) Then
                         Dim mSmoFunction As UserDefinedFunction = pSMOVacia.UserDefinedFunctions(mName)
-                        For Each mEP As ExtendedProperty In mSmoFunction.ExtendedProperties
-                            Dim mKey As String = mSmoFunction.Name & "." & mEP.Name
-                            Dim mValue As System.Collections.Specialized.StringCollection = mEP.Script(ScripterBD.Options)
-                            pScriptsPropiedadesExtendidas.Add(mKey, mValue)
-                        Next
+                        If mSmoFunction IsNot Nothing Then
+                            For Each mEP As ExtendedProperty In mSmoFunction.ExtendedProperties
+                                Dim mKey As String = mSmoFunction.Name & "." & mEP.Name
+                                Dim mValue As System.Collections.Specialized.StringCollection = mEP.Script(ScripterBD.Options)
+                                pScriptsPropiedadesExtendidas.Add(mKey, mValue)
+                            Next
+                        End If
                     End If
                 Next
             End If
@@ -417,11 +422,14 @@ Partial Public Class Actualizador
                     'si estamos en modo actualizador actualizamos los extendedproperties
                     If mActualizado AndAlso gModo = eModoEjecucion.eModoCrear AndAlso Not CBool(mRow("Borrar_Si_Existe")) Then
                         Dim mSmoView As View = pSMOVacia.Views(mName)
-                        For Each mEP As ExtendedProperty In mSmoView.ExtendedProperties
-                            Dim mKey As String = mSmoView.Name & "." & mEP.Name
-                            Dim mValue As System.Collections.Specialized.StringCollection = mEP.Script(ScripterBD.Options)
-                            pScriptsPropiedadesExtendidas.Add(mKey, mValue)
-                        Next
+                        ' A view missing from the reference database has nothing to collect.
+                        If mSmoView IsNot Nothing Then
+                            For Each mEP As ExtendedProperty In mSmoView.ExtendedProperties
+                                Dim mKey As String = mSmoView.Name & "." & mEP.Name
+                                Dim mValue As System.Collections.Specialized.StringCollection = mEP.Script(ScripterBD.Options)
+                                pScriptsPropiedadesExtendidas.Add(mKey, mValue)
+                            Next
+                        End If
                     End If
                     mNRegistros += 1
                 Next

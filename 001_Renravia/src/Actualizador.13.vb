@@ -212,9 +212,9 @@ Partial Public Class Actualizador
                     pScript = ""
 
                     ' Passes the folder holding the package to deployment contributors, e.g.
-                    ' C:\Temp\abc\Cliente.dacpac gives dacPacPath="C:\Temp\abc". pFichero must
-                    ' contain a backslash, or Substring gets a negative length and throws.
-                    opt.AdditionalDeploymentContributorArguments = "dacPacPath=""" & pFichero.Substring(0, pFichero.LastIndexOf("\"c)) & """"
+                    ' C:\Temp\abc\Cliente.dacpac gives dacPacPath="C:\Temp\abc". A bare file name
+                    ' gives an empty folder.
+                    opt.AdditionalDeploymentContributorArguments = "dacPacPath=""" & System.IO.Path.GetDirectoryName(pFichero) & """"
 
                     If script Then
                         ' Script mode only fills pScript and leaves the client database unchanged.
@@ -306,9 +306,9 @@ Partial Public Class Actualizador
             ' Options come from <name>.publish.xml next to the package, or else from
             ' Externos.publish.xml in the same folder. With neither, pOpt keeps its current
             ' values.
-            If File.Exists(pFichero.Replace(".dacpac", ".publish.xml")) Then
+            If File.Exists(Path.ChangeExtension(pFichero, ".publish.xml")) Then
                 'Si tiene asociado fichero opciones lo leemos y actualizamos las opciones
-                pFicheroXml = pFichero.Replace(".dacpac", ".publish.xml")
+                pFicheroXml = Path.ChangeExtension(pFichero, ".publish.xml")
             ElseIf File.Exists(Path.Combine(Path.GetDirectoryName(pFichero), "Externos.publish.xml")) Then
                 pFicheroXml = Path.Combine(Path.GetDirectoryName(pFichero), "Externos.publish.xml")
             End If

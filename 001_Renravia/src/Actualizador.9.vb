@@ -192,8 +192,8 @@ Partial Public Class Actualizador
     End Function
 
     Private Sub ActualizaTipoDato(ByVal aRows As DataView, ByRef aMensajes As Collection)
-        ' Saves the scripter options so they can be restored at the end. The console-mode rethrow
-        ' leaves before that restore.
+        ' Saves the scripter options so they can be restored at the end, or before the console-mode
+        ' rethrow.
         Dim vScrppterActual As Boolean = ScripterBD.Options.Bindings
         Dim vScripterDefaultActual As Boolean = ScripterBD.Options.Default
         Dim vScriptCrearTipo As StringCollection
@@ -302,9 +302,7 @@ Partial Public Class Actualizador
                                         Next
 
                                     Catch ex As Exception
-                                        ' This logs the message of the failed drop-and-recreate
-                                        ' (e), not the message of this fallback.
-                                        aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "Tipo de Dato: " & vTabla, e.Message, Unir(vScriptVacia, "")))
+                                        aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "Tipo de Dato: " & vTabla, ex.Message, Unir(vScriptVacia, "")))
                                         vOkAplicada = False
                                     End Try
                                 End Try
@@ -345,6 +343,8 @@ Partial Public Class Actualizador
             End If
         Catch ex As Exception
             If pModoConsola Then
+                ScripterBD.Options.Bindings = vScrppterActual
+                ScripterBD.Options.Default = vScripterDefaultActual
                 Throw New Exception("Actualizador.ActualizaTipoDato:" & ex.Message)
             Else
                 MsgBox(ex.Message, vbExclamation, "Actualizador.ActualizaTipoDato")
