@@ -14,6 +14,7 @@ Public Class Generador
   Public ComparacionesOk As Boolean
   Public Event Estado(ByVal aMensaje As String, ByVal aProgreso As Integer)
   Shared pLocker As Object = New Object
+  Private pErrorHilos As Exception = Nothing
 
   ''' <summary>
   ''' Rows go to a caller-supplied table that must have a "Mensaje" column. When no table is passed,
@@ -275,13 +276,15 @@ Public Class Generador
         Dim vScriptSMO() As String = vScrSrv.Replace(vbCrLf & vbCrLf, vbCrLf).Replace(vbCrLf & vbCrLf, vbCrLf).Split(vbCrLf.ToCharArray())
 
         ' Only as many lines as SMO produced are walked. Stored lines past that count are not
-        ' compared.
+        ' compared. A shorter stored script is padded with Nothing, so an SMO line past its end is
+        ' reported as a mismatch.
+        If UBound(vScriptSP) < UBound(vScriptSMO) Then ReDim Preserve vScriptSP(UBound(vScriptSMO))
         For vLin As Integer = LBound(vScriptSMO) To UBound(vScriptSMO)
 
           ' The comparison ignores case in the current culture but not whitespace. The first
           ' differing line ends the check for this object, so each object adds at most one
           ' message.
-          If Not vScriptSP(vLin).Equals(vScriptSMO(vLin), StringComparison.CurrentCultureIgnoreCase) Then
+          If Not String.Equals(vScriptSP(vLin), vScriptSMO(vLin), StringComparison.CurrentCultureIgnoreCase) Then
             Dim vError2 As String = "El Script devuelto por SMO del default " & vDrv("Name").ToString & " no coincide con el generado por el proceso zActualizador_ComprobarGenerarVersion" & "(línea script " & CStr(vLin) & ", Script SMO = (" & vScriptSMO(vLin) & "), Script Proceso = (" & vScriptSP(vLin) & ")"
             vMensaje &= vbCrLf & vError2
             AgregaError(aDtErrores, vError2)
@@ -325,10 +328,11 @@ Public Class Generador
 
         Dim vScriptSP() As String = vDrv("Script").ToString.Split(vbCrLf.ToCharArray())
         Dim vScriptSMO() As String = vScrSrv.Replace(vbCrLf & vbCrLf, vbCrLf).Replace(vbCrLf & vbCrLf, vbCrLf).Split(vbCrLf.ToCharArray())
+        If UBound(vScriptSP) < UBound(vScriptSMO) Then ReDim Preserve vScriptSP(UBound(vScriptSMO))
 
         For vLin As Integer = LBound(vScriptSMO) To UBound(vScriptSMO)
 
-          If Not vScriptSP(vLin).Equals(vScriptSMO(vLin), StringComparison.CurrentCultureIgnoreCase) Then
+          If Not String.Equals(vScriptSP(vLin), vScriptSMO(vLin), StringComparison.CurrentCultureIgnoreCase) Then
             Dim vError2 As String = "El Script devuelto por SMO del tipo de dato " & vDrv("Name").ToString & " no coincide con el generado por el proceso zActualizador_ComprobarGenerarVersion" & " (línea script " & CStr(vLin) & ", Script SMO = (" & vScriptSMO(vLin) & "), Script Proceso = (" & vScriptSP(vLin) & ")"
             vMensaje &= vbCrLf & vError2
             AgregaError(aDtErrores, vError2)
@@ -359,10 +363,11 @@ Public Class Generador
 
         Dim vScriptSP() As String = vDrv("Script").ToString.Split(vbCrLf.ToCharArray())
         Dim vScriptSMO() As String = vScrSrv.Replace(vbCrLf & vbCrLf, vbCrLf).Replace(vbCrLf & vbCrLf, vbCrLf).Split(vbCrLf.ToCharArray())
+        If UBound(vScriptSP) < UBound(vScriptSMO) Then ReDim Preserve vScriptSP(UBound(vScriptSMO))
         Dim vDiferentes As Boolean = False
 
         For vLin As Integer = LBound(vScriptSMO) To UBound(vScriptSMO)
-          If Not vScriptSP(vLin).Equals(vScriptSMO(vLin), StringComparison.CurrentCultureIgnoreCase) Then
+          If Not String.Equals(vScriptSP(vLin), vScriptSMO(vLin), StringComparison.CurrentCultureIgnoreCase) Then
             vDiferentes = True
             Dim vError2 As String = "El Script devuelto por SMO de la tabla " & vDrv("Name").ToString & " no coincide con el generado por el proceso zActualizador_ComprobarGenerarVersion" & " (línea script " & CStr(vLin) & ", Script SMO = (" & vScriptSMO(vLin) & "), Script Proceso = (" & vScriptSP(vLin) & ")"
             vMensaje &= vbCrLf & vError2
@@ -405,9 +410,10 @@ Public Class Generador
 
         Dim vScriptSP() As String = vDrv("Script").ToString.Split(vbCrLf.ToCharArray())
         Dim vScriptSMO() As String = vScrSrv.Replace(vbCrLf & vbCrLf, vbCrLf).Replace(vbCrLf & vbCrLf, vbCrLf).Split(vbCrLf.ToCharArray())
+        If UBound(vScriptSP) < UBound(vScriptSMO) Then ReDim Preserve vScriptSP(UBound(vScriptSMO))
 
         For vLin As Integer = LBound(vScriptSMO) To UBound(vScriptSMO)
-          If Not vScriptSP(vLin).Equals(vScriptSMO(vLin), StringComparison.CurrentCultureIgnoreCase) Then
+          If Not String.Equals(vScriptSP(vLin), vScriptSMO(vLin), StringComparison.CurrentCultureIgnoreCase) Then
             Dim vError2 As String = "El Script devuelto por SMO de la Foreign Key " & vDrv("Name").ToString & " no coincide con el generado por el proceso zActualizador_ComprobarGenerarVersion" & " (línea script " & CStr(vLin) & ", Script SMO = (" & vScriptSMO(vLin) & "), Script Procso = (" & vScriptSP(vLin) & ")"
             vMensaje &= vbCrLf & vError2
             AgregaError(aDtErrores, vError2)
@@ -529,9 +535,9 @@ Public Class Generador
 
     Catch ex As Exception
       Console.WriteLine(ex.ToString)
-      ' This rethrow runs on the worker thread, so the Try in DameScriptsSMO_Tablas_FK does not
-      ' catch it.
-      Throw ex
+      ' A throw on the worker thread would end the process, so the exception is kept and
+      ' DameScriptsSMO_Tablas_FK throws it after the Join.
+      pErrorHilos = ex
     End Try
   End Sub
 
@@ -637,6 +643,9 @@ Public Class Generador
       pTablas = gCnVacia.DataTable("SELECT object_id,name FROM sys.objects WHERE type = 'U' AND is_ms_shipped=0")
 
       Console.WriteLine("Utilizando " & cntth & " hilos")
+      ' Each run starts from an empty dictionary, so a second comparison gets its own scripts.
+      pColScriptsTablasFK.Clear()
+      pErrorHilos = Nothing
       Dim ths(cntth - 1) As Threading.Thread
       ' la parte de IO es la que suponga más coste, incluso en un disco duro rápido. El disco SSD ayudaría mucho más a paralelizar con más hilos
       ' hay que conseguir que el IO sea rápido (E/S asíncrona si es posible, o bastantes hilos para coger bloqueos de E/S)
@@ -651,6 +660,7 @@ Public Class Generador
           ths(i).Join()
         End If
       Next
+      If pErrorHilos IsNot Nothing Then Throw pErrorHilos
 
       ' Join has waited for every worker, so the dictionary holds all tables that scripted without
       ' error.

@@ -29,9 +29,10 @@ Public Class frmComparacion
     ''' <summary>
     ''' Rebuilds both trees from gActualizador. Every origin node has a destination twin with the
     ''' same Name, and the event handlers find the pair by that Name. So each node added to one tree
-    ''' needs a node of the same Name in the other.
+    ''' needs a node of the same Name in the other. aDescartarDecisiones False keeps the choices made
+    ''' since the last accept.
     ''' </summary>
-    Public Sub RellenaDiferencias()
+    Public Sub RellenaDiferencias(Optional ByVal aDescartarDecisiones As Boolean = True)
         Try
             'Carga los grids para evitar fallos
             dgDifVacia.DataSource = gActualizador.DiferenciasVacia
@@ -188,8 +189,8 @@ Public Class frmComparacion
             If gActualizador.DiferenciasConflicto IsNot Nothing Then
                 ' RejectChanges returns every row to its last accepted values and drops rows added
                 ' since. Choices written by the AfterCheck handlers that were not yet accepted are
-                ' undone before the tree is rebuilt.
-                gActualizador.DiferenciasConflicto.RejectChanges() 'para despejar los cerrados
+                ' undone before the tree is rebuilt, unless aDescartarDecisiones is False.
+                If aDescartarDecisiones Then gActualizador.DiferenciasConflicto.RejectChanges() 'para despejar los cerrados
                 'variables
                 For Each row As DataRow In gActualizador.DiferenciasConflicto.Rows
                     Dim vNod As New TreeNode
@@ -318,6 +319,9 @@ Public Class frmComparacion
             Application.DoEvents()
 
         Catch ex As Exception
+            ' Without EndUpdate the trees would stay frozen and never repaint.
+            tvOrigen.EndUpdate()
+            tvDestino.EndUpdate()
             MsgBox("RellenaDiferencias:" & ex.Message)
 
         End Try
@@ -578,8 +582,8 @@ Public Class frmComparacion
     End Sub
 
     Private Sub chkMostrarTodas_CheckedChanged(sender As Object, e As EventArgs) Handles chkMostrarTodas.CheckedChanged
-        ' Any change to the box, including one made in code, rebuilds both trees and discards
-        ' unaccepted choices through RejectChanges.
-        RellenaDiferencias()
+        ' Any change to the box, including one made in code, rebuilds both trees and keeps the
+        ' choices made so far.
+        RellenaDiferencias(False)
     End Sub
 End Class

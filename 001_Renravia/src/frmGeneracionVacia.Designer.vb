@@ -493,7 +493,7 @@ Partial Class frmGeneracionVacia
         Me.txtComentariosDespues.Location = New System.Drawing.Point(102, 3)
         Me.txtComentariosDespues.Multiline = True
         Me.txtComentariosDespues.Name = "txtComentariosDespues"
-        Me.txtComentariosDespues.Size = New System.Drawing.Size(6980, 45)
+        Me.txtComentariosDespues.Size = New System.Drawing.Size(410, 45)
         Me.txtComentariosDespues.TabIndex = 1
         '
         'grdScriptsDespues

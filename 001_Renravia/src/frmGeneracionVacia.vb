@@ -271,6 +271,12 @@ Public Class frmGeneracionVacia
             pFrmAux.Dispose()
             pFrmAux = Nothing
         Catch ex As Exception
+            '' Cerrar Awaiting
+            If pFrmAux IsNot Nothing Then
+                pFrmAux.Close()
+                pFrmAux.Dispose()
+                pFrmAux = Nothing
+            End If
             MsgBox("mnuGenerar_Comprobar_Click" & ex.Message)
         End Try
     End Sub
