@@ -447,9 +447,8 @@ Partial Public Class Actualizador
         Try
             Dim dacPacVariables = New Dictionary(Of String, String)()
 
-            ' File.Open with only a mode opens for read and write without sharing, so the package
-            ' must be writable and not open elsewhere.
-            Using fs As FileStream = File.Open(pFichero, FileMode.Open)
+            ' The package is only read, so a read-only file opens too.
+            Using fs As FileStream = File.Open(pFichero, FileMode.Open, FileAccess.Read)
                 Dim dacPacArchive = Package.Open(fs)
 
                 Dim relativeModelUri As Uri = New Uri("/model.xml", UriKind.Relative)

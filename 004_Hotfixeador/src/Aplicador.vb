@@ -310,7 +310,7 @@ Public Class Aplicador
         Try
             Dim result As New Dictionary(Of String, String)
 
-            Using lPfichero As FileStream = File.Open(pFichero, FileMode.Open)
+            Using lPfichero As FileStream = File.Open(pFichero, FileMode.Open, FileAccess.Read)
 
                 ' Descomprimir el fichero dacpac (es un archivo zip)
                 Dim lDacPac As Package = Package.Open(lPfichero)

@@ -65,6 +65,19 @@ Public Class ReglasTests
     End Sub
 
     <Fact>
+    Public Sub AuditLog_FiltroDeTipos()
+        Dim vFichero As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        Dim vToken As New Auditoria.AuditToken(New Auditoria.AuditFileLog(True, vFichero), False, Nothing, Nothing, "u", "", True, False, False, "DataManagerReadError|DataManagerExecuteSQLError", "", False, "", False)
+        Dim vLog As New Auditoria.AuditLog(vToken)
+        vLog.Log(Auditoria.eAuditType.DataManagerReadError, "uno")
+        vLog.Log(Auditoria.eAuditType.DataManagerExecuteStoredError, "dos")
+        Dim vTexto As String = IO.File.ReadAllText(vFichero)
+        IO.File.Delete(vFichero)
+        Assert.Contains("Error DataManager Read : uno", vTexto)
+        Assert.DoesNotContain("dos", vTexto)
+    End Sub
+
+    <Fact>
     Public Sub ParseadorScriptPersonalizado_ErroresEnAError()
         Dim vError As String = Nothing
         Const cEstandar As String = "CREATE PROCEDURE dbo.p AS SELECT 1"
