@@ -30,19 +30,6 @@ Public Class ParseadorScriptPersonalizado
     Return lRes
   End Function
 
-  ''' <summary>
-  ''' Index of the AS that starts the body: the last AS before the body's first token. An AS of the
-  ''' header (a parameter's, EXECUTE AS) comes before it.
-  ''' </summary>
-  Private Shared Function AsDelCuerpo(aCreate As ProcedureStatementBodyBase) As Integer
-    Dim lCuerpo As TSqlFragment = If(If(CType(aCreate.StatementList, TSqlFragment), aCreate.MethodSpecifier), TryCast(TryCast(aCreate, FunctionStatementBody)?.ReturnType, SelectFunctionReturnType)?.SelectStatement)
-    Dim lToken As Integer = lCuerpo.FirstTokenIndex - 1
-    While aCreate.ScriptTokenStream(lToken).TokenType <> TSqlTokenType.As
-      lToken -= 1
-    End While
-    Return lToken
-  End Function
-
   ''' <summary>Procesa un Stored Procedure de base con un parseador de la version 130 para comparar con el script de cliente
   ''' y devuelve un Create Procedure con la versión de cliente, pero alterando el nombre a crear, por si el SP es cliente,
   ''' evitando así que en la comparación salgan diferencias falsas debidas a la presencia o no de SET ANSI_NULLS y QUOTED_IDENTIFIERS recomendadas en la versión 130
@@ -115,7 +102,7 @@ Public Class ParseadorScriptPersonalizado
             ' Copying starts at token 0 of the whole script, not at the statement's first token,
             ' so anything in that batch before CREATE is copied too. It stops at the AS of the
             ' body and does not append it; the client loop supplies the AS.
-            Dim lAsCuerpo As Integer = AsDelCuerpo(lActual)
+            Dim lAsCuerpo As Integer = Global.Hotfixeador.ParseadorScriptPersonalizado.AsDelCuerpo(lActual)
             For ind As Integer = 0 To lActual.LastTokenIndex
               Dim TipoToken As TSqlTokenType = lActual.ScriptTokenStream(ind).TokenType
               If ind = lAsCuerpo Then
@@ -134,7 +121,7 @@ Public Class ParseadorScriptPersonalizado
             ' Copying starts at the AS of the body, or at a block comment after CREATE, so a block
             ' comment written before that AS is kept and one before CREATE is not. It ends at the
             ' statement's last token, so anything after the statement is left out.
-            lAsCuerpo = AsDelCuerpo(lActual)
+            lAsCuerpo = Global.Hotfixeador.ParseadorScriptPersonalizado.AsDelCuerpo(lActual)
             For ind As Integer = lActual.FirstTokenIndex To lActual.LastTokenIndex
 
               Dim TipoToken As TSqlTokenType = lActual.ScriptTokenStream(ind).TokenType
@@ -228,7 +215,7 @@ Public Class ParseadorScriptPersonalizado
             Dim lActual As CreateFunctionStatement = lVaciaCreate
             ' For functions, the header up to AS includes the standard RETURNS clause and any WITH
             ' options, so the client's versions of those are dropped.
-            Dim lAsCuerpo As Integer = AsDelCuerpo(lActual)
+            Dim lAsCuerpo As Integer = Global.Hotfixeador.ParseadorScriptPersonalizado.AsDelCuerpo(lActual)
             For ind As Integer = 0 To lActual.LastTokenIndex
               Dim TipoToken As TSqlTokenType = lActual.ScriptTokenStream(ind).TokenType
               If ind = lAsCuerpo Then
@@ -244,7 +231,7 @@ Public Class ParseadorScriptPersonalizado
             'Estado en el que se ha encontrado el As
             lActual = lVaciaCliente
             Dim lHaEmpezado As Boolean = False
-            lAsCuerpo = AsDelCuerpo(lActual)
+            lAsCuerpo = Global.Hotfixeador.ParseadorScriptPersonalizado.AsDelCuerpo(lActual)
             For ind As Integer = lActual.FirstTokenIndex To lActual.LastTokenIndex
 
               Dim TipoToken As TSqlTokenType = lActual.ScriptTokenStream(ind).TokenType

@@ -237,9 +237,9 @@ Public Class ParseadorScriptPersonalizado
 
     ''' <summary>
     ''' Index of the AS that starts the body: the last AS before the body's first token. An AS of
-    ''' the header (a parameter's, EXECUTE AS) comes before it.
+    ''' the header (a parameter's, EXECUTE AS) comes before it. 001's parser uses it too.
     ''' </summary>
-    Private Shared Function AsDelCuerpo(ByVal aCreate As ProcedureStatementBodyBase) As Integer
+    Public Shared Function AsDelCuerpo(ByVal aCreate As ProcedureStatementBodyBase) As Integer
         Dim lCuerpo As TSqlFragment = If(If(CType(aCreate.StatementList, TSqlFragment), aCreate.MethodSpecifier), TryCast(TryCast(aCreate, FunctionStatementBody)?.ReturnType, SelectFunctionReturnType)?.SelectStatement)
         Dim lToken As Integer = lCuerpo.FirstTokenIndex - 1
         While aCreate.ScriptTokenStream(lToken).TokenType <> TSqlTokenType.As
