@@ -361,7 +361,7 @@ Partial Public Class Actualizador
                     ' Extended properties are collected only in create mode, keyed as
                     ' "Table.Property". A repeated key makes Dictionary.Add throw, which ends the
                     ' run through the outer Catch.
-                    If gModo = eModoEjecucion.eModoCrear AndAlso Not CBool(vRow.Item("Borrar_Si_Existe")) Then
+                    If gModo = eModoEjecucion.eModoCrear AndAlso (Not vRow.Row.Table.Columns.Contains("Borrar_Si_Existe") OrElse Not CBool(vRow.Item("Borrar_Si_Existe"))) Then
                         Dim vTable = pSMOVacia.Tables(vNombre)
                         If vTable Is Nothing Then
                             ' Retries with the trimmed name when the lookup with the name as
@@ -515,9 +515,8 @@ Partial Public Class Actualizador
                         vRow("ActualizadorOK") = True
                     End If
 
-                    ' Borrar_Si_Existe is read without a Contains check, so in create mode the
-                    ' column must exist.
-                    If gModo = eModoEjecucion.eModoCrear AndAlso Not CBool(vRow.Item("Borrar_Si_Existe")) Then
+                    ' Without a Borrar_Si_Existe column no row is marked, as above.
+                    If gModo = eModoEjecucion.eModoCrear AndAlso (Not vRow.Row.Table.Columns.Contains("Borrar_Si_Existe") OrElse Not CBool(vRow.Item("Borrar_Si_Existe"))) Then
                         Dim vProc = pSMOVacia.StoredProcedures(vNombre)
                         Dim vEp As ExtendedProperty
                         ' A procedure missing from the reference database has nothing to

@@ -113,7 +113,7 @@ Partial Public Class Actualizador
                         mRow("ActualizadorOK") = True
                     End If
                     'si estamos en modo actualizador actualizamos los extendedproperties
-                    If gModo = eModoEjecucion.eModoCrear AndAlso Not CBool(mRow("Borrar_Si_Existe")) Then
+                    If gModo = eModoEjecucion.eModoCrear AndAlso (Not mRow.Row.Table.Columns.Contains("Borrar_Si_Existe") OrElse Not CBool(mRow("Borrar_Si_Existe"))) Then
                         ' SMO reaches triggers through their parent table, so the table name is
                         ' read from the reference database. This runs even when the trigger was
                         ' kept, not recreated. A trigger missing from the reference database
@@ -317,7 +317,7 @@ Partial Public Class Actualizador
                     mNRegistros += 1
                     ' Extended properties are collected only for functions that were updated or
                     ' kept, and that the reference database holds.
-                    If mActualizado AndAlso gModo = eModoEjecucion.eModoCrear AndAlso Not CBool(mRow("Borrar_Si_Existe")) Then
+                    If mActualizado AndAlso gModo = eModoEjecucion.eModoCrear AndAlso (Not mRow.Row.Table.Columns.Contains("Borrar_Si_Existe") OrElse Not CBool(mRow("Borrar_Si_Existe"))) Then
                         Dim mSmoFunction As UserDefinedFunction = pSMOVacia.UserDefinedFunctions(mName)
                         If mSmoFunction IsNot Nothing Then
                             For Each mEP As ExtendedProperty In mSmoFunction.ExtendedProperties
@@ -420,7 +420,7 @@ Partial Public Class Actualizador
                     ' A failed recreate writes False here, unlike the trigger and function paths.
                     mRow("ActualizadorOK") = mActualizado
                     'si estamos en modo actualizador actualizamos los extendedproperties
-                    If mActualizado AndAlso gModo = eModoEjecucion.eModoCrear AndAlso Not CBool(mRow("Borrar_Si_Existe")) Then
+                    If mActualizado AndAlso gModo = eModoEjecucion.eModoCrear AndAlso (Not mRow.Row.Table.Columns.Contains("Borrar_Si_Existe") OrElse Not CBool(mRow("Borrar_Si_Existe"))) Then
                         Dim mSmoView As View = pSMOVacia.Views(mName)
                         ' A view missing from the reference database has nothing to collect.
                         If mSmoView IsNot Nothing Then
