@@ -236,9 +236,10 @@ Module Program
 
             Console.WriteLine(Assembly.GetExecutingAssembly.GetName.Name + If(Is64BitEnvironment(), " (x64) ", " (x86) ") + " - v" + Assembly.GetExecutingAssembly.GetName.Version.ToString)
 
-            ' The value after /p is the password, which is not shown.
+            ' The values after /p, /scs and /tcs (the password, and connection strings that may
+            ' hold one) are not shown.
             For nContador = 0 To args.Length - 1
-                Console.WriteLine(If(nContador > 0 AndAlso String.Compare(args(nContador - 1), "/p", True) = 0, "********", args(nContador)))
+                Console.WriteLine(If(nContador > 0 AndAlso {"/p", "/scs", "/tcs"}.Contains(args(nContador - 1).ToLower), "********", args(nContador)))
             Next
 
             ' Options meant for one mode are accepted in any mode and simply go unused by the
