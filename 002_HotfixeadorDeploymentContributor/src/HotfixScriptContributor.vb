@@ -94,7 +94,7 @@ Public Class HotfixScriptContributor
             ' Only the first type creation statement in the step is used.
             If createStatement Is Nothing Then Throw New InvalidOperationException("No se encontró statement de creación para el tipo")
 
-            Dim nombreTipo As String = CType(createStatement.Name, MultiPartIdentifier).Identifiers.Last.Value
+            Dim nombreTipo As String = createStatement.Name.Identifiers.Last.Value
             Dim dataType As SqlDataTypeReference = createStatement.DataType
 
             Dim descrip As String = Nothing
@@ -109,15 +109,15 @@ Public Class HotfixScriptContributor
             ' Example: EXEC ZCambiaTipoDatoTabla 'MyCode','varchar(20)','NOT NULL',0,''
             Dim paso As String = $"EXEC ZCambiaTipoDatoTabla '{nombreTipo}','{descrip}','{nulo}',0,'{nuevoDefault}' "
 
-            Dim step1 As New ZCambiaTipoDatoTablaStep(paso)
+            Dim resultado As New ZCambiaTipoDatoTablaStep(paso)
 
-            step1.TipoDatoOld = nombreTipo
-            step1.Descrip = descrip
-            step1.TipoNull = nulo
-            step1.IgnorarErrores = False
-            step1.NuevoDefault = nuevoDefault
+            resultado.TipoDatoOld = nombreTipo
+            resultado.Descrip = descrip
+            resultado.TipoNull = nulo
+            resultado.IgnorarErrores = False
+            resultado.NuevoDefault = nuevoDefault
 
-            Return step1
+            Return resultado
         Catch ex As Exception
             Throw
         End Try
@@ -130,7 +130,7 @@ Public Class HotfixScriptContributor
 
             If createStatement Is Nothing Then Throw New InvalidOperationException("No se encontró statement de creación para el tipo")
 
-            Dim nombre As String = CType(createStatement.Name, MultiPartIdentifier).Identifiers.Last.Value
+            Dim nombre As String = createStatement.Name.Identifiers.Last.Value
             Dim definicion As TableDefinition = createStatement.Definition
             Dim contenido As New StringBuilder
             For Each colDef As ColumnDefinition In definicion.ColumnDefinitions
@@ -215,7 +215,6 @@ Public Class HotfixScriptContributor
             ' The type and name are compared case-sensitively against the model's full name
             ' string.
             tipoDato = (deployContext.Source.GetObjects(DacQueryScopes.All).Where(Function(o) o.ObjectType.Name.Equals(type) AndAlso o.Name.ToString.Equals(name))).FirstOrDefault
-            If tipoDato Is Nothing Then tipoDato = (deployContext.Source.GetObjects(DacQueryScopes.All).Where(Function(o) o.ObjectType.Name.Equals(type) AndAlso o.Name.ToString.Equals(name))).FirstOrDefault
 
             If tipoDato IsNot Nothing Then
                 ' The extended property name is compared case-insensitively.
@@ -516,29 +515,26 @@ Public Class HotfixScriptContributor
     End Function
     Private Function GetZInsertaCampoTablaScript(aTable As TSqlObject, aTableDef As TableDefinition, aColumn As String) As String
         Try
-            Dim step1 As ZInsertaCampoTablaStep = GetZInsertaCampoTablaStep(aTable, aTableDef, aColumn)
+            Dim paso As ZInsertaCampoTablaStep = GetZInsertaCampoTablaStep(aTable, aTableDef, aColumn)
             ' All generated parts are joined with no separator and every line break becomes a tab,
             ' so the whole EXEC stays on a single line of the script.
-            Dim ssql As String = String.Join(String.Empty, step1.GenerateTSQL.ToArray).Replace(vbCrLf, vbTab).Replace(vbCr, vbTab).Replace(vbLf, vbTab)
-            Return ssql
+            Return String.Join(String.Empty, paso.GenerateTSQL.ToArray).Replace(vbCrLf, vbTab).Replace(vbCr, vbTab).Replace(vbLf, vbTab)
         Catch ex As Exception
             Throw New InvalidOperationException("HotfixScriptContributor.GetZinsertaCampoString:" & ex.Message, ex)
         End Try
     End Function
     Private Function GetZCambiaTipoDatoCampoTablaScript(aTable As TSqlObject, aTableDef As TableDefinition, aColumn As TSqlObject) As String
         Try
-            Dim step1 As ZCambiaTipoDatoCampoTablaStep = GetZCambiaTipoDatoCampoTablaStep(aTable, aTableDef, aColumn)
-            Dim ssql As String = String.Join(String.Empty, step1.GenerateTSQL.ToArray).Replace(vbCrLf, vbTab).Replace(vbCr, vbTab).Replace(vbLf, vbTab)
-            Return ssql
+            Dim paso As ZCambiaTipoDatoCampoTablaStep = GetZCambiaTipoDatoCampoTablaStep(aTable, aTableDef, aColumn)
+            Return String.Join(String.Empty, paso.GenerateTSQL.ToArray).Replace(vbCrLf, vbTab).Replace(vbCr, vbTab).Replace(vbLf, vbTab)
         Catch ex As Exception
             Throw New InvalidOperationException("HotfixScriptContributor.GetZCambiaTipoDatoCampoTablaScript:" & ex.Message, ex)
         End Try
     End Function
     Private Function GetZCambiaPKTablaScript(aTable As TableDefinition, aPrimaryKey As TSqlObject) As String
         Try
-            Dim step1 As ZCambiaPKTablaStep = GetZCambiaPKTablaStep(aTable, aPrimaryKey)
-            Dim ssql As String = String.Join(String.Empty, step1.GenerateTSQL.ToArray).Replace(vbCrLf, vbTab).Replace(vbCr, vbTab).Replace(vbLf, vbTab)
-            Return ssql
+            Dim paso As ZCambiaPKTablaStep = GetZCambiaPKTablaStep(aTable, aPrimaryKey)
+            Return String.Join(String.Empty, paso.GenerateTSQL.ToArray).Replace(vbCrLf, vbTab).Replace(vbCr, vbTab).Replace(vbLf, vbTab)
         Catch ex As Exception
             Throw New InvalidOperationException("HotfixScriptContributor.GetZCambiaTipoDatoCampoTablaScript:" & ex.Message, ex)
         End Try
@@ -551,20 +547,14 @@ Public Class HotfixScriptContributor
             'Check if exists new columns
             'Check if exists modified columns
             Dim sb As New StringBuilder
-            Dim tipo As String = Nothing
             Dim impreso As Boolean = False
-            Dim execut As Boolean = False
-            tipo = "U"
             Dim finIf As Integer = -1
-            sb.AppendLine($"IF NOT EXISTS(SELECT 1 FROM sys.objects WHERE type=N'{tipo}' AND name=N'{createStep.SourceElement.Name.Parts.Last.ToString}') BEGIN")
+            sb.AppendLine($"IF NOT EXISTS(SELECT 1 FROM sys.objects WHERE type=N'U' AND name=N'{createStep.SourceElement.Name.Parts.Last.ToString}') BEGIN")
             For Each ssql As String In createStep.GenerateTSQL
                 If impreso = False AndAlso ssql.Equals("GO") Then
                     sb.AppendLine("END")
                     finIf = sb.Length
                     impreso = True
-                ElseIf execut AndAlso ssql.Contains("CREATE ") Then
-                    ssql = $"EXEC('{vbCrLf}" & ssql.Replace("'", "''") & $"{vbCrLf}'){vbCrLf}"
-                    execut = False
                 End If
                 sb.AppendLine(ssql)
             Next
@@ -599,7 +589,6 @@ Public Class HotfixScriptContributor
                 sb.AppendLine(GetZCambiaTipoDatoCampoTablaScript(tab, tabDef, actCol))
                 sb.AppendLine("END")
             Next
-            tab.GetChildren(DacQueryScopes.All)
 
             Dim primaryKey As TSqlObject = tab.GetChildren(DacQueryScopes.All).
                 Where(Function(c) c.ObjectType.Name.Equals("PrimaryKeyConstraint")).

@@ -46,7 +46,7 @@ Public Class ReferenciasFaltantesContributor
                 [step] = [step].Next
 
                 If TypeOf currentStep Is CreateElementStep Then
-                    Dim createStep As CreateElementStep = (CType(currentStep, CreateElementStep))
+                    Dim createStep As CreateElementStep = CType(currentStep, CreateElementStep)
                     Dim script = TryCast(createStep.Script, TSqlScript)
                     For Each lBatch As TSqlBatch In script.Batches
                         For Each lStatement As TSqlStatement In lBatch.Statements
@@ -58,7 +58,7 @@ Public Class ReferenciasFaltantesContributor
                                 ' The visitor walks the whole script, not just this statement. A
                                 ' second matching statement in the same step finds the column
                                 ' types already set and skips them.
-                                CType(createStep, DeploymentScriptDomStep).Script.Accept(lVisitor)
+                                createStep.Script.Accept(lVisitor)
                                 If lVisitor.Messages IsNot Nothing Then
                                     For Each msg In lVisitor.Messages
                                         PublishMessage(msg)
@@ -71,7 +71,7 @@ Public Class ReferenciasFaltantesContributor
                                 End If
                                 ' As above, a constraint whose ReferenceTableName was set on an
                                 ' earlier pass is skipped on the next one.
-                                CType(createStep, DeploymentScriptDomStep).Script.Accept(lVisitor)
+                                createStep.Script.Accept(lVisitor)
                                 If lVisitor.Messages IsNot Nothing Then
                                     For Each msg In lVisitor.Messages
                                         PublishMessage(msg)
@@ -338,7 +338,7 @@ Public Class AlterTableAddTableElementStatementVisitor
     Sub New()
     End Sub
 
-    Private Sub AddMesage(aMsg As ExtensibilityError)
+    Private Sub AddMessage(aMsg As ExtensibilityError)
         If Messages Is Nothing Then Messages = New List(Of ExtensibilityError)
         Messages.Add(aMsg)
     End Sub
@@ -387,7 +387,7 @@ Public Class AlterTableAddTableElementStatementVisitor
                         For Each lColumn As String In stReferencedTableColumns
                             lConstraint.ReferencedTableColumns.Add(New Identifier() With {.Value = lColumn})
                         Next
-                        AddMesage(New ExtensibilityError($"ZenneDorDeployment:Scriptado de {ConstraintName} procesado correctamente", Severity.Message))
+                        AddMessage(New ExtensibilityError($"ZenneDorDeployment:Scriptado de {ConstraintName} procesado correctamente", Severity.Message))
 
                     End If
                 End If
