@@ -36,15 +36,15 @@ Module Program
 
             Dim strRutaSrcHF As String = Nothing
             Dim strRutaDstHF As String = Nothing
-            Dim strFicheroDacpac As String = Nothing
+            Dim strRutaScripts As String = Nothing
             Dim strFicheroScriptHF As String = Nothing
-            Dim bHotFixFical As Boolean = False
-            Dim strAreaHotfix As String = Nothing
-            Dim bExcluyeEstaticos As Boolean = False
+            Dim bHotFixForzado As Boolean = False
+            Dim strFicheroDacpac As String = Nothing
+            Dim bErrorEnDiferencia As Boolean = False
             Dim strHotfixVersion As String = Nothing
-            Dim strScriptCodeSigning As String = Nothing
-            Dim strTmpCodeSigning As String = Nothing
-            Dim strScriptAdministrationOracle As String = Nothing
+            Dim strConexionOrigen As String = Nothing
+            Dim strConexionDestino As String = Nothing
+            Dim strStaticDataActualizadorObjetos As String = Nothing
             ' These defaults apply whenever /sdt or /tdt is absent or has no value after it.
             Dim iTimeoutDacpac As Integer = 60
             Dim iTimeoutDatos As Integer = 60
@@ -56,7 +56,7 @@ Module Program
             Dim strBasedatos As String = Nothing
             Dim strUsuario As String = Nothing
             Dim strPassword As String = Nothing
-            Dim bDropear As Boolean = False
+            Dim bConexionWindows As Boolean = False
             Dim bCrear As Boolean = False
 
             ' Procedimiento Global de Tratamiento de Entrada de Parametros
@@ -124,7 +124,7 @@ Module Program
 
                         If (String.Compare(strParametro, "/dd", True) = 0) Then
                             If args.Length - 1 >= nContador + 1 Then
-                                strFicheroDacpac = args(nContador + 1)
+                                strRutaScripts = args(nContador + 1)
                                 nContador = nContador + 1
                             End If
                         End If
@@ -144,37 +144,37 @@ Module Program
                         End If
 
                         If (String.Compare(strParametro, "/hf", True) = 0) Then
-                            bHotFixFical = False
+                            bHotFixForzado = False
                             If args.Length - 1 >= nContador + 1 Then
                                 ' Only the exact text "1" turns this on. "true", "01" or a missing
                                 ' value leave it False, and a repeated /hf overrides the earlier
                                 ' one.
-                                bHotFixFical = args(nContador + 1).Equals("1")
+                                bHotFixForzado = args(nContador + 1).Equals("1")
                                 nContador = nContador + 1
                             End If
                         End If
 
                         If (String.Compare(strParametro, "/ed", True) = 0) Then
-                            bExcluyeEstaticos = True
+                            bErrorEnDiferencia = True
                         End If
 
                         If (String.Compare(strParametro, "/scs", True) = 0) Then
                             If args.Length - 1 >= nContador + 1 Then
-                                strScriptCodeSigning = args(nContador + 1)
+                                strConexionOrigen = args(nContador + 1)
                                 nContador = nContador + 1
                             End If
                         End If
 
                         If (String.Compare(strParametro, "/tcs", True) = 0) Then
                             If args.Length - 1 >= nContador + 1 Then
-                                strTmpCodeSigning = args(nContador + 1)
+                                strConexionDestino = args(nContador + 1)
                                 nContador = nContador + 1
                             End If
                         End If
 
                         If (String.Compare(strParametro, "/sdao", True) = 0) Then
                             If args.Length - 1 >= nContador + 1 Then
-                                strScriptAdministrationOracle = args(nContador + 1)
+                                strStaticDataActualizadorObjetos = args(nContador + 1)
                                 nContador = nContador + 1
                             End If
                         End If
@@ -188,7 +188,7 @@ Module Program
                             ' flag.
                             If (String.Compare(strParametro, "/o", True) = 0) Then
                                 If args.Length - 1 >= nContador + 1 Then
-                                    strAreaHotfix = args(nContador + 1)
+                                    strFicheroDacpac = args(nContador + 1)
                                     nContador = nContador + 1
                                 End If
                             ElseIf (String.Compare(strParametro, "/script", True) = 0) Then
@@ -214,7 +214,7 @@ Module Program
                                     nContador = nContador + 1
                                 End If
                             ElseIf (String.Compare(strParametro, "/d", True) = 0) Then
-                                bDropear = True
+                                bConexionWindows = True
                             ElseIf (String.Compare(strParametro, "/hotfix", True) = 0) Then
                                 ' If several mode flags are given, the last one wins.
                                 gModo = eModoEjecucion.eModoHotFix
@@ -245,15 +245,15 @@ Module Program
             ' Options meant for one mode are accepted in any mode and simply go unused by the
             ' others.
             If (gModo = eModoEjecucion.eModoHotFix) Then
-                Dim hotfixeador As New Hotfixeador(strRutaSrcHF, strRutaDstHF, strFicheroDacpac, strHotfixVersion, bHotFixFical, strFicheroScriptHF, bExcluyeEstaticos, True, strScriptCodeSigning, strTmpCodeSigning, strScriptAdministrationOracle, iTimeoutDacpac, iTimeoutDatos, bGV4, bGV5)
+                Dim hotfixeador As New Hotfixeador(strRutaSrcHF, strRutaDstHF, strRutaScripts, strHotfixVersion, bHotFixForzado, strFicheroScriptHF, bErrorEnDiferencia, True, strConexionOrigen, strConexionDestino, strStaticDataActualizadorObjetos, iTimeoutDacpac, iTimeoutDatos, bGV4, bGV5)
                 hotfixeador.Generar()
                 Console.WriteLine("Hotfix generado con éxito")
             ElseIf (gModo = eModoEjecucion.eModoDacPac) Then
-                Dim aplicador As New Aplicador(strServidor, strBasedatos, strUsuario, strPassword, bDropear, strAreaHotfix, bGeneraScript, bCrear)
+                Dim aplicador As New Aplicador(strServidor, strBasedatos, strUsuario, strPassword, bConexionWindows, strFicheroDacpac, bGeneraScript, bCrear)
                 aplicador.AplicarHotfix()
             ElseIf gModo = eModoEjecucion.eModoProcesosPersonalizados Then
-                Dim dataProcessProcessor As New ModificadorProcesos(strServidor, strBasedatos, strUsuario, strPassword, bDropear, strAreaHotfix)
-                dataProcessProcessor.ActualizaParametrosPersonalizados()
+                Dim modificador As New ModificadorProcesos(strServidor, strBasedatos, strUsuario, strPassword, bConexionWindows, strFicheroDacpac)
+                modificador.ActualizaParametrosPersonalizados()
             Else
                 ' Reaching here means no mode flag was given. The exception takes the same path as
                 ' any other failure and sets the error exit code.
