@@ -65,7 +65,7 @@ Public Class ModificadorProcesos
             If (pCn.State <> ConnectionState.Open) Then
                 pCn.Open()
             End If
-            Dim ret As Object = cmd.ExecuteNonQuery()
+            cmd.ExecuteNonQuery()
             pCn.Close()
             cmd.Dispose()
         Catch ex As Exception
@@ -111,7 +111,7 @@ Public Class ModificadorProcesos
                             Return valor
                         End Function)
 
-            Console.WriteLine("Modificando cabeceras de procesos personalizables", 0)
+            Console.WriteLine("Modificando cabeceras de procesos personalizables")
             ' Failures are counted without stopping the loop. Every customizable object is
             ' attempted, and one exception is raised at the end if any of them failed.
             Dim lErrores As Boolean = False
@@ -132,7 +132,7 @@ Public Class ModificadorProcesos
                         Case "ScalarFunction", "TableValuedFunction"
                             lScriptResultado = ParseadorScriptPersonalizado.ProcesaFuncion(pVersion, DacObject.Name.Parts.Last(), lScriptProyecto, lScriptCliente, lError)
                         Case Else
-                            Console.WriteLine(String.Format("ERROR. Tipo de objeto {0} no válido para actualización de parametro", DacObject.ObjectType.Name), "")
+                            Console.WriteLine(String.Format("ERROR. Tipo de objeto {0} no válido para actualización de parametro", DacObject.ObjectType.Name))
                             lErrores = True
                     End Select
                     ' When processing fails, the result is Nothing and the error is set, so
@@ -178,29 +178,29 @@ Public Class ModificadorProcesos
             If Integer.TryParse(lVer, lVerInt) Then
                 Select Case lVerInt
                     Case 10
-                        Return SqlVersion.[Sql100]
+                        Return SqlVersion.Sql100
                     Case 11
-                        Return SqlVersion.[Sql110]
+                        Return SqlVersion.Sql110
                     Case 12
-                        Return SqlVersion.[Sql120]
+                        Return SqlVersion.Sql120
                     Case 13
-                        Return SqlVersion.[Sql130]
+                        Return SqlVersion.Sql130
                     Case 14
-                        Return SqlVersion.[Sql140]
+                        Return SqlVersion.Sql140
                     ' Any major version above 14 is treated as Sql150, the newest grammar that
                     ' GetParser maps.
                     Case Is > 14
-                        Return SqlVersion.[Sql150]
+                        Return SqlVersion.Sql150
                     Case Else
-                        Return SqlVersion.[Sql100]
+                        Return SqlVersion.Sql100
                 End Select
             Else
-                Return SqlVersion.[Sql100]
+                Return SqlVersion.Sql100
             End If
         Catch ex As Exception
             ' If the query or the parse fails, the oldest supported grammar is used instead of an
             ' error being raised.
-            Return SqlVersion.[Sql100]
+            Return SqlVersion.Sql100
         End Try
     End Function
 End Class
@@ -261,61 +261,61 @@ Public Class ParseadorScriptPersonalizado
     Public Shared Function ProcesaStoredProcedure(ByVal aVersion As SqlVersion, ByVal aObjeto As String, ByVal aScriptVacia As String _
                                      , ByVal aScriptCliente As String, ByRef aError As String) As String
         Try
-            Dim sr, sr2 As IO.StringReader
+            Dim srCliente, srEstandar As IO.StringReader
             Dim parser As TSqlParser
-            Dim errores, errores2 As IList(Of ParseError)
-            Dim tsqlScript, tSqlScript2 As TSqlScript
-            Dim createProcedureStatement1, createProcedureStatement2 As CreateProcedureStatement
+            Dim erroresCliente, erroresEstandar As IList(Of ParseError)
+            Dim scriptCliente, scriptEstandar As TSqlScript
+            Dim createProcedureEstandar, createProcedureCliente As CreateProcedureStatement
 
             'Obtenemos parser en base a la versión de SQL Server
-            sr = New IO.StringReader(aScriptCliente)
-            sr2 = New IO.StringReader(aScriptVacia)
+            srCliente = New IO.StringReader(aScriptCliente)
+            srEstandar = New IO.StringReader(aScriptVacia)
             parser = GetParser(aVersion)
 
             'Parseamos ambos textos
-            errores = Nothing
-            errores2 = Nothing
+            erroresCliente = Nothing
+            erroresEstandar = Nothing
             ' Both scripts are parsed with the grammar that matches the connected server, so
             ' syntax that server accepts will parse.
-            tsqlScript = parser.Parse(sr, errores)
-            tSqlScript2 = parser.Parse(sr2, errores2)
+            scriptCliente = parser.Parse(srCliente, erroresCliente)
+            scriptEstandar = parser.Parse(srEstandar, erroresEstandar)
 
             'Comprobamos errores
-            If errores IsNot Nothing AndAlso errores.Count > 0 Then
+            If erroresCliente IsNot Nothing AndAlso erroresCliente.Count > 0 Then
                 Throw New Exception(String.Format("Script de cliente no válido. Objeto: {0}, Línea: {1}, Columna: {2}, Mensaje: {3}" _
-                               , aObjeto, errores.First.Line, errores.First.Column, errores.First.Message))
+                               , aObjeto, erroresCliente.First.Line, erroresCliente.First.Column, erroresCliente.First.Message))
             End If
-            If errores2 IsNot Nothing AndAlso errores2.Count > 0 Then
+            If erroresEstandar IsNot Nothing AndAlso erroresEstandar.Count > 0 Then
                 Throw New Exception(String.Format("Script estándar no válido. Objeto: {0}, Línea: {1}, Columna: {2}, Mensaje: {3}" _
-                               , aObjeto, errores2.First.Line, errores2.First.Column, errores2.First.Message))
+                               , aObjeto, erroresEstandar.First.Line, erroresEstandar.First.Column, erroresEstandar.First.Message))
             End If
             ' The customer's definition must parse to exactly one batch. Only the statements in
             ' that batch are searched.
-            If tsqlScript.Batches.Count <> 1 Then
+            If scriptCliente.Batches.Count <> 1 Then
                 Throw New Exception("Script de cliente no válido. Debe contener un único batch")
             End If
 
             'Buscamos el statement que modifica el procedimiento en ambos scripts
-            createProcedureStatement1 = tSqlScript2.Batches.First.Statements.Where(Function(ss) TypeOf ss Is CreateProcedureStatement).FirstOrDefault
-            If createProcedureStatement1 Is Nothing Then
+            createProcedureEstandar = scriptEstandar.Batches.First.Statements.Where(Function(ss) TypeOf ss Is CreateProcedureStatement).FirstOrDefault
+            If createProcedureEstandar Is Nothing Then
                 Throw New Exception("Script estándar no válido. No se encontró statement CREATE PROCEDURE")
             End If
-            createProcedureStatement2 = Nothing
+            createProcedureCliente = Nothing
 
             'Recorremos statements del script de cliente para encontrar el statement de creación del procedimiento. Obtenemos el texto del cliente hasta el AS
             Dim sb As New Text.StringBuilder
 
-            For Each lBatch As TSqlBatch In tsqlScript.Batches
+            For Each lBatch As TSqlBatch In scriptCliente.Batches
                 For Each lStatement As TSqlStatement In lBatch.Statements
                     If TypeOf lStatement Is CreateProcedureStatement Then
-                        createProcedureStatement2 = lStatement
+                        createProcedureCliente = lStatement
                         'Statement de cabecera del procedimiento o función. Cogemos desde el inicio hasta el AS del cuerpo
-                        For lToken As Integer = 0 To AsDelCuerpo(createProcedureStatement1) - 1
-                            Select Case createProcedureStatement1.ScriptTokenStream.Item(lToken).TokenType
+                        For lToken As Integer = 0 To AsDelCuerpo(createProcedureEstandar) - 1
+                            Select Case createProcedureEstandar.ScriptTokenStream.Item(lToken).TokenType
                                 Case TSqlTokenType.Create
                                     sb.Append("ALTER")
                                 Case Else
-                                    sb.Append(createProcedureStatement1.ScriptTokenStream(lToken).Text)
+                                    sb.Append(createProcedureEstandar.ScriptTokenStream(lToken).Text)
                             End Select
                         Next
                         'Cogemos a partir del AS del cuerpo
@@ -324,22 +324,22 @@ Public Class ParseadorScriptPersonalizado
                         ' the body in its own statement through its last token. Everything else,
                         ' comments before CREATE and the customer's own header and parameters, is
                         ' dropped and replaced by the standard header built above.
-                        Dim lAsCuerpo As Integer = AsDelCuerpo(createProcedureStatement2)
-                        For lToken As Integer = createProcedureStatement2.FirstTokenIndex To createProcedureStatement2.LastTokenIndex
-                            Dim lTipoToken As TSqlTokenType = createProcedureStatement2.ScriptTokenStream(lToken).TokenType
+                        Dim lAsCuerpo As Integer = AsDelCuerpo(createProcedureCliente)
+                        For lToken As Integer = createProcedureCliente.FirstTokenIndex To createProcedureCliente.LastTokenIndex
+                            Dim lTipoToken As TSqlTokenType = createProcedureCliente.ScriptTokenStream(lToken).TokenType
                             If lInicioDefinicion Then
-                                sb.Append(createProcedureStatement2.ScriptTokenStream(lToken).Text)
+                                sb.Append(createProcedureCliente.ScriptTokenStream(lToken).Text)
                             ElseIf lToken = lAsCuerpo OrElse lTipoToken = TSqlTokenType.MultilineComment Then
                                 ' The first of these starts the body and is kept. Every later token
                                 ' is appended unchanged, whatever its type.
                                 lInicioDefinicion = True
-                                sb.Append(createProcedureStatement2.ScriptTokenStream(lToken).Text)
+                                sb.Append(createProcedureCliente.ScriptTokenStream(lToken).Text)
                             End If
                         Next
                     End If
                 Next
             Next
-            If createProcedureStatement2 Is Nothing Then
+            If createProcedureCliente Is Nothing Then
                 Throw New Exception("Script estándar no válido. No se encontró statement CREATE PROCEDURE")
             Else
                 'Devolvemos procedimiento modificado
@@ -366,77 +366,77 @@ Public Class ParseadorScriptPersonalizado
     Public Shared Function ProcesaFuncion(ByVal aVersion As SqlVersion, ByVal aObjeto As String, ByVal aScriptVacia As String _
                                      , ByVal aScriptCliente As String, ByRef aError As String) As String
         Try
-            Dim sr, sr2 As IO.StringReader
+            Dim srCliente, srEstandar As IO.StringReader
             Dim parser As TSqlParser
-            Dim errores, errores2 As IList(Of ParseError)
-            Dim tsqlScript, tSqlScript2 As TSqlScript
-            Dim createFunctionStatement1, createFunctionStatement2 As CreateFunctionStatement
+            Dim erroresCliente, erroresEstandar As IList(Of ParseError)
+            Dim scriptCliente, scriptEstandar As TSqlScript
+            Dim createFunctionEstandar, createFunctionCliente As CreateFunctionStatement
 
             'Obtenemos parser en base a la versión de SQL Server
-            sr = New IO.StringReader(aScriptCliente)
-            sr2 = New IO.StringReader(aScriptVacia)
+            srCliente = New IO.StringReader(aScriptCliente)
+            srEstandar = New IO.StringReader(aScriptVacia)
             parser = GetParser(aVersion)
 
             'Parseamos ambos textos
-            errores = Nothing
-            errores2 = Nothing
-            tsqlScript = parser.Parse(sr, errores)
-            tSqlScript2 = parser.Parse(sr2, errores2)
+            erroresCliente = Nothing
+            erroresEstandar = Nothing
+            scriptCliente = parser.Parse(srCliente, erroresCliente)
+            scriptEstandar = parser.Parse(srEstandar, erroresEstandar)
 
             'Comprobamos errores
-            If errores IsNot Nothing AndAlso errores.Count > 0 Then
+            If erroresCliente IsNot Nothing AndAlso erroresCliente.Count > 0 Then
                 Throw New Exception(String.Format("Script de cliente no válido. Objeto: {0}, Línea: {1}, Columna: {2}, Mensaje: {3}" _
-                               , aObjeto, errores.First.Line, errores.First.Column, errores.First.Message))
+                               , aObjeto, erroresCliente.First.Line, erroresCliente.First.Column, erroresCliente.First.Message))
             End If
-            If errores2 IsNot Nothing AndAlso errores2.Count > 0 Then
+            If erroresEstandar IsNot Nothing AndAlso erroresEstandar.Count > 0 Then
                 Throw New Exception(String.Format("Script estándar no válido. Objeto: {0}, Línea: {1}, Columna: {2}, Mensaje: {3}" _
-                               , aObjeto, errores2.First.Line, errores2.First.Column, errores2.First.Message))
+                               , aObjeto, erroresEstandar.First.Line, erroresEstandar.First.Column, erroresEstandar.First.Message))
             End If
-            If tsqlScript.Batches.Count <> 1 Then
+            If scriptCliente.Batches.Count <> 1 Then
                 Throw New Exception("Script de cliente no válido. Debe contener un único batch")
             End If
 
             'Buscamos el statement que modifica el procedimiento en ambos scripts
-            createFunctionStatement1 = tSqlScript2.Batches.First.Statements.Where(Function(ss) TypeOf ss Is CreateFunctionStatement).FirstOrDefault
-            If createFunctionStatement1 Is Nothing Then
+            createFunctionEstandar = scriptEstandar.Batches.First.Statements.Where(Function(ss) TypeOf ss Is CreateFunctionStatement).FirstOrDefault
+            If createFunctionEstandar Is Nothing Then
                 Throw New Exception("Script estándar no válido. No se encontró statement CREATE FUNCTION")
             End If
-            createFunctionStatement2 = Nothing
+            createFunctionCliente = Nothing
 
             'Recorremos statements del script de cliente para encontrar el statement de creación del procedimiento. Obtenemos el texto del cliente hasta el AS
             Dim sb As New Text.StringBuilder
 
-            For Each lBatch As TSqlBatch In tsqlScript.Batches
+            For Each lBatch As TSqlBatch In scriptCliente.Batches
                 For Each lStatement As TSqlStatement In lBatch.Statements
                     If TypeOf lStatement Is CreateFunctionStatement Then
-                        createFunctionStatement2 = lStatement
+                        createFunctionCliente = lStatement
                         'Statement de cabecera del procedimiento o función. Cogemos desde el inicio hasta el AS del cuerpo
-                        For lToken As Integer = 0 To AsDelCuerpo(createFunctionStatement1) - 1
-                            Select Case createFunctionStatement1.ScriptTokenStream.Item(lToken).TokenType
+                        For lToken As Integer = 0 To AsDelCuerpo(createFunctionEstandar) - 1
+                            Select Case createFunctionEstandar.ScriptTokenStream.Item(lToken).TokenType
                                 Case TSqlTokenType.Create
                                     sb.Append("ALTER")
                                 Case Else
-                                    sb.Append(createFunctionStatement1.ScriptTokenStream(lToken).Text)
+                                    sb.Append(createFunctionEstandar.ScriptTokenStream(lToken).Text)
                             End Select
                         Next
                         'Cogemos a partir del AS del cuerpo
                         Dim lInicioDefinicion As Boolean = False
-                        Dim lAsCuerpo As Integer = AsDelCuerpo(createFunctionStatement2)
-                        For lToken As Integer = createFunctionStatement2.FirstTokenIndex To createFunctionStatement2.LastTokenIndex
-                            Dim lTipoToken As TSqlTokenType = createFunctionStatement2.ScriptTokenStream(lToken).TokenType
+                        Dim lAsCuerpo As Integer = AsDelCuerpo(createFunctionCliente)
+                        For lToken As Integer = createFunctionCliente.FirstTokenIndex To createFunctionCliente.LastTokenIndex
+                            Dim lTipoToken As TSqlTokenType = createFunctionCliente.ScriptTokenStream(lToken).TokenType
                             If lInicioDefinicion Then
-                                sb.Append(createFunctionStatement2.ScriptTokenStream(lToken).Text)
+                                sb.Append(createFunctionCliente.ScriptTokenStream(lToken).Text)
                             ElseIf lToken = lAsCuerpo OrElse lTipoToken = TSqlTokenType.MultilineComment Then
                                 ' The first of these starts the body and is kept. Every later token
                                 ' is appended unchanged, whatever its type.
                                 lInicioDefinicion = True
-                                sb.Append(createFunctionStatement2.ScriptTokenStream(lToken).Text)
+                                sb.Append(createFunctionCliente.ScriptTokenStream(lToken).Text)
                             End If
                         Next
                     End If
                 Next
             Next
-            If createFunctionStatement2 Is Nothing Then
+            If createFunctionCliente Is Nothing Then
                 Throw New Exception("Script estándar no válido. No se encontró statement CREATE FUNCTION")
             Else
                 'Devolvemos procedimiento modificado
