@@ -211,7 +211,7 @@ Public Class Aplicador
             '-- Aplicamos el fichero
             Dim ds As DacServices = Nothing
             Try
-                Using pDacPac As DacPackage = DacPackage.Load(pFichero, DacSchemaModelStorageType.Memory)
+                Using lDacPac As DacPackage = DacPackage.Load(pFichero, DacSchemaModelStorageType.Memory)
 
                     ds = New DacServices(GetConnectionString())
                     ' This returns the same cached instance, so any values loaded from the publish
@@ -237,12 +237,12 @@ Public Class Aplicador
                     lOpt.AdditionalDeploymentContributorArguments = "dacPacPath=""" + Path.GetDirectoryName(pFichero) + """"
 
                     If pDacPacScript Then
-                        pScript = ds.GenerateDeployScript(pDacPac, pDatabase, lOpt)
+                        pScript = ds.GenerateDeployScript(lDacPac, pDatabase, lOpt)
                         Console.WriteLine(pScript)
                     Else
                         ' upgradeExisting is True, so an existing target database is updated in
                         ' place.
-                        ds.Deploy(pDacPac, pDatabase, True, lOpt)
+                        ds.Deploy(lDacPac, pDatabase, True, lOpt)
                     End If
 
                 End Using

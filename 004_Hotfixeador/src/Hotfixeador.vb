@@ -57,7 +57,7 @@ Public Class Hotfixeador
                    ByVal aHotFixFileName As String, _
                    ByVal aHotFixErrorOnDifference As Boolean, _
                    ByVal aDebug As Boolean, _
-                   ByVal aSourceConnectionSring As String, _
+                   ByVal aSourceConnectionString As String, _
                    ByVal aTargetConnectionString As String, _
                    ByVal aStaticDataActualizadorObjetosPath As String, _
                    ByVal aSourceTimeout As Integer, _
@@ -66,12 +66,12 @@ Public Class Hotfixeador
                    ByVal aGenerarVersion5 As Boolean)
         ' The source needs either an existing DACPAC or a non-empty connection string.
         If (aSourceDacPac Is Nothing OrElse Not IO.File.Exists(aSourceDacPac)) Then
-            If (aSourceConnectionSring Is Nothing OrElse aSourceConnectionSring.Length = 0) Then
+            If (aSourceConnectionString Is Nothing OrElse aSourceConnectionString.Length = 0) Then
                 Throw New InvalidOperationException("No se informó DACPAC o cadena de conexión origen")
             End If
         End If
         pSourceDacPac = aSourceDacPac
-        pSourceConnectionString = aSourceConnectionSring
+        pSourceConnectionString = aSourceConnectionString
         pSourceTimeOut = aSourceTimeout
         pTargetTimeOut = aTargetTimeout
 
@@ -329,8 +329,6 @@ Public Class Hotfixeador
         Try
 
             ' Reads pSourceModel, which must be loaded before this runs.
-            Dim target As TSqlModel = pSourceModel
-
             If version = VersionHotfix.HotfixVersionERP4 Then
                 writer.AppendLine(GetRecurso("cabecera_staticdata.sql"))
             Else
@@ -340,16 +338,16 @@ Public Class Hotfixeador
 
             ' Matches extended properties named RENRAVIA_DATO, comparing case-insensitively
             ' through ToUpper.
-            Dim q = target.GetObjects(DacQueryScopes.All, ModelSchema.ExtendedProperty).Where(Function(o) o.Name.Parts.Last.ToUpper.Equals("RENRAVIA_DATO"))
-            Dim staticata_tables As New List(Of String)
+            Dim q = pSourceModel.GetObjects(DacQueryScopes.All, ModelSchema.ExtendedProperty).Where(Function(o) o.Name.Parts.Last.ToUpper.Equals("RENRAVIA_DATO"))
+            Dim staticdata_tables As New List(Of String)
 
             Dim value As Object
             Dim statico As String
             Dim entre_corchetes As String
 
-            For Each ftable As TSqlObject In q
-                value = ftable.GetProperty(ExtendedProperty.Value)
-                If ftable IsNot Nothing Then
+            For Each propiedad As TSqlObject In q
+                value = propiedad.GetProperty(ExtendedProperty.Value)
+                If propiedad IsNot Nothing Then
                     ' Uppercases the value, then strips every leading 'N' and quote and every
                     ' trailing quote, so N'[x]H' becomes [X]H. A value that itself starts with
                     ' N loses that letter too.
@@ -363,7 +361,7 @@ Public Class Hotfixeador
                     If statico.Contains("H") Then
                         ' The third name part alone becomes the file name, so tables of the
                         ' same name in different schemas share one .sql file.
-                        staticata_tables.Add(ftable.Name.Parts(2))
+                        staticdata_tables.Add(propiedad.Name.Parts(2))
                     End If
                 End If
             Next
@@ -375,7 +373,7 @@ Public Class Hotfixeador
             ' only the one checked in the constructor.
             Dim directories As String() = Directory.GetDirectories(di.Parent.FullName, "staticdata", SearchOption.AllDirectories)
 
-            For Each static_table As String In staticata_tables
+            For Each static_table As String In staticdata_tables
                 Dim nombre_fichero As String = static_table + ".sql"
 
                 ' Counts "staticdata" folders that hold the file, not files. FirstOrDefault
@@ -417,17 +415,14 @@ Public Class Hotfixeador
     Private Sub AñadeScriptPreHotfix(writer As StringBuilder, aVersion4 As Boolean)
         Try
             If (Not pHotFixInputPreSqlFile Is Nothing) AndAlso File.Exists(pHotFixInputPreSqlFile) Then
-                Dim contenido = File.ReadAllText(pHotFixInputPreSqlFile)
-                writer.AppendLine(contenido)
+                writer.AppendLine(File.ReadAllText(pHotFixInputPreSqlFile))
             ElseIf (Not pHotFixInputPreSqlFileDatos Is Nothing) AndAlso File.Exists(pHotFixInputPreSqlFileDatos) Then
                 If (aVersion4) Then
-                    Dim contenidoEstructura = File.ReadAllText(pHotFixInputPreSqlFileEstructura)
-                    writer.AppendLine(contenidoEstructura)
+                    writer.AppendLine(File.ReadAllText(pHotFixInputPreSqlFileEstructura))
                 End If
                 ' The data file goes into both versions; the constructor requires the structure
                 ' file only for version 4.
-                Dim contenidoDatos = File.ReadAllText(pHotFixInputPreSqlFileDatos)
-                writer.AppendLine(contenidoDatos)
+                writer.AppendLine(File.ReadAllText(pHotFixInputPreSqlFileDatos))
             End If
         Catch ex As Exception
             Throw New InvalidOperationException("HotFix.AñadeScriptPreHotfix:" & ex.Message, ex)
@@ -445,8 +440,7 @@ Public Class Hotfixeador
             writer.AppendLine(data)
             ' The actualizador_objetos static data, when given, follows the post script.
             If pHotFixStaticDataActualizadorObjetosPath IsNot Nothing Then
-                Dim data2 As String = File.ReadAllText(pHotFixStaticDataActualizadorObjetosPath)
-                writer.AppendLine(data2)
+                writer.AppendLine(File.ReadAllText(pHotFixStaticDataActualizadorObjetosPath))
             End If
         Catch ex As Exception
             Throw New InvalidOperationException("HotFix.AñadeStaticData:" & ex.Message, ex)
@@ -512,14 +506,12 @@ Public Class Hotfixeador
     End Sub
 
 
-    Private Function GetRecurso(nombre As String)
-        Dim c
+    Private Function GetRecurso(nombre As String) As String
         ' Resources are looked up as "Hotfixeador." plus the name. An unknown name yields a
         ' null stream, and StreamReader then throws ArgumentNullException.
         Using stream As Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("Hotfixeador." & nombre)
             Using sr As New StreamReader(stream)
-                c = sr.ReadToEnd
-                Return c
+                Return sr.ReadToEnd
             End Using
         End Using
     End Function
