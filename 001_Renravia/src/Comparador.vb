@@ -1008,9 +1008,9 @@ Public Class Comparador
                 End If
                 ' Progress is raised only when the whole percentage changes. That gives about 100
                 ' events, for example, instead of one per row on a 20,000-row comparison.
-                Dim time As Integer = CInt(pValorComparacion / pTotalComparacion * 100)
+                Dim porcentaje As Integer = CInt(pValorComparacion / pTotalComparacion * 100)
                 pValorComparacion += 1
-                If time <> CInt(pValorComparacion / pTotalComparacion * 100) Then
+                If porcentaje <> CInt(pValorComparacion / pTotalComparacion * 100) Then
                     RaiseEvent ProgresoComparacion(pValorComparacion, pTotalComparacion)
                 End If
             Next
