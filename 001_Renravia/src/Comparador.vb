@@ -1466,16 +1466,16 @@ Public Class Comparador
                             Else
                                 cab = "ClaveOrigen"
                                 clave_ = "ClaveDestino"
-                                Dim odtOri As DataTable = Nothing
+                                Dim odtDes As DataTable = Nothing
                                 ' A table missing in the destination copy is created from the
                                 ' source schema, so the new rows have somewhere to go.
-                                odtOri = dsDes.Tables(oDReg("Tabla"))
-                                If odtOri Is Nothing Then
-                                    odtOri = dsOri.Tables(oDReg("Tabla").ToString).Clone()
-                                    dsDes.Tables.Add(odtOri)
+                                odtDes = dsDes.Tables(oDReg("Tabla"))
+                                If odtDes Is Nothing Then
+                                    odtDes = dsOri.Tables(oDReg("Tabla").ToString).Clone()
+                                    dsDes.Tables.Add(odtDes)
 
                                 End If
-                                Dim oReg As DataRow = odtOri.NewRow()
+                                Dim oReg As DataRow = odtDes.NewRow()
                                 Dim cc As String = "", boolTieneCC As Boolean = False, AutoInc As Boolean = False
 
                                 Dim PK() As DataColumn = CType(dsOri.Tables(oDReg("Tabla")), DataTable).PrimaryKey
@@ -1645,7 +1645,7 @@ Public Class Comparador
                                 ' relation values and its new id. Later inserts in this or the
                                 ' next pass can then resolve references to it through
                                 ' DameRegistroDestino.
-                                odtOri.Rows.Add(oReg)
+                                odtDes.Rows.Add(oReg)
                                 oDReg("OkOrigen") = 0
 
                                 If Not IsBlank(scriptA1) Then colScNuevoReg.Add(scriptA1)
