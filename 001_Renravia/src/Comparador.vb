@@ -1685,17 +1685,17 @@ Public Class Comparador
 
             ' Scripts are emitted as inserts, then updates, then deletes. Update subqueries that
             ' look up related rows by key therefore run after those rows have been inserted.
-            For Each scrpt1 As String In colScNuevoReg
-                aColScripts.Add(scrpt1)
+            For Each script As String In colScNuevoReg
+                aColScripts.Add(script)
             Next
 
-            For Each scrpt2 As String In colScModifReg
-                aColScripts.Add(scrpt2)
+            For Each script As String In colScModifReg
+                aColScripts.Add(script)
             Next
 
 
-            For Each scrpt2 As String In colScBorReg
-                aColScripts.Add(scrpt2)
+            For Each script As String In colScBorReg
+                aColScripts.Add(script)
             Next
 
             Return True
