@@ -144,7 +144,7 @@ Public Class Comparador
                         For Each arg As String In comArg
                             Dim cadAux As String = ""
                             If encSel Then
-                                cadAux = "zVersion_" & arg.ToString.ToLower
+                                cadAux = "zVersion_" & arg.ToLower
                                 encSel = False
                             End If
 
@@ -195,7 +195,7 @@ Public Class Comparador
                             For Each arg As String In comArg
                                 Dim cadAux As String = ""
                                 If encSel Then
-                                    cadAux = "zVersion_" & arg.ToString.ToLower
+                                    cadAux = "zVersion_" & arg.ToLower
                                     encSel = False
                                 End If
 
@@ -1340,9 +1340,9 @@ Public Class Comparador
                             ' The destination column type is preferred. The source type is used
                             ' when the table or the column does not exist in the destination.
                             If dsDes.Tables.Contains(oDReg("Tabla")) AndAlso dsDes.Tables(oDReg("Tabla")).Columns.Contains(oDReg("Campo").ToString) Then
-                                tipo = CType(CType(CType(dsDes.Tables(oDReg("Tabla")), DataTable).Columns(oDReg("Campo").ToString), DataColumn).DataType, Type)
+                                tipo = CType(dsDes.Tables(oDReg("Tabla")), DataTable).Columns(oDReg("Campo").ToString).DataType
                             Else
-                                tipo = CType(CType(CType(dsOri.Tables(oDReg("Tabla")), DataTable).Columns(oDReg("Campo").ToString), DataColumn).DataType, Type)
+                                tipo = CType(dsOri.Tables(oDReg("Tabla")), DataTable).Columns(oDReg("Campo").ToString).DataType
                             End If
 
 
@@ -1612,7 +1612,7 @@ Public Class Comparador
                                     ' copied into the in-memory row, except the generated key. Key
                                     ' filters built later for this row can then match it.
                                     If Not oDrCampo("ComparaValor") And Not oDrCampo("compararelacion") Then
-                                        If oDrCampo("Campo").ToString.ToLower <> cc.ToString.ToLower Then
+                                        If oDrCampo("Campo").ToString.ToLower <> cc.ToLower Then
                                             oReg(oDrCampo("Campo")) = oDRReg(oDrCampo("Campo"))
                                         End If
 
