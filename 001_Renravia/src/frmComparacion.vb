@@ -306,7 +306,6 @@ Public Class frmComparacion
 
                         Case Else
                             MsgBox("rellenadiferencias:tipo diferencia no implementada")
-                            Dim vNodOri As New TreeNode
 
                     End Select
                 Next
