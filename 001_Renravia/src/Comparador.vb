@@ -144,7 +144,7 @@ Public Class Comparador
                         For Each arg As String In comArg
                             Dim cadAux As String = ""
                             If encSel Then
-                                cadAux = "zVersion_" & arg.ToString.ToLower
+                                cadAux = "zVersion_" & arg.ToLower
                                 encSel = False
                             End If
 
@@ -195,7 +195,7 @@ Public Class Comparador
                             For Each arg As String In comArg
                                 Dim cadAux As String = ""
                                 If encSel Then
-                                    cadAux = "zVersion_" & arg.ToString.ToLower
+                                    cadAux = "zVersion_" & arg.ToLower
                                     encSel = False
                                 End If
 
@@ -1008,9 +1008,9 @@ Public Class Comparador
                 End If
                 ' Progress is raised only when the whole percentage changes. That gives about 100
                 ' events, for example, instead of one per row on a 20,000-row comparison.
-                Dim time As Integer = CInt(pValorComparacion / pTotalComparacion * 100)
+                Dim porcentaje As Integer = CInt(pValorComparacion / pTotalComparacion * 100)
                 pValorComparacion += 1
-                If time <> CInt(pValorComparacion / pTotalComparacion * 100) Then
+                If porcentaje <> CInt(pValorComparacion / pTotalComparacion * 100) Then
                     RaiseEvent ProgresoComparacion(pValorComparacion, pTotalComparacion)
                 End If
             Next
@@ -1340,9 +1340,9 @@ Public Class Comparador
                             ' The destination column type is preferred. The source type is used
                             ' when the table or the column does not exist in the destination.
                             If dsDes.Tables.Contains(oDReg("Tabla")) AndAlso dsDes.Tables(oDReg("Tabla")).Columns.Contains(oDReg("Campo").ToString) Then
-                                tipo = CType(CType(CType(dsDes.Tables(oDReg("Tabla")), DataTable).Columns(oDReg("Campo").ToString), DataColumn).DataType, Type)
+                                tipo = CType(dsDes.Tables(oDReg("Tabla")), DataTable).Columns(oDReg("Campo").ToString).DataType
                             Else
-                                tipo = CType(CType(CType(dsOri.Tables(oDReg("Tabla")), DataTable).Columns(oDReg("Campo").ToString), DataColumn).DataType, Type)
+                                tipo = CType(dsOri.Tables(oDReg("Tabla")), DataTable).Columns(oDReg("Campo").ToString).DataType
                             End If
 
 
@@ -1466,16 +1466,16 @@ Public Class Comparador
                             Else
                                 cab = "ClaveOrigen"
                                 clave_ = "ClaveDestino"
-                                Dim odtOri As DataTable = Nothing
+                                Dim odtDes As DataTable = Nothing
                                 ' A table missing in the destination copy is created from the
                                 ' source schema, so the new rows have somewhere to go.
-                                odtOri = dsDes.Tables(oDReg("Tabla"))
-                                If odtOri Is Nothing Then
-                                    odtOri = dsOri.Tables(oDReg("Tabla").ToString).Clone()
-                                    dsDes.Tables.Add(odtOri)
+                                odtDes = dsDes.Tables(oDReg("Tabla"))
+                                If odtDes Is Nothing Then
+                                    odtDes = dsOri.Tables(oDReg("Tabla").ToString).Clone()
+                                    dsDes.Tables.Add(odtDes)
 
                                 End If
-                                Dim oReg As DataRow = odtOri.NewRow()
+                                Dim oReg As DataRow = odtDes.NewRow()
                                 Dim cc As String = "", boolTieneCC As Boolean = False, AutoInc As Boolean = False
 
                                 Dim PK() As DataColumn = CType(dsOri.Tables(oDReg("Tabla")), DataTable).PrimaryKey
@@ -1612,7 +1612,7 @@ Public Class Comparador
                                     ' copied into the in-memory row, except the generated key. Key
                                     ' filters built later for this row can then match it.
                                     If Not oDrCampo("ComparaValor") And Not oDrCampo("compararelacion") Then
-                                        If oDrCampo("Campo").ToString.ToLower <> cc.ToString.ToLower Then
+                                        If oDrCampo("Campo").ToString.ToLower <> cc.ToLower Then
                                             oReg(oDrCampo("Campo")) = oDRReg(oDrCampo("Campo"))
                                         End If
 
@@ -1645,7 +1645,7 @@ Public Class Comparador
                                 ' relation values and its new id. Later inserts in this or the
                                 ' next pass can then resolve references to it through
                                 ' DameRegistroDestino.
-                                odtOri.Rows.Add(oReg)
+                                odtDes.Rows.Add(oReg)
                                 oDReg("OkOrigen") = 0
 
                                 If Not IsBlank(scriptA1) Then colScNuevoReg.Add(scriptA1)
@@ -1685,17 +1685,17 @@ Public Class Comparador
 
             ' Scripts are emitted as inserts, then updates, then deletes. Update subqueries that
             ' look up related rows by key therefore run after those rows have been inserted.
-            For Each scrpt1 As String In colScNuevoReg
-                aColScripts.Add(scrpt1)
+            For Each script As String In colScNuevoReg
+                aColScripts.Add(script)
             Next
 
-            For Each scrpt2 As String In colScModifReg
-                aColScripts.Add(scrpt2)
+            For Each script As String In colScModifReg
+                aColScripts.Add(script)
             Next
 
 
-            For Each scrpt2 As String In colScBorReg
-                aColScripts.Add(scrpt2)
+            For Each script As String In colScBorReg
+                aColScripts.Add(script)
             Next
 
             Return True
