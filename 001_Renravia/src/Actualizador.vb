@@ -124,7 +124,7 @@ Partial Public Class Actualizador
         End With
 
         Dim vString As String = Nothing
-        Dim vStringVacia As String = Nothing
+        Dim vStringCliente As String = Nothing
 
         Try
 
@@ -168,10 +168,9 @@ Partial Public Class Actualizador
                 ' be used in that mode.
                 If pModo <> eModoEjecucion.eModoGeneracionVacia Then
                     If aConexionWindows Then
-                        ' Despite its name, vStringVacia connects to the client database.
-                        vStringVacia = "Data Source=" & aServidor & ";Initial Catalog=" & aBBDDCliente & ";Trusted_Connection=Yes;TrustServerCertificate=True;Encrypt=False"
+                        vStringCliente = "Data Source=" & aServidor & ";Initial Catalog=" & aBBDDCliente & ";Trusted_Connection=Yes;TrustServerCertificate=True;Encrypt=False"
                     Else
-                        vStringVacia = "Data Source=" & aServidor & ";Initial Catalog=" & aBBDDCliente & ";Persist Security Info=True;User ID=" & aUsuario & ";Password=" & aContraseña & ";TrustServerCertificate=True;Encrypt=False"
+                        vStringCliente = "Data Source=" & aServidor & ";Initial Catalog=" & aBBDDCliente & ";Persist Security Info=True;User ID=" & aUsuario & ";Password=" & aContraseña & ";TrustServerCertificate=True;Encrypt=False"
                     End If
 
                     If pModo = eModoEjecucion.eModoCrear Then
@@ -181,7 +180,7 @@ Partial Public Class Actualizador
                         Dim vDb As New DatabaseHelper
                         If Not vDb.CreaBaseDeDatos(pBBDDCliente, vString, False, True) Then Throw New Exception("Error creando base de datos")
                     End If
-                    pCnCliente = New DataManager(vStringVacia, eDBType.SQL, pAuditor, True, Nothing)
+                    pCnCliente = New DataManager(vStringCliente, eDBType.SQL, pAuditor, True, Nothing)
                     pCnCliente.Timeout = 5400
                     ' When creating, pSMOCliente stays Nothing and no ANSI_WARNINGS setting is
                     ' sent.
