@@ -34,7 +34,7 @@ Partial Public Class Actualizador
             Dim vProductoVersion As String = Util.VGetString(pCnVacia.Valor("SELECT Valor FROM LORNEVAN_Configuracion WHERE Parametro = 'PRODUCTO_VERSION'"))
 
             ' In any mode other than updating or creating, vVersionCliente stays Nothing and the
-            ' check at 84 throws.
+            ' version check below throws.
             If gModo = eModoEjecucion.eModoActualizar Then
                 vVersionCliente = Util.VGetString(pCnCliente.Valor("SELECT Valor FROM LORNEVAN_Configuracion WHERE Parametro = 'VERSION'"))
             Else
@@ -201,7 +201,7 @@ Partial Public Class Actualizador
                 vNumeroErrores = CuentaErrores()
 
                 ' True runs the earlier scripts for the span from the client version to the
-                ' empty-database version, and False at 258 runs the later ones.
+                ' empty-database version, and False in the later-scripts step runs the later ones.
                 If gModo = eModoEjecucion.eModoActualizar Then EjecutaScripts(vVersionCliente, vVersionVacia, True)
 
                 ActualizaEstado("", 0)
@@ -416,7 +416,7 @@ Partial Public Class Actualizador
 
 
                     ' Only the collection integrity check sets vHayError. An error from the final
-                    ' zRecompilaTodo at 351 still marks the step done and sends the mail.
+                    ' zRecompilaTodo above still marks the step done and sends the mail.
                     If vHayError = False Then
                         pOpciones.Recompilacion = True
                         EnviaCorreo()
