@@ -9,7 +9,7 @@ Partial Public Class Actualizador
 
     Private Function CreaBaseDeDatos() As Boolean
         Dim intercalacion As String = ""
-        Dim ConnectString As String = ""
+        Dim Operacion As String = ""
         Try
 
             Try
@@ -41,7 +41,7 @@ Partial Public Class Actualizador
 
             ' The text marks how far the method got. It appears in the message box and stays empty
             ' if the failure happens earlier.
-            ConnectString = "New DataManager"
+            Operacion = "New DataManager"
             If My.Settings.ConexionWindows Then
                 pCnTmp = New DataManager("Data Source=" & pServidor & ";Initial Catalog=" & pBBDDTmp & ";Trusted_Connection=Yes;", 0, Nothing, True, Nothing)
             Else
@@ -56,7 +56,7 @@ Partial Public Class Actualizador
             If pModoConsola Then
                 Throw New Exception("Actualizador.CreaBaseDeDatos:" & ex.Message)
             Else
-                MsgBox("CreaBaseDeDatos:" & ex.Message & " (" & ConnectString & ")")
+                MsgBox("CreaBaseDeDatos:" & ex.Message & " (" & Operacion & ")")
             End If
             Return False
         End Try
