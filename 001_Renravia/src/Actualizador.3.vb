@@ -43,9 +43,9 @@ Partial Public Class Actualizador
             ' if the failure happens earlier.
             Operacion = "New DataManager"
             If My.Settings.ConexionWindows Then
-                pCnTmp = New DataManager("Data Source=" & pServidor & ";Initial Catalog=" & pBBDDTmp & ";Trusted_Connection=Yes;", 0, Nothing, True, Nothing)
+                pCnTmp = New DataManager("Data Source=" & pServidor & ";Initial Catalog=" & pBBDDTmp & ";Trusted_Connection=Yes;", eDBType.SQL, Nothing, True, Nothing)
             Else
-                pCnTmp = New DataManager("Data Source=" & pServidor & ";Initial Catalog=" & pBBDDTmp & ";Persist Security Info=True;User ID=" & pUsuario & ";Password=" & pContraseña, 0, Nothing, True, Nothing)
+                pCnTmp = New DataManager("Data Source=" & pServidor & ";Initial Catalog=" & pBBDDTmp & ";Persist Security Info=True;User ID=" & pUsuario & ";Password=" & pContraseña, eDBType.SQL, Nothing, True, Nothing)
             End If
             ' Applies to every later query on pCnTmp, including the snapshot queries.
             pCnTmp.Timeout = 5400
@@ -322,7 +322,7 @@ Partial Public Class Actualizador
                 Dim dbHelper As New DatabaseHelper
                 tmp = "tmp_" & pBBDDCliente & "_Act_Size"
                 dbHelper.CreaBaseDeDatos(tmp, pCnVacia.ConnectString, True, False, EsIC())
-                cnSize = New DataManager(pCnVacia.ConnectString, 0, Nothing)
+                cnSize = New DataManager(pCnVacia.ConnectString, eDBType.SQL, Nothing)
                 strSQL = " USE MASTER;   " & _
                     " SET NOCOUNT ON;    " & _
                     " DECLARE @TabDrives TABLE (Drive varchar(1), SizeMB int) " & _
