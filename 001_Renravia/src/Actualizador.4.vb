@@ -90,7 +90,7 @@ Partial Public Class Actualizador
             If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
                 Dim Script As String
                 Dim EsquemaInicio As Long
-                Dim EsquemaFin As Long
+                Dim EsquemaLongitud As Long
 
                 For Each dr In dt.Rows
                     ActualizaEstado("Generando script de objeto personalizado " & dr("Name").ToString, 100 * cuenta / NumObjetos)
@@ -100,14 +100,14 @@ Partial Public Class Actualizador
                             lErrores.Add(String.Format("Error obteniendo script de objeto {0}.{1}", dr("type"), dr("name")))
                         Else
                             ' When the name parsed from the script differs from the sys.objects
-                            ' name, the span starting at EsquemaInicio with length EsquemaFin is
-                            ' replaced by [dbo].[Name]. For example, with EsquemaInicio=15 and
-                            ' EsquemaFin=12, Left keeps characters 1-14 and Mid resumes at 27. The
-                            ' replacement is always qualified with dbo, whatever schema_name
+                            ' name, the span starting at EsquemaInicio with length EsquemaLongitud
+                            ' is replaced by [dbo].[Name]. For example, with EsquemaInicio=15 and
+                            ' EsquemaLongitud=12, Left keeps characters 1-14 and Mid resumes at 27.
+                            ' The replacement is always qualified with dbo, whatever schema_name
                             ' holds.
-                            If UCase(DameNombreObjeto(Script, EsquemaInicio, EsquemaFin)) <> UCase(dr("Name").ToString) Then
+                            If UCase(DameNombreObjeto(Script, EsquemaInicio, EsquemaLongitud)) <> UCase(dr("Name").ToString) Then
                                 AñadeMensaje(New Mensaje(eTiposMensajesActualizador.eAviso, ePasosActualizador.GeneracionScriptsCliente, dr("Name").ToString, "Se ha encontrado un objeto en la base de datos cuyo script contiene otro nombre que el nombre in SysObjects. (" & dr("Name").ToString & ")." & vbCrLf & "Comprueba 'Scripts Clientes' para ver si se ha creado correctamente el script.", Script))
-                                Script = Left(Script, EsquemaInicio - 1) & "[dbo].[" & dr("Name").ToString & "]" & Mid(Script, EsquemaInicio + EsquemaFin)
+                                Script = Left(Script, EsquemaInicio - 1) & "[dbo].[" & dr("Name").ToString & "]" & Mid(Script, EsquemaInicio + EsquemaLongitud)
                             End If
 
                             Select Case Trim(dr("Type").ToString)
