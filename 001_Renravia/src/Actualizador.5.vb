@@ -257,12 +257,12 @@ Partial Public Class Actualizador
                 Dim wLastScriptDespues As Integer = 0
                 If aAntes Then
                     If wTabUps = 0 Then
-                        Dim wTempSRV As Long
+                        Dim wDefaultTipo As Long
                         Dim ScriptOptions As New ScriptingOptions
                         ' Default constraints are scripted only when the type
                         ' T_LORNEVAN_Insert_Update has no bound default (default_object_id 0).
-                        wTempSRV = pCnCliente.Valor("SELECT default_object_id FROM sys.types WHERE name='T_LORNEVAN_Insert_Update'")
-                        If wTempSRV = 0 Then
+                        wDefaultTipo = pCnCliente.Valor("SELECT default_object_id FROM sys.types WHERE name='T_LORNEVAN_Insert_Update'")
+                        If wDefaultTipo = 0 Then
                             ScriptOptions.DriDefaults = True
                         Else
                             ScriptOptions.DriDefaults = False
@@ -434,11 +434,11 @@ Partial Public Class Actualizador
                 Dim wLastScriptDespues As String = ""
                 Dim wLastScriptNumero As Integer
                 If aAntes Then
-                    Dim wTempSRV As Long
+                    Dim wDefaultTipo As Long
                     Dim ScriptOptions As New ScriptingOptions
 
-                    wTempSRV = pCnCliente.Valor("SELECT default_object_id FROM sys.types WHERE name='T_LORNEVAN_Insert_Update'")
-                    If wTempSRV = 0 Then
+                    wDefaultTipo = pCnCliente.Valor("SELECT default_object_id FROM sys.types WHERE name='T_LORNEVAN_Insert_Update'")
+                    If wDefaultTipo = 0 Then
                         ScriptOptions.DriDefaults = True
                     Else
                         ScriptOptions.DriDefaults = False
