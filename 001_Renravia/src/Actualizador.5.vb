@@ -26,7 +26,7 @@ Partial Public Class Actualizador
         Dim wScript As String
         Dim wCadenaComentarios As String = ""
         Dim wTablaScripts As DataTable
-        Dim wTablaColumnas As DataTable
+        Dim wTablaScriptsVersion As DataTable
         Dim wScriptCol As String
         Dim wVersHasta As String = aVersionVacia
         Dim wFin As Boolean
@@ -154,12 +154,12 @@ Partial Public Class Actualizador
                                 wScript = "Select Orden,TextoScript From Actualizador_EjecutarDespues Where Version=" & Util.SQLString(wVersHasta) & " Order By Orden"
                             End If
 
-                            wTablaColumnas = pCnVacia.DataTable(wScript)
+                            wTablaScriptsVersion = pCnVacia.DataTable(wScript)
                             ' The per-version scripts come back sorted by Orden.
-                            If Not wTablaColumnas Is Nothing AndAlso wTablaScripts.Rows.Count > 0 Then
+                            If Not wTablaScriptsVersion Is Nothing AndAlso wTablaScripts.Rows.Count > 0 Then
 
                                 Try
-                                    For Each wDRow As DataRow In wTablaColumnas.Rows
+                                    For Each wDRow As DataRow In wTablaScriptsVersion.Rows
 
                                         'Ejecutar el Script
                                         wScriptCol = "" & wDRow("textoscript")
