@@ -9,7 +9,7 @@ Partial Public Class Actualizador
 
     Private Function CreaBaseDeDatos() As Boolean
         Dim intercalacion As String = ""
-        Dim ConnectString As String = ""
+        Dim Operacion As String = ""
         Try
 
             Try
@@ -41,11 +41,11 @@ Partial Public Class Actualizador
 
             ' The text marks how far the method got. It appears in the message box and stays empty
             ' if the failure happens earlier.
-            ConnectString = "New DataManager"
+            Operacion = "New DataManager"
             If My.Settings.ConexionWindows Then
-                pCnTmp = New DataManager("Data Source=" & pServidor & ";Initial Catalog=" & pBBDDTmp & ";Trusted_Connection=Yes;", 0, Nothing, True, Nothing)
+                pCnTmp = New DataManager("Data Source=" & pServidor & ";Initial Catalog=" & pBBDDTmp & ";Trusted_Connection=Yes;", eDBType.SQL, Nothing, True, Nothing)
             Else
-                pCnTmp = New DataManager("Data Source=" & pServidor & ";Initial Catalog=" & pBBDDTmp & ";Persist Security Info=True;User ID=" & pUsuario & ";Password=" & pContraseña, 0, Nothing, True, Nothing)
+                pCnTmp = New DataManager("Data Source=" & pServidor & ";Initial Catalog=" & pBBDDTmp & ";Persist Security Info=True;User ID=" & pUsuario & ";Password=" & pContraseña, eDBType.SQL, Nothing, True, Nothing)
             End If
             ' Applies to every later query on pCnTmp, including the snapshot queries.
             pCnTmp.Timeout = 5400
@@ -56,7 +56,7 @@ Partial Public Class Actualizador
             If pModoConsola Then
                 Throw New Exception("Actualizador.CreaBaseDeDatos:" & ex.Message)
             Else
-                MsgBox("CreaBaseDeDatos:" & ex.Message & " (" & ConnectString & ")")
+                MsgBox("CreaBaseDeDatos:" & ex.Message & " (" & Operacion & ")")
             End If
             Return False
         End Try
@@ -322,7 +322,7 @@ Partial Public Class Actualizador
                 Dim dbHelper As New DatabaseHelper
                 tmp = "tmp_" & pBBDDCliente & "_Act_Size"
                 dbHelper.CreaBaseDeDatos(tmp, pCnVacia.ConnectString, True, False, EsIC())
-                cnSize = New DataManager(pCnVacia.ConnectString, 0, Nothing)
+                cnSize = New DataManager(pCnVacia.ConnectString, eDBType.SQL, Nothing)
                 strSQL = " USE MASTER;   " & _
                     " SET NOCOUNT ON;    " & _
                     " DECLARE @TabDrives TABLE (Drive varchar(1), SizeMB int) " & _
