@@ -283,12 +283,12 @@ Public Class frmLibrerias
     ''' flags stay False. IdTipo is always 1.
     ''' </summary>
     Sub AddFichero(ByVal aFileName As String)
-        Dim lRegistrar As Boolean, lReg As Boolean, lException As Boolean
+        Dim lActualizar As Boolean, lRegistrar As Boolean, lNoComprobarVersion As Boolean
         Dim lFileName As String = ""
         Dim lNombreFichero As String
         Dim lDirectorio As String = ""
         Dim lExtension As String
-        Dim lQuitarPrefijoN As String = ""
+        Dim lNombreDestino As String = ""
 
         ' Any error jumps to lError, which records it and resumes at L1 to clear the message.
         On Error GoTo lError
@@ -316,27 +316,26 @@ Public Class frmLibrerias
             ' file to .\Lib. For example, "nCore.dll" becomes "Core.dll" in ".\Lib". Other files
             ' keep their name and go to ".".
             If LCase(lNombreFichero.Substring(0, 1)) = "n" And (lExtension = "dll" Or lExtension = "ocx") Then
-                lQuitarPrefijoN = Mid(lNombreFichero, 2)
+                lNombreDestino = Mid(lNombreFichero, 2)
                 lDirectorio = ".\Lib"
             Else
-                lQuitarPrefijoN = lNombreFichero
+                lNombreDestino = lNombreFichero
                 lDirectorio = "."
             End If
 
-            ' Only dll and ocx get these flags, and they are passed as Registrar and Actualizar
-            ' respectively.
+            ' Only dll and ocx are marked to be registered and updated.
             If lExtension = "dll" Or lExtension = "ocx" Then
-                lReg = True
                 lRegistrar = True
+                lActualizar = True
             End If
 
             ' Any type other than dll, ocx or exe is flagged to skip the version check.
             If Not (lExtension = "dll" Or lExtension = "ocx" Or lExtension = "exe") Then
-                lException = True
+                lNoComprobarVersion = True
             End If
         End If
 
-        CargaFichero(lFileName, lDirectorio, lQuitarPrefijoN, lReg, lRegistrar, 1, lException)
+        CargaFichero(lFileName, lDirectorio, lNombreDestino, lRegistrar, lActualizar, 1, lNoComprobarVersion)
 
         ' Only the interactive call refreshes the grids. A call with a name leaves them as they
         ' are.
