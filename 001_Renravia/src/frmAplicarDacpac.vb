@@ -20,8 +20,7 @@ Public Class frmAplicarDacpac
     ''' </summary>
     Public Sub Carga(ByRef aCn As DataManager, ByRef aPropietario As Object)
         pCn = aCn
-        Dim lConstructor = New SqlClient.SqlConnectionStringBuilder(pCn.ConnectString)
-        pBD = lConstructor.InitialCatalog
+        pBD = New SqlClient.SqlConnectionStringBuilder(pCn.ConnectString).InitialCatalog
         propGrid.SelectedObject = gActualizador.GetDeployOptions
     End Sub
     Private Sub CargaFichero()
@@ -66,8 +65,7 @@ Public Class frmAplicarDacpac
                 txtScript.BackColor = Color.White
 
                 ' The adapter exposes DacPacVariables as editable properties in pgVar.
-                Dim lAdap = New DictionaryPropertyGridAdapter(gActualizador.DacPacVariables)
-                pgVar.SelectedObject = lAdap
+                pgVar.SelectedObject = New DictionaryPropertyGridAdapter(gActualizador.DacPacVariables)
 
                 With txtLog
                     .Text &= "Cargado " & gActualizador.DacPacName & "-" & gActualizador.DacPacVersion.ToString & vbCrLf
