@@ -1,5 +1,4 @@
 Imports Renravia.Datos
-Imports Actualizador
 Imports System.Linq
 Imports System.Data.SqlClient
 
