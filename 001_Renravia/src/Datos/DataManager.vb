@@ -599,21 +599,21 @@ Public Class DataManager : Inherits MarshalByRefObject
             lDataAdapter = Me.DataAdapter(aSql)
 
             Dim ds As DataSet
-            Dim i1 As Integer
+            Dim numTablas As Integer
             If aDataSet Is Nothing Then
                 ds = New DataSet
             Else
                 ds = aDataSet
-                i1 = ds.Tables.Count
+                numTablas = ds.Tables.Count
             End If
 
             Dim nombre As String
 
             If aNombreTabla = "" Then
                 ' Default name when none is given: a new dataset gets "Table". A passed dataset
-                ' with i1 tables gets "Table" & (i1 - 1). For example, with 2 existing tables it
-                ' fills "Table1".
-                nombre = IIf(i1 = 0, "Table", "Table" & (i1 - 1))
+                ' with numTablas tables gets "Table" & (numTablas - 1). For example, with 2 existing
+                ' tables it fills "Table1".
+                nombre = IIf(numTablas = 0, "Table", "Table" & (numTablas - 1))
             Else
                 nombre = aNombreTabla
             End If
