@@ -535,9 +535,7 @@ Partial Public Class DataManager
             Dim lCon As SqlClient.SqlConnection
 
             Try
-                Dim lConecctionSTR As String = _ConnectString
-
-                lCon = New SqlClient.SqlConnection(lConecctionSTR)
+                lCon = New SqlClient.SqlConnection(_ConnectString)
 
                 ' Both handlers are attached to every new connection. This lets InstruccionesSQL
                 ' and info errors work whether or not the connection is shared.
