@@ -196,9 +196,9 @@ Namespace Auditoria
 
    End Sub
    Private Sub _LogToDB(aAuditType As eAuditType, aMsg As String)
-      ' Only DbType 0 writes, through the pAuditEntry stored procedure. Any other value writes
-      ' nothing.
-      If _AuditToken.LogToDB.DbType = 0 Then
+      ' Only DbType SQL (0) writes, through the pAuditEntry stored procedure. Any other value
+      ' writes nothing.
+      If _AuditToken.LogToDB.DbType = Datos.eDBType.SQL Then
          Dim vStrConx As String = _AuditToken.LogToDB.DBConstr
          Dim vConx As SqlClient.SqlConnection = New SqlClient.SqlConnection(vStrConx)
          Dim cmdInsert As New SqlClient.SqlCommand("pAuditEntry", vConx)
