@@ -241,7 +241,7 @@ Public Class Generador
       vSmoDb.PrefetchObjects()
       RaiseEvent Estado("Fin precargado objetos SMO", 0)
 
-      Dim vNumError As Integer = 0
+      Dim vNumObjeto As Integer = 0
       ' pDtJMO is Nothing until ComprobacionesGenerar has succeeded.
       If pDtJMO Is Nothing Then
         Throw New Exception("No se encontró tabla temporal para generar la base de datos")
@@ -254,18 +254,17 @@ Public Class Generador
       'Re-cargamos toda la coleccion de objetos
       vSmoDb.Defaults.Refresh()
       '### Fin ticket 29786
-      Dim vDvSrv As New DataView((pDtJMO), "xtype = 'D'", "Orden", DataViewRowState.CurrentRows)
+      Dim vDvSrv As New DataView(pDtJMO, "xtype = 'D'", "Orden", DataViewRowState.CurrentRows)
 
-      Dim vScr As New Scripter((vSdisqlServer))
+      Dim vScr As New Scripter(vSdisqlServer)
       vScr.PrefetchObjects = True
       vScr.Options.Bindings = True
       vScr.Options.Default = True
 
-      vNumError = 0
+      vNumObjeto = 0
       For Each vDrv As DataRowView In vDvSrv
-        ' vNumError counts processed rows, not errors. The progress value for row 3 of 12 is
-        ' 3*100/12 = 25.
-        RaiseEvent Estado("Generando Scripts Defaults..." & vDrv("Name").ToString, CInt((vNumError * 100) / vDvSrv.Count))
+        ' The progress value for row 3 of 12 is 3*100/12 = 25.
+        RaiseEvent Estado("Generando Scripts Defaults..." & vDrv("Name").ToString, CInt((vNumObjeto * 100) / vDvSrv.Count))
         Dim vScrSrv As String = Unir(vSmoDb.Defaults(vDrv("Name").ToString).Script(vScr.Options))
 
         ' Splitting on the characters of vbCrLf cuts at CR and LF separately. "a" & vbCrLf & "b"
@@ -285,36 +284,36 @@ Public Class Generador
           ' differing line ends the check for this object, so each object adds at most one
           ' message.
           If Not String.Equals(vScriptSP(vLin), vScriptSMO(vLin), StringComparison.CurrentCultureIgnoreCase) Then
-            Dim vError2 As String = "El Script devuelto por SMO del default " & vDrv("Name").ToString & " no coincide con el generado por el proceso zActualizador_ComprobarGenerarVersion" & "(línea script " & CStr(vLin) & ", Script SMO = (" & vScriptSMO(vLin) & "), Script Proceso = (" & vScriptSP(vLin) & ")"
-            vMensaje &= vbCrLf & vError2
-            AgregaError(aDtErrores, vError2)
+            Dim vError As String = "El Script devuelto por SMO del default " & vDrv("Name").ToString & " no coincide con el generado por el proceso zActualizador_ComprobarGenerarVersion" & "(línea script " & CStr(vLin) & ", Script SMO = (" & vScriptSMO(vLin) & "), Script Proceso = (" & vScriptSP(vLin) & ")"
+            vMensaje &= vbCrLf & vError
+            AgregaError(aDtErrores, vError)
             Exit For
           End If
         Next
 
-        vNumError += 1
+        vNumObjeto += 1
       Next
 
 
       'Ticket 29786
       RaiseEvent Estado("Generando Scripts Tipos de Dato...", 0)
-      Dim vDv As New DataView((pDtJMO), "xtype = 'UD'", "Orden", DataViewRowState.CurrentRows)
+      Dim vDv As New DataView(pDtJMO, "xtype = 'UD'", "Orden", DataViewRowState.CurrentRows)
       ' Re-cargamos toda la coleccion de objetos
       vSmoDb.UserDefinedTypes.Refresh()
       vSmoDb.UserDefinedDataTypes.Refresh()
       vSmoDb.UserDefinedTableTypes.Refresh()
 
       '----------------------------- comparaciones  sintéticas -----------------------------
-      vNumError = 0
+      vNumObjeto = 0
       ' A fresh Scripter with NoCollation keeps collation clauses out of the type scripts.
-      vScr = New Scripter((vSdisqlServer))
+      vScr = New Scripter(vSdisqlServer)
       vScr.PrefetchObjects = True
       vScr.Options.Bindings = True
       vScr.Options.Default = True
       vScr.Options.NoCollation = True
 
       For Each vDrv As DataRowView In vDv
-        RaiseEvent Estado("Generando Scripts Tipos de Dato..." & vDrv("Name").ToString, CInt((vNumError * 100) / vDv.Count))
+        RaiseEvent Estado("Generando Scripts Tipos de Dato..." & vDrv("Name").ToString, CInt((vNumObjeto * 100) / vDv.Count))
         Dim vScrSrv As String = Nothing
 
         ' es un tipo de datos
@@ -333,27 +332,27 @@ Public Class Generador
         For vLin As Integer = LBound(vScriptSMO) To UBound(vScriptSMO)
 
           If Not String.Equals(vScriptSP(vLin), vScriptSMO(vLin), StringComparison.CurrentCultureIgnoreCase) Then
-            Dim vError2 As String = "El Script devuelto por SMO del tipo de dato " & vDrv("Name").ToString & " no coincide con el generado por el proceso zActualizador_ComprobarGenerarVersion" & " (línea script " & CStr(vLin) & ", Script SMO = (" & vScriptSMO(vLin) & "), Script Proceso = (" & vScriptSP(vLin) & ")"
-            vMensaje &= vbCrLf & vError2
-            AgregaError(aDtErrores, vError2)
+            Dim vError As String = "El Script devuelto por SMO del tipo de dato " & vDrv("Name").ToString & " no coincide con el generado por el proceso zActualizador_ComprobarGenerarVersion" & " (línea script " & CStr(vLin) & ", Script SMO = (" & vScriptSMO(vLin) & "), Script Proceso = (" & vScriptSP(vLin) & ")"
+            vMensaje &= vbCrLf & vError
+            AgregaError(aDtErrores, vError)
             Exit For
           End If
         Next
 
-        vNumError += 1
+        vNumObjeto += 1
       Next
 
       '----------------------------- comparaciones  sintéticas -----------------------------
 
       RaiseEvent Estado("Generando Scripts Tablas...", 0)
-      vNumError = 0
+      vNumObjeto = 0
       ' Creamos una colección de scripts de FK, llave=nombreTabla,Valor= Coleccion de Scripts 
       ' Esta colección se rellena cuando se generan los scripts de las tablas
       Dim vScriptsTablasFK As Dictionary(Of String, System.Collections.Specialized.StringCollection) = DameScriptsSMO_Tablas_FK(vSmoDb)
 
-      Dim vDv3 As New DataView((pDtJMO), "xtype = 'U'", "Orden", DataViewRowState.CurrentRows)
-      For Each vDrv As DataRowView In vDv3
-        RaiseEvent Estado("Comprobando Scripts Tablas..." & vDrv("Name").ToString, CInt((vNumError * 100) / vDv3.Count))
+      Dim vDvTablas As New DataView(pDtJMO, "xtype = 'U'", "Orden", DataViewRowState.CurrentRows)
+      For Each vDrv As DataRowView In vDvTablas
+        RaiseEvent Estado("Comprobando Scripts Tablas..." & vDrv("Name").ToString, CInt((vNumObjeto * 100) / vDvTablas.Count))
 
         'Las tablas solo comparandolas sintéticamente, nos saltamos el resto de comparaciones
         Dim vNumLinea As Integer = 0
@@ -369,9 +368,9 @@ Public Class Generador
         For vLin As Integer = LBound(vScriptSMO) To UBound(vScriptSMO)
           If Not String.Equals(vScriptSP(vLin), vScriptSMO(vLin), StringComparison.CurrentCultureIgnoreCase) Then
             vDiferentes = True
-            Dim vError2 As String = "El Script devuelto por SMO de la tabla " & vDrv("Name").ToString & " no coincide con el generado por el proceso zActualizador_ComprobarGenerarVersion" & " (línea script " & CStr(vLin) & ", Script SMO = (" & vScriptSMO(vLin) & "), Script Proceso = (" & vScriptSP(vLin) & ")"
-            vMensaje &= vbCrLf & vError2
-            AgregaError(aDtErrores, vError2)
+            Dim vError As String = "El Script devuelto por SMO de la tabla " & vDrv("Name").ToString & " no coincide con el generado por el proceso zActualizador_ComprobarGenerarVersion" & " (línea script " & CStr(vLin) & ", Script SMO = (" & vScriptSMO(vLin) & "), Script Proceso = (" & vScriptSP(vLin) & ")"
+            vMensaje &= vbCrLf & vError
+            AgregaError(aDtErrores, vError)
             Exit For
           End If
         Next
@@ -392,19 +391,19 @@ Public Class Generador
           vDiferentes = False
 
         End If
-        vNumError += 1
+        vNumObjeto += 1
 
       Next
 
       ' Puesto que los FK existen en tabla, y las tablas han sido comparadas sintéticamente con SMO
       ' nos salatmos el resto de comparaciones
       RaiseEvent Estado("Comparando Scripts Foreign Keys...", 0)
-      vNumError = 0
-      Dim vDv4 As New DataView((pDtJMO), "xtype = 'F'", "Orden", DataViewRowState.CurrentRows)
+      vNumObjeto = 0
+      Dim vDvFK As New DataView(pDtJMO, "xtype = 'F'", "Orden", DataViewRowState.CurrentRows)
 
       'Ticket 30465
-      For Each vDrv As DataRowView In vDv4
-        RaiseEvent Estado("Generando Scripts Foreign Keys..." & vDrv("Name").ToString, CInt((vNumError * 100) / vDv4.Count))
+      For Each vDrv As DataRowView In vDvFK
+        RaiseEvent Estado("Generando Scripts Foreign Keys..." & vDrv("Name").ToString, CInt((vNumObjeto * 100) / vDvFK.Count))
         Dim vNumLinea As Integer = 0
         Dim vScrSrv As String = Unir(vScriptsTablasFK(vDrv("Name").ToString))
 
@@ -414,14 +413,14 @@ Public Class Generador
 
         For vLin As Integer = LBound(vScriptSMO) To UBound(vScriptSMO)
           If Not String.Equals(vScriptSP(vLin), vScriptSMO(vLin), StringComparison.CurrentCultureIgnoreCase) Then
-            Dim vError2 As String = "El Script devuelto por SMO de la Foreign Key " & vDrv("Name").ToString & " no coincide con el generado por el proceso zActualizador_ComprobarGenerarVersion" & " (línea script " & CStr(vLin) & ", Script SMO = (" & vScriptSMO(vLin) & "), Script Procso = (" & vScriptSP(vLin) & ")"
-            vMensaje &= vbCrLf & vError2
-            AgregaError(aDtErrores, vError2)
+            Dim vError As String = "El Script devuelto por SMO de la Foreign Key " & vDrv("Name").ToString & " no coincide con el generado por el proceso zActualizador_ComprobarGenerarVersion" & " (línea script " & CStr(vLin) & ", Script SMO = (" & vScriptSMO(vLin) & "), Script Procso = (" & vScriptSP(vLin) & ")"
+            vMensaje &= vbCrLf & vError
+            AgregaError(aDtErrores, vError)
             Exit For
           End If
         Next
 
-        vNumError += 1
+        vNumObjeto += 1
       Next
 
 
@@ -634,10 +633,8 @@ Public Class Generador
 
   Private Function DameScriptsSMO_Tablas_FK(ByVal aSMO As Database) As Dictionary(Of String, System.Collections.Specialized.StringCollection)
     Try
-      Dim cntth As Integer = 1
-      Dim ncores = Environment.ProcessorCount
       ' One worker thread per logical processor.
-      cntth = ncores
+      Dim cntth As Integer = Environment.ProcessorCount
 
       ' Shared work queue of user tables. Shipped system objects are excluded.
       pTablas = gCnVacia.DataTable("SELECT object_id,name FROM sys.objects WHERE type = 'U' AND is_ms_shipped=0")
