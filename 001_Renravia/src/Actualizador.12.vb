@@ -1,6 +1,5 @@
 Imports System.Collections.Generic
 Imports System.Runtime.InteropServices
-Imports Renravia.Controles
 Imports Renravia.Datos
 Imports Renravia.Utilidades
 Imports Microsoft.SqlServer.Management.Smo

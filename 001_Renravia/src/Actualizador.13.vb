@@ -9,7 +9,6 @@ Imports System.Reflection
 Imports System.Xml
 Imports Renravia.Datos
 Imports Renravia.Utilidades
-Imports Renravia.Nucleo
 
 Partial Public Class Actualizador
     ' Mensages de información procesados

@@ -7,7 +7,6 @@ Imports Microsoft.SqlServer.TransactSql.ScriptDom
 Imports System.Reflection
 Imports BriroZo
 Imports System.Data.SqlClient
-Imports TaskPane
 
 ''' <summary>
 ''' Validates the input folders and files when constructed, then appends the hotfix sections to a
