@@ -60,7 +60,7 @@ Partial Public Class Actualizador
                                 ' Otherwise (0) throws, and the outer Catch stops the whole run.
                                 vSqlCrear = ScriptsVacia.Select("xtype = 'U' and name = '" & vNombre & "'")(0).Item("Script")
 
-                                vTotalBBDDOrigen = pCnCliente.Valor("Select Count(1) Cnt From [" & vNombre.ToString() & "]")
+                                vTotalBBDDOrigen = pCnCliente.Valor("Select Count(1) Cnt From [" & vNombre & "]")
 
                                 vCamposDelete = ""
                                 vCamposUpdate = ""
@@ -94,19 +94,19 @@ Partial Public Class Actualizador
                                         ' with IDENTITY_INSERT only when the client already had
                                         ' it; otherwise it is left out of both lists and new
                                         ' values are generated.
-                                        For Each vRowB As DataRow In vTablaTmp.Rows
-                                            If vRowB!is_identity Then
-                                                If Not IsBlank(vRowB!CampoOrigen) Then
+                                        For Each vCampo As DataRow In vTablaTmp.Rows
+                                            If vCampo!is_identity Then
+                                                If Not IsBlank(vCampo!CampoOrigen) Then
                                                     vTieneId = True
 
-                                                    vCamposUpdate = vCamposUpdate & vRowB.Item("Name").ToString() & ","
-                                                    vCamposJoin = vCamposJoin & vRowB.Item("Valor").ToString() & ","
+                                                    vCamposUpdate = vCamposUpdate & vCampo.Item("Name").ToString() & ","
+                                                    vCamposJoin = vCamposJoin & vCampo.Item("Valor").ToString() & ","
                                                 Else
                                                     vTieneId = False
                                                 End If
                                             Else
-                                                vCamposUpdate = vCamposUpdate & vRowB.Item("Name").ToString() & ","
-                                                vCamposJoin = vCamposJoin & vRowB.Item("Valor").ToString() & ","
+                                                vCamposUpdate = vCamposUpdate & vCampo.Item("Name").ToString() & ","
+                                                vCamposJoin = vCamposJoin & vCampo.Item("Valor").ToString() & ","
                                             End If
                                         Next
                                     End If
@@ -142,7 +142,7 @@ Partial Public Class Actualizador
                                         ' client table back to its previous state.
                                         pCnCliente.BeginTrans()
 
-                                        Dim vSins As String() = vSqlCrear.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None)
+                                        Dim vLineas As String() = vSqlCrear.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None)
 
                                         ' Splits the script into commands, each one starting at a
                                         ' line that begins with CREATE and running up to the next
@@ -150,17 +150,17 @@ Partial Public Class Actualizador
                                         ' command. Blank chunks are dropped. For example, "CREATE
                                         ' TABLE ...(...)" followed by "CREATE INDEX ..." becomes
                                         ' two commands.
-                                        Dim vSinsTrim = vSins.Aggregate(New List(Of String) From {""}, Function(acc, line)
-                                                                                                            If line.TrimStart.StartsWith("CREATE") Then
-                                                                                                                acc.Add(line)
-                                                                                                            Else
-                                                                                                                acc(acc.Count - 1) += If(acc(acc.Count - 1).Length > 0, vbCrLf, "") & line
-                                                                                                            End If
-                                                                                                            Return acc
-                                                                                                        End Function).Where(Function(s) Not String.IsNullOrWhiteSpace(s)).ToList()
+                                        Dim vSentencias = vLineas.Aggregate(New List(Of String) From {""}, Function(acc, line)
+                                                                                                                If line.TrimStart.StartsWith("CREATE") Then
+                                                                                                                    acc.Add(line)
+                                                                                                                Else
+                                                                                                                    acc(acc.Count - 1) += If(acc(acc.Count - 1).Length > 0, vbCrLf, "") & line
+                                                                                                                End If
+                                                                                                                Return acc
+                                                                                                            End Function).Where(Function(s) Not String.IsNullOrWhiteSpace(s)).ToList()
 
-                                        For Each Sqln As String In vSinsTrim
-                                            pCnCliente.ExecuteSqlWithError(Sqln)
+                                        For Each vSentencia As String In vSentencias
+                                            pCnCliente.ExecuteSqlWithError(vSentencia)
                                         Next
 
                                         If Len(vCamposUpdate) > 0 Then
