@@ -13,7 +13,6 @@ Partial Public Class Actualizador
     ''' Per-object failures go to aMensajes.
     ''' </summary>
     Private Sub ActualizaTrigger(ByVal aRows As DataView, ByRef aMensajes As Collection)
-        Dim mFichero As String = ""
         Dim mNRegistros As Long = 0
         Dim mNRegistrosTotales As Long = 0
         Try
@@ -117,9 +116,9 @@ Partial Public Class Actualizador
                         ' read from the reference database. This runs even when the trigger was
                         ' kept, not recreated. A trigger missing from the reference database
                         ' has no parent table there and nothing to collect.
-                        Dim mTrigger As String = pCnVacia.Valor(String.Format("SELECT OBJECT_NAME(parent_id) FROM sys.triggers WHERE name={0}", Util.SQLString(mName)))
-                        If mTrigger IsNot Nothing Then
-                            Dim mSmoTrigger As Trigger = pSMOVacia.Tables(mTrigger).Triggers(mName)
+                        Dim mTablaPadre As String = pCnVacia.Valor(String.Format("SELECT OBJECT_NAME(parent_id) FROM sys.triggers WHERE name={0}", Util.SQLString(mName)))
+                        If mTablaPadre IsNot Nothing Then
+                            Dim mSmoTrigger As Trigger = pSMOVacia.Tables(mTablaPadre).Triggers(mName)
                             For Each mEP As ExtendedProperty In mSmoTrigger.ExtendedProperties
                                 ' The key has the form object.property, for example
                                 ' "MyTrigger.MS_Description".
@@ -150,7 +149,6 @@ Partial Public Class Actualizador
     ''' could be lost.
     ''' </summary>
     Private Sub ActualizaFunction(ByVal aRows As DataView, ByRef aMensajes As Collection)
-        Dim mFichero As String = ""
         Dim mNRegistros As Long = 0
         Dim mNRegistrosTotales As Long = 0
         Try
@@ -341,7 +339,7 @@ Partial Public Class Actualizador
     ''' saved before the drop.
     ''' </summary>
     Private Sub ActualizaVista(ByVal aRows As DataView, ByRef aMensajes As Collection)
-        Dim mFichero As String = ""
+        Dim mSql As String = ""
         Dim mNRegistros As Long = 0
         Dim mNRegistrosTotales As Long = 0
         Try
@@ -389,23 +387,23 @@ Partial Public Class Actualizador
                             Else
                                 mSetQuotedIdentifier = "SET QUOTED_IDENTIFIER OFF;"
                             End If
-                            ' The script is kept in mFichero so the error message carries its
+                            ' The script is kept in mSql so the error message carries its
                             ' text.
-                            mFichero = mTableT.Select("Objeto = " & Util.SQLString(mName))(0)("Script")
+                            mSql = mTableT.Select("Objeto = " & Util.SQLString(mName))(0)("Script")
                             Try
                                 pCnCliente.BeginTrans()
                                 ' The existence check matches the name and type 'V' only.
                                 pCnCliente.ExecuteSqlWithError("if exists (select Name from sys.objects where type = 'V' and name = N" & Util.SQLString(mName) & ") BEGIN DROP VIEW [dbo].[" & mName.Replace("]", "]]") & "] END ")
                                 pCnCliente.ExecuteSqlWithError(mSetAnsiNulls)
                                 pCnCliente.ExecuteSqlWithError(mSetQuotedIdentifier)
-                                pCnCliente.ExecuteSqlWithError(mFichero)
+                                pCnCliente.ExecuteSqlWithError(mSql)
                                 pCnCliente.ExecuteSqlWithError("SET QUOTED_IDENTIFIER " & If(pSMO.Databases(pBBDDVacia).QuotedIdentifiersEnabled, "ON", "OFF"))
                                 pCnCliente.ExecuteSqlWithError("SET ANSI_NULLS " & If(pSMO.Databases(pBBDDVacia).AnsiNullsEnabled, "ON", "OFF"))
                                 pCnCliente.CommitTrans()
                                 mActualizado = True
                             Catch ex As Exception
                                 If pCnCliente.InTrans Then pCnCliente.RollbackTrans()
-                                aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "Vista:  " & mName, ex.Message, mFichero))
+                                aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "Vista:  " & mName, ex.Message, mSql))
                             End Try
                         Else
                             mActualizado = True
