@@ -20,11 +20,11 @@ Partial Public Class Actualizador
    ''' errors become progress messages rather than stopping the run. aHotfixTargetTimeout is in
    ''' seconds, so the default 600 allows ten minutes.
    ''' </summary>
-   Public Sub AplicarHotfix(pFicheroHotfix As String, Optional aHotfixTargetTimeout As Integer = 600)
+   Public Sub AplicarHotfix(aFicheroHotfix As String, Optional aHotfixTargetTimeout As Integer = 600)
       Try
          ' A missing file name lands in the Catch below, like any other failure, so it follows the
          ' console or message box rule.
-         If pFicheroHotfix Is Nothing Then
+         If aFicheroHotfix Is Nothing Then
             Throw New Exception("Actualizador.AplicarHotfix: No se seleccionó fichero de Hotfix para aplicar.")
          End If
 
@@ -36,7 +36,7 @@ Partial Public Class Actualizador
             ' an exception, so they are recorded as eError messages.
             vConneciton.FireInfoMessageEventOnUserErrors = True
 
-            Dim vScript As String = File.ReadAllText(pFicheroHotfix)
+            Dim vScript As String = File.ReadAllText(aFicheroHotfix)
 
             Dim svrConnection As New ServerConnection(vConneciton)
             Dim server As New Server(svrConnection)
