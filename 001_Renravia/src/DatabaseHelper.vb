@@ -9,10 +9,10 @@ Public Class DatabaseHelper
     ''' it never returns False. Each statement runs on its own with no transaction, so a failure
     ''' partway leaves the new database with only some options set.
     ''' </summary>
-    Public Function CreaBaseDeDatos(aDBName As String, aConnectStringVacia As String, aDropTabla As Boolean, Optional aEsNuevaBBDD_ERP As Boolean = False, Optional aEsIc As Boolean = False) As Boolean
+    Public Function CreaBaseDeDatos(aDBName As String, aConnectStringVacia As String, aDropBBDD As Boolean, Optional aEsNuevaBBDD_ERP As Boolean = False, Optional aEsIc As Boolean = False) As Boolean
         Dim executor As ServerConnection
-        Dim server1 As Server
-        Dim db1 As Database
+        Dim servidor As Server
+        Dim dbOrigen As Database
         Dim consulta As String
         ' Brackets are doubled for use inside [ ] and quotes for use inside ' ' literals. A
         ' Nothing name becomes an empty string.
@@ -23,13 +23,13 @@ Public Class DatabaseHelper
 
         Try
             executor = New Microsoft.SqlServer.Management.Common.ServerConnection(New SqlConnection(aConnectStringVacia))
-            server1 = New Microsoft.SqlServer.Management.Smo.Server(executor)
+            servidor = New Microsoft.SqlServer.Management.Smo.Server(executor)
 
             With executor
                 ' This is the database the connection points to, not the new one, and the options
                 ' below are read from it.
-                db1 = server1.Databases(.DatabaseName)
-                If aDropTabla Then
+                dbOrigen = servidor.Databases(.DatabaseName)
+                If aDropBBDD Then
                     ' Dropping only when the name is listed avoids an error when the database does
                     ' not exist yet.
                     consulta = "IF EXISTS (SELECT Name FROM master..sysdatabases WHERE name='" & nombreTexto & "') DROP DATABASE [" & nombreId & "]"
@@ -49,39 +49,39 @@ Public Class DatabaseHelper
                 ' The aEsIc flag forces level 100 whatever the source database uses.
                 If aEsIc Then
                     consulta = "EXEC dbo.sp_dbcmptlevel @dbname=N'" & nombreTexto & "', @new_cmptlevel=100"
-                ElseIf db1.CompatibilityLevel.Equals(CompatibilityLevel.Version100) Then
+                ElseIf dbOrigen.CompatibilityLevel.Equals(CompatibilityLevel.Version100) Then
                     consulta = "EXEC dbo.sp_dbcmptlevel @dbname=N'" & nombreTexto & "', @new_cmptlevel=100"
                 Else
-                    consulta = "EXEC dbo.sp_dbcmptlevel @dbname=N'" & nombreTexto & "', @new_cmptlevel=" & CInt(db1.CompatibilityLevel)
+                    consulta = "EXEC dbo.sp_dbcmptlevel @dbname=N'" & nombreTexto & "', @new_cmptlevel=" & CInt(dbOrigen.CompatibilityLevel)
                 End If
                 .ExecuteNonQuery(consulta)
                 consulta = "ALTER DATABASE [" & nombreId & "] SET PAGE_VERIFY TORN_PAGE_DETECTION WITH NO_WAIT"
                 .ExecuteNonQuery(consulta)
-                consulta = "ALTER DATABASE [" & nombreId & "] SET ANSI_NULL_DEFAULT " & If(db1.AnsiNullDefault, "ON", "OFF")
+                consulta = "ALTER DATABASE [" & nombreId & "] SET ANSI_NULL_DEFAULT " & If(dbOrigen.AnsiNullDefault, "ON", "OFF")
                 .ExecuteNonQuery(consulta)
-                consulta = "ALTER DATABASE [" & nombreId & "] SET ANSI_NULLS " & If(db1.AnsiNullsEnabled, "ON", "OFF")
+                consulta = "ALTER DATABASE [" & nombreId & "] SET ANSI_NULLS " & If(dbOrigen.AnsiNullsEnabled, "ON", "OFF")
                 .ExecuteNonQuery(consulta)
-                consulta = "ALTER DATABASE [" & nombreId & "] SET ANSI_PADDING " & If(db1.AnsiPaddingEnabled, "ON", "OFF")
+                consulta = "ALTER DATABASE [" & nombreId & "] SET ANSI_PADDING " & If(dbOrigen.AnsiPaddingEnabled, "ON", "OFF")
                 .ExecuteNonQuery(consulta)
-                consulta = "ALTER DATABASE [" & nombreId & "] SET ANSI_WARNINGS " & If(db1.AnsiWarningsEnabled, "ON", "OFF")
+                consulta = "ALTER DATABASE [" & nombreId & "] SET ANSI_WARNINGS " & If(dbOrigen.AnsiWarningsEnabled, "ON", "OFF")
                 .ExecuteNonQuery(consulta)
-                consulta = "ALTER DATABASE [" & nombreId & "] SET ARITHABORT " & If(db1.ArithmeticAbortEnabled, "ON", "OFF")
+                consulta = "ALTER DATABASE [" & nombreId & "] SET ARITHABORT " & If(dbOrigen.ArithmeticAbortEnabled, "ON", "OFF")
                 .ExecuteNonQuery(consulta)
-                consulta = "ALTER DATABASE [" & nombreId & "] SET AUTO_CLOSE " & If(db1.AutoClose, "ON", "OFF")
+                consulta = "ALTER DATABASE [" & nombreId & "] SET AUTO_CLOSE " & If(dbOrigen.AutoClose, "ON", "OFF")
                 .ExecuteNonQuery(consulta)
-                consulta = "ALTER DATABASE [" & nombreId & "] SET AUTO_SHRINK " & If(db1.AutoShrink, "ON", "OFF")
+                consulta = "ALTER DATABASE [" & nombreId & "] SET AUTO_SHRINK " & If(dbOrigen.AutoShrink, "ON", "OFF")
                 .ExecuteNonQuery(consulta)
                 consulta = "ALTER DATABASE [" & nombreId & "] SET CURSOR_CLOSE_ON_COMMIT OFF"
                 .ExecuteNonQuery(consulta)
                 consulta = "ALTER DATABASE [" & nombreId & "] SET CURSOR_DEFAULT " & " GLOBAL"
                 .ExecuteNonQuery(consulta)
-                consulta = "ALTER DATABASE [" & nombreId & "] SET CONCAT_NULL_YIELDS_NULL " & If(db1.ConcatenateNullYieldsNull, "ON", "OFF")
+                consulta = "ALTER DATABASE [" & nombreId & "] SET CONCAT_NULL_YIELDS_NULL " & If(dbOrigen.ConcatenateNullYieldsNull, "ON", "OFF")
                 .ExecuteNonQuery(consulta)
-                consulta = "ALTER DATABASE [" & nombreId & "] SET NUMERIC_ROUNDABORT " & If(db1.NumericRoundAbortEnabled, "ON", "OFF")
+                consulta = "ALTER DATABASE [" & nombreId & "] SET NUMERIC_ROUNDABORT " & If(dbOrigen.NumericRoundAbortEnabled, "ON", "OFF")
                 .ExecuteNonQuery(consulta)
-                consulta = "ALTER DATABASE [" & nombreId & "] SET QUOTED_IDENTIFIER " & If(db1.QuotedIdentifiersEnabled, "ON", "OFF")
+                consulta = "ALTER DATABASE [" & nombreId & "] SET QUOTED_IDENTIFIER " & If(dbOrigen.QuotedIdentifiersEnabled, "ON", "OFF")
                 .ExecuteNonQuery(consulta)
-                consulta = "ALTER DATABASE [" & nombreId & "] SET RECURSIVE_TRIGGERS " & If(db1.RecursiveTriggersEnabled, "ON", "OFF")
+                consulta = "ALTER DATABASE [" & nombreId & "] SET RECURSIVE_TRIGGERS " & If(dbOrigen.RecursiveTriggersEnabled, "ON", "OFF")
                 .ExecuteNonQuery(consulta)
                 consulta = "ALTER DATABASE [" & nombreId & "] SET DISABLE_BROKER"
                 .ExecuteNonQuery(consulta)
