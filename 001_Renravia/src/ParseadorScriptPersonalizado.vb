@@ -57,19 +57,19 @@ Public Class ParseadorScriptPersonalizado
       ' The standard script is parsed with the same grammar, the server's, as the client script.
       Dim lParserVacia As TSqlParser = ParseadorScriptPersonalizado.GetParser(aVersion)
 
-      Dim lErrors As IList(Of ParseError)
-      Dim lErrores2 As IList(Of ParseError)
+      Dim lErroresCliente As IList(Of ParseError)
+      Dim lErroresVacia As IList(Of ParseError)
 
-      lErrors = Nothing
-      lErrores2 = Nothing
+      lErroresCliente = Nothing
+      lErroresVacia = Nothing
 
       'Comparamos los scripts con el parser de la versión 130 para limpiar el código
-      Dim lScriptCliente As TSqlScript = lParserCliente.Parse(lTRDrbCliente, lErrors)
-      Dim lScriptVacia As TSqlScript = lParserVacia.Parse(lTRDrbVacia, lErrores2)
+      Dim lScriptCliente As TSqlScript = lParserCliente.Parse(lTRDrbCliente, lErroresCliente)
+      Dim lScriptVacia As TSqlScript = lParserVacia.Parse(lTRDrbVacia, lErroresVacia)
 
       'Procesamos errores
-      If Not lErrors Is Nothing AndAlso lErrors.Count > 0 Then Throw New Exception($"Script de cliente no válido. Objeto: {aObjeto}, Línea: {lErrors.First.Line}, Columna: {lErrors.First.Column}, Mensaje: {lErrors.First.Message}")
-      If Not lErrores2 Is Nothing AndAlso lErrores2.Count > 0 Then Throw New Exception($"Script estándar no válido. Objeto: {aObjeto}, Línea: {lErrores2.First.Line}, Columna: {lErrores2.First.Column}, Mensaje: {lErrores2.First.Message}")
+      If Not lErroresCliente Is Nothing AndAlso lErroresCliente.Count > 0 Then Throw New Exception($"Script de cliente no válido. Objeto: {aObjeto}, Línea: {lErroresCliente.First.Line}, Columna: {lErroresCliente.First.Column}, Mensaje: {lErroresCliente.First.Message}")
+      If Not lErroresVacia Is Nothing AndAlso lErroresVacia.Count > 0 Then Throw New Exception($"Script estándar no válido. Objeto: {aObjeto}, Línea: {lErroresVacia.First.Line}, Columna: {lErroresVacia.First.Column}, Mensaje: {lErroresVacia.First.Message}")
 
       'Validamos que los scripts sean compatibles
       'Comprobamos que haya un batch
@@ -77,16 +77,16 @@ Public Class ParseadorScriptPersonalizado
       If lScriptCliente.Batches.Count <> 1 Then Throw New Exception("Script de cliente no válido. Debe contener un único batch")
       ' Only the first batch of the standard script is searched. An empty standard script makes
       ' First throw, and that is reported through aError.
-      Dim listaStatementsScriptCliente As IList(Of TSqlStatement) = lScriptVacia.Batches.First().Statements
+      Dim listaStatementsScriptVacia As IList(Of TSqlStatement) = lScriptVacia.Batches.First().Statements
       'La versión vacía debe ser una de sp_helptext, o un Create Procedure
-      Dim lVaciaCreate As CreateProcedureStatement = listaStatementsScriptCliente.Where(Function(ss) TypeOf (ss) Is CreateProcedureStatement).FirstOrDefault()
+      Dim lVaciaCreate As CreateProcedureStatement = listaStatementsScriptVacia.Where(Function(ss) TypeOf (ss) Is CreateProcedureStatement).FirstOrDefault()
       If lVaciaCreate Is Nothing Then
         Throw New Exception("Script estándar no válido. No se encontró statement CREATE PROCEDURE")
       End If
 
       'Renravia recuperamos el create function del original, cambiando el nombre de la función por la del original, para evitar
       'posibles diferencias debidas a un posible cambio de nombre en la función para que no sea cliente
-      Dim lVaciaCliente As CreateProcedureStatement = Nothing
+      Dim lClienteCreate As CreateProcedureStatement = Nothing
       Dim lSpCreate As New System.Text.StringBuilder
       ' Each CREATE PROCEDURE in the client batch appends its own standard header plus a body, so
       ' two such statements give two concatenated ALTERs.
@@ -94,7 +94,7 @@ Public Class ParseadorScriptPersonalizado
         For Each statement As TSqlStatement In batch.Statements
 
           If TypeOf (statement) Is CreateProcedureStatement Then
-            lVaciaCliente = CType(statement, CreateProcedureStatement)
+            lClienteCreate = CType(statement, CreateProcedureStatement)
 
             'Hemos encontrado el primer create, necesitamos renombrar
             'Estado en el que se ha encontrado el CREATE
@@ -116,7 +116,7 @@ Public Class ParseadorScriptPersonalizado
             Next
 
             'Estado en el que se ha encontrado el As
-            lActual = lVaciaCliente
+            lActual = lClienteCreate
             Dim lHaEmpezado As Boolean = False
             ' Copying starts at the AS of the body, or at a block comment after CREATE, so a block
             ' comment written before that AS is kept and one before CREATE is not. It ends at the
@@ -140,7 +140,7 @@ Public Class ParseadorScriptPersonalizado
 
       ' This is reached when the client batch has no CREATE PROCEDURE. Without it, an empty string
       ' would be returned as a success.
-      If lVaciaCliente Is Nothing Then 'Esto no debería pasar nunca...
+      If lClienteCreate Is Nothing Then 'Esto no debería pasar nunca...
         Throw New Exception("Script estándar no válido. No se encontró statement CREATE PROCEDURE")
       End If
 
@@ -175,40 +175,40 @@ Public Class ParseadorScriptPersonalizado
       Dim lParserCliente As TSqlParser = ParseadorScriptPersonalizado.GetParser(aVersion)
       Dim lParserVacia As TSqlParser = ParseadorScriptPersonalizado.GetParser(aVersion)
 
-      Dim lErrors As IList(Of ParseError)
-      Dim lErrores2 As IList(Of ParseError)
+      Dim lErroresCliente As IList(Of ParseError)
+      Dim lErroresVacia As IList(Of ParseError)
 
-      lErrors = Nothing
-      lErrores2 = Nothing
+      lErroresCliente = Nothing
+      lErroresVacia = Nothing
 
       'Comparamos los scripts con el parser de la versión 130 para limpiar el código
-      Dim lScriptCliente As TSqlScript = lParserCliente.Parse(lTRDrbCliente, lErrors)
-      Dim lScriptVacia As TSqlScript = lParserVacia.Parse(lTRDrbVacia, lErrores2)
+      Dim lScriptCliente As TSqlScript = lParserCliente.Parse(lTRDrbCliente, lErroresCliente)
+      Dim lScriptVacia As TSqlScript = lParserVacia.Parse(lTRDrbVacia, lErroresVacia)
 
       'Procesamos errores
-      If Not lErrors Is Nothing AndAlso lErrors.Count > 0 Then Throw New Exception($"Script de cliente no válido. Objeto: {aObjeto}, Línea: {lErrors.First.Line}, Columna: {lErrors.First.Column}, Mensaje: {lErrors.First.Message}")
-      If Not lErrores2 Is Nothing AndAlso lErrores2.Count > 0 Then Throw New Exception($"Script estándar no válido. Objeto: {aObjeto}, Línea: {lErrores2.First.Line}, Columna: {lErrores2.First.Column}, Mensaje: {lErrores2.First.Message}")
+      If Not lErroresCliente Is Nothing AndAlso lErroresCliente.Count > 0 Then Throw New Exception($"Script de cliente no válido. Objeto: {aObjeto}, Línea: {lErroresCliente.First.Line}, Columna: {lErroresCliente.First.Column}, Mensaje: {lErroresCliente.First.Message}")
+      If Not lErroresVacia Is Nothing AndAlso lErroresVacia.Count > 0 Then Throw New Exception($"Script estándar no válido. Objeto: {aObjeto}, Línea: {lErroresVacia.First.Line}, Columna: {lErroresVacia.First.Column}, Mensaje: {lErroresVacia.First.Message}")
 
       'Validamos que los scripts sean compatibles
       'Comprobamos que haya un batch
       'Script limpio del cliente
       If lScriptCliente.Batches.Count <> 1 Then Throw New Exception("Script de cliente no válido. Debe contener un único batch")
-      Dim listaStatementsScriptCliente As IList(Of TSqlStatement) = lScriptVacia.Batches.First().Statements
+      Dim listaStatementsScriptVacia As IList(Of TSqlStatement) = lScriptVacia.Batches.First().Statements
       'La versión vacía debe ser una de sp_helptext, o un Create Function
-      Dim lVaciaCreate As CreateFunctionStatement = listaStatementsScriptCliente.Where(Function(ss) TypeOf (ss) Is CreateFunctionStatement).FirstOrDefault()
+      Dim lVaciaCreate As CreateFunctionStatement = listaStatementsScriptVacia.Where(Function(ss) TypeOf (ss) Is CreateFunctionStatement).FirstOrDefault()
       If lVaciaCreate Is Nothing Then
         Throw New Exception("Script estándar no válido. No se encontró statement CREATE FUNCTION")
       End If
 
       'Renravia recuperamos el create function del original, cambiando el nombre de la función por la del original, para evitar
       'posibles diferencias debidas a un posible cambio de nombre en la función para que no sea cliente
-      Dim lVaciaCliente As CreateFunctionStatement = Nothing
+      Dim lClienteCreate As CreateFunctionStatement = Nothing
       Dim lSpCreate As New System.Text.StringBuilder
       For Each batch As TSqlBatch In lScriptCliente.Batches
         For Each statement As TSqlStatement In batch.Statements
 
           If TypeOf (statement) Is CreateFunctionStatement Then
-            lVaciaCliente = CType(statement, CreateFunctionStatement)
+            lClienteCreate = CType(statement, CreateFunctionStatement)
 
             'Hemos encontrado el primer create, necesitamos renombrar
             'Estado en el que se ha encontrado el CREATE
@@ -229,7 +229,7 @@ Public Class ParseadorScriptPersonalizado
             Next
 
             'Estado en el que se ha encontrado el As
-            lActual = lVaciaCliente
+            lActual = lClienteCreate
             Dim lHaEmpezado As Boolean = False
             lAsCuerpo = Global.Hotfixeador.ParseadorScriptPersonalizado.AsDelCuerpo(lActual)
             For ind As Integer = lActual.FirstTokenIndex To lActual.LastTokenIndex
@@ -250,7 +250,7 @@ Public Class ParseadorScriptPersonalizado
 
       ' Without this, a client script with no CREATE FUNCTION would return an empty string as a
       ' success.
-      If lVaciaCliente Is Nothing Then 'Esto no debería pasar nunca...
+      If lClienteCreate Is Nothing Then 'Esto no debería pasar nunca...
         Throw New Exception("Script estándar no válido. No se encontró statement CREATE FUNCTION")
       End If
 
