@@ -229,14 +229,13 @@ Public Class Hotfixeador
     Private Sub AñadeStaticDataAutomatico(ByVal writer As StringBuilder, ByVal version As VersionHotfix)
         Try
             'Recorrer las tablas con el nuevo campo RENRAVIA_DATO que indique que se deba actualizar su contenido
-            Dim model = pSourceModel
             If version = VersionHotfix.HotfixVersionERP4 Then
                 writer.AppendLine(My.Resources.Resources.cabecera_staticdata)
             Else
                 writer.AppendLine(My.Resources.Resources.cabecera_staticdata_5)
             End If
             ' The name is upper-cased before comparing, so the match ignores case.
-            Dim cols = model.GetObjects(DacQueryScopes.All, ModelSchema.ExtendedProperty).Where(Function(o) o.Name.Parts.Last.ToUpper.Equals("RENRAVIA_DATO"))
+            Dim cols = pSourceModel.GetObjects(DacQueryScopes.All, ModelSchema.ExtendedProperty).Where(Function(o) o.Name.Parts.Last.ToUpper.Equals("RENRAVIA_DATO"))
             Dim lst As New List(Of String)
             For Each o In cols
                 Dim v As Object = o.GetProperty(ExtendedProperty.Value)
