@@ -28,17 +28,17 @@ Partial Public Class Actualizador
             Throw New Exception("Actualizador.AplicarHotfix: No se seleccionó fichero de Hotfix para aplicar.")
          End If
 
-         Using vConneciton As New SqlConnection(pCnCliente.ConnectString)
+         Using vConexion As New SqlConnection(pCnCliente.ConnectString)
             ' The handler and the flag must be set before the script runs, or server messages
             ' raised during execution are lost.
-            AddHandler vConneciton.InfoMessage, AddressOf OnInfoMessage
+            AddHandler vConexion.InfoMessage, AddressOf OnInfoMessage
             ' With this flag, user errors from the server reach OnInfoMessage instead of throwing
             ' an exception, so they are recorded as eError messages.
-            vConneciton.FireInfoMessageEventOnUserErrors = True
+            vConexion.FireInfoMessageEventOnUserErrors = True
 
             Dim vScript As String = File.ReadAllText(aFicheroHotfix)
 
-            Dim svrConnection As New ServerConnection(vConneciton)
+            Dim svrConnection As New ServerConnection(vConexion)
             Dim server As New Server(svrConnection)
             'https://docs.microsoft.com/es-es/sql/relational-databases/scripting/execute-transact-sql-scripts-using-smo?view=sql-server-2017
             'Since the SQL Server Management Objects (SMO) scripting object model can serialize an object model to a script, the same technique can apply scripts in a file to a database. You do this by using the ExecuteNonQuery method of a ServerConnection object.
@@ -47,7 +47,7 @@ Partial Public Class Actualizador
             ' The SMO ServerConnection accepts GO batch separators, which a plain SqlCommand does
             ' not.
             server.ConnectionContext.ExecuteNonQuery(vScript)
-            RemoveHandler vConneciton.InfoMessage, AddressOf OnInfoMessage
+            RemoveHandler vConexion.InfoMessage, AddressOf OnInfoMessage
          End Using
 
       Catch ex As Exception
