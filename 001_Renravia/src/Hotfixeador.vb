@@ -53,7 +53,7 @@ Public Class Hotfixeador
             ByVal aHotFixFileName As String, _
             ByVal aHotFixErrorOnDifference As Boolean, _
             ByVal aDebug As Boolean, _
-            ByVal aSourceConnectionSring As String, _
+            ByVal aSourceConnectionString As String, _
             ByVal aTargetConnectionString As String, _
             ByVal aStaticDataActualizadorObjetosPath As String, _
             ByVal aSourceTimeout As Integer, _
@@ -62,12 +62,12 @@ Public Class Hotfixeador
             ByVal aGenerarVersion5 As Boolean)
         ' A missing DACPAC file is accepted when a non-empty source connection string is given.
         If aSourceDacPac Is Nothing OrElse Not File.Exists(aSourceDacPac) Then
-            If aSourceConnectionSring Is Nothing OrElse aSourceConnectionSring.Length = 0 Then
+            If aSourceConnectionString Is Nothing OrElse aSourceConnectionString.Length = 0 Then
                 Throw New InvalidOperationException("No se informó DACPAC o cadena de conexión origen")
             End If
         End If
         pSourceDacPac = aSourceDacPac
-        pSourceConnectionString = aSourceConnectionSring
+        pSourceConnectionString = aSourceConnectionString
         pSourceTimeOut = aSourceTimeout
         pTargetTimeOut = aTargetTimeout
         ' A target is required only when generating version 4.
