@@ -7,7 +7,7 @@ Public Class frmSeleccionarIdioma
     Public Function Carga(ByVal aConnectString As String) As Integer
         Try
 
-            Dim aCn As New Renravia.Datos.DataManager(aConnectString, 0, Nothing)
+            Dim aCn As New Renravia.Datos.DataManager(aConnectString, Renravia.Datos.eDBType.SQL, Nothing)
             Dim aDT = aCn.DataTable("select IdIdioma, Descrip from Renravia_Idiomas order by 1")
             pIdIdioma = -1
 

@@ -808,7 +808,7 @@ Module modPrincipal
 
             If (aCrearBBDD = False AndAlso cn.State = ConnectionState.Open) Or aCrearBBDD = True Then
                 cn.Close()
-                gCnVacia = New DataManager(mStringConexion, 0, Nothing, True, Nothing)
+                gCnVacia = New DataManager(mStringConexion, eDBType.SQL, Nothing, True, Nothing)
                 ' Only gCnVacia gets this timeout here; gCnCliente is not given one.
                 gCnVacia.Timeout = 5400    'Noventa minutos para los timeout
                 ' In empty-database generation no client connection is created and gCnCliente is
@@ -819,7 +819,7 @@ Module modPrincipal
                     Else
                         mStringConexion = "Data Source=" & My.Settings.Servidor & ";Initial Catalog=" & My.Settings.BBDDCliente & ";Persist Security Info=True;User ID=" & My.Settings.Usuario & ";Password=" & My.Settings.Contraseña & ";TrustServerCertificate=True;Encrypt=False"
                     End If
-                    gCnCliente = New DataManager(mStringConexion, 0, Nothing, True, Nothing)
+                    gCnCliente = New DataManager(mStringConexion, eDBType.SQL, Nothing, True, Nothing)
                 End If
 
                 ' Every console branch except /hotfix uses gActualizador right after Conecta, so
