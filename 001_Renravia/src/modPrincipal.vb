@@ -28,7 +28,7 @@ Module modPrincipal
     Public gCnVacia As DataManager
 
     ''' <summary>
-    ''' The values are 0 and 1 by position, the same numbers written to exitCode directly.
+    ''' The values are 0 and 1 by position.
     ''' </summary>
     Public Enum eExitCodes
         eExito
@@ -38,8 +38,8 @@ Module modPrincipal
     'Variable con información de si vamos a ejecutar desde la consola
     Public gModoConsola As Boolean
     ''' <summary>
-    ''' Starts at 0 and is only ever set to 1 by the outer Catch, so a step that returns False
-    ''' without throwing still ends the process with 0.
+    ''' Starts at 0. It is set to 1 by the outer Catch, and in console mode also by Generador and
+    ''' Actualizador.Actualiza when they catch an error and return False.
     ''' </summary>
     Public exitCode As UInt32
     'Variable con información de si tenemos que rtealizar peticiones de debug en consola
@@ -342,9 +342,9 @@ Module modPrincipal
                 Dim vGenerador As New Generador()
                 If gDebug Then AddHandler vGenerador.Estado, AddressOf Generador_Estado
                 If gDebug Then Console.WriteLine("Realizando comprobaciones...")
-                ' exitCode is already 0, so setting it again below adds nothing. Only an exception
-                ' turns this run into a failure; a False from any of these three calls ends
-                ' quietly with 0.
+                ' exitCode is already 0, so setting it again below adds nothing. A False from any
+                ' of these three calls comes from its own Catch, which has already written the
+                ' error to stderr and set exitCode to 1.
                 If vGenerador.ComprobacionesGenerar(False, Nothing) Then
                     Dim vCompararOk As Boolean
                     If gDebug Then Console.WriteLine("Realizando comparaciones...")
@@ -362,7 +362,7 @@ Module modPrincipal
                         If gDebug Then Console.WriteLine("Generando versión...")
                         If vGenerador.GenerarVersion(False, Nothing, vNumeroVersion) Then
                             If gDebug Then Console.WriteLine("Versión generada con éxito.")
-                            exitCode = 0
+                            exitCode = eExitCodes.eExito
                         End If
                     End If
                 End If
@@ -686,7 +686,7 @@ Module modPrincipal
                 gModo = eModoEjecucion.eModoProcesosPersonalizados Or
                 gModo = eModoEjecucion.eModoAplicarHotfix Then
                 Console.Error.WriteLine(ex.Message)
-                exitCode = 1
+                exitCode = eExitCodes.eError
                 Console.Error.Close()
             Else
                 MsgBox(ex.Message)
