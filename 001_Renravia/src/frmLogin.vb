@@ -84,14 +84,14 @@ Public Class frmLogin
 
             Conexion.Open()
 
-            Dim TempExecutaStoredProcedure As New SqlClient.SqlCommand("SELECT 1 From sys.databases WHERE NAME = @Nombre", Conexion)
-            TempExecutaStoredProcedure.Parameters.AddWithValue("@Nombre", txtBBDDCliente.Text)
-            Dim TempValor As Object = TempExecutaStoredProcedure.ExecuteScalar
+            Dim Comando As New SqlClient.SqlCommand("SELECT 1 From sys.databases WHERE NAME = @Nombre", Conexion)
+            Comando.Parameters.AddWithValue("@Nombre", txtBBDDCliente.Text)
+            Dim TempValor As Object = Comando.ExecuteScalar
             EncontradoBBDDCliente = (Not TempValor Is Nothing AndAlso CInt(TempValor) = 1)
 
-            TempExecutaStoredProcedure = New SqlClient.SqlCommand("SELECT 1 From sys.databases WHERE NAME = @Nombre", Conexion)
-            TempExecutaStoredProcedure.Parameters.AddWithValue("@Nombre", txtBBDDVacia.Text)
-            TempValor = TempExecutaStoredProcedure.ExecuteScalar
+            Comando = New SqlClient.SqlCommand("SELECT 1 From sys.databases WHERE NAME = @Nombre", Conexion)
+            Comando.Parameters.AddWithValue("@Nombre", txtBBDDVacia.Text)
+            TempValor = Comando.ExecuteScalar
             EncontradoBBDDVacia = (Not TempValor Is Nothing AndAlso CInt(TempValor) = 1)
 
             Conexion.Close()
