@@ -10,8 +10,6 @@ Public Class frmLogin
             My.Settings.Reload()
             Visible = True
 
-            Dim FilePath As String = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
-
             txtServidor.Text = My.Settings.Servidor
             txtBBDDCliente.Text = My.Settings.BBDDCliente
             txtBBDDVacia.Text = My.Settings.BBDDVacia
