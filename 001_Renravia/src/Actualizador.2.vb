@@ -600,7 +600,7 @@ Partial Public Class Actualizador
                 Console.Error.WriteLine(ex.Message)
                 ' In console mode, the failure is reported through exit code 1 and the error
                 ' stream instead of a message box.
-                modPrincipal.exitCode = 1UI
+                modPrincipal.exitCode = eExitCodes.eError
             Else
                 MsgBox(ex.Message, MsgBoxStyle.Critical, "Actualizador.Actualiza")
             End If

@@ -1,5 +1,4 @@
 Imports Renravia.Datos
-Imports Renravia.Datos.Utilidades
 Imports Renravia.Utilidades
 
 Imports Microsoft.SqlServer.Management

@@ -96,7 +96,7 @@ Public Class Generador
     Catch ex As Exception
       If gModoConsola Then
         Console.Error.WriteLine(ex.Message)
-        exitCode = 1
+        exitCode = eExitCodes.eError
       Else
         If aVerbose Then
           MsgBox("Generador.GenerarVersion:" & ex.Message)
@@ -191,7 +191,7 @@ Public Class Generador
     Catch ex As Exception
       If gModoConsola Then
         Console.Error.WriteLine(ex.Message)
-        exitCode = 1
+        exitCode = eExitCodes.eError
       Else
         If aVerbose Then
           MsgBox("Generador.ComprobacionesGenerar:" & ex.Message)
@@ -437,7 +437,7 @@ Public Class Generador
     Catch ex As Exception
       If gModoConsola Then
         Console.Error.WriteLine(ex.Message)
-        exitCode = 1
+        exitCode = eExitCodes.eError
       Else
         If aVerbose Then
           MsgBox("Generador.CompararScripts:" & ex.Message)
