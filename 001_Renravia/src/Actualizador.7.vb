@@ -25,9 +25,8 @@ Partial Public Class Actualizador
                 Dim bOk As Boolean = False
                 Try
                     If Not r("NoActualizar") Then
-                        Dim sObjeto As String = "Actualizando Foreign Key " & sName
                         ' For example, 3 done of 8 gives 100*3/8 = 37.5, which CInt rounds to 38.
-                        ActualizaEstado(sObjeto, CInt(100 * lActual / lTotal))
+                        ActualizaEstado("Actualizando Foreign Key " & sName, CInt(100 * lActual / lTotal))
 
                         ' When the view has no Borrar_Si_Existe column, every row not marked
                         ' NoActualizar is applied.
@@ -142,7 +141,7 @@ Partial Public Class Actualizador
                 ' otherwise.
                 If VGetString(pCnCliente.Valor("Select name From sys.objects Where type='D' and name=N" & SQLString(sName))) <> "" Then
                     If Not CBool(r("NoActualizar")) Then
-                        sScriptBD = CType(pSMOCliente.Defaults(sName), [Default]).Script(ScripterBD.Options)
+                        sScriptBD = pSMOCliente.Defaults(sName).Script(ScripterBD.Options)
 
                         If Not ComparaScripts(sScriptBD, sScriptVacia) Then
                             Try
