@@ -10,9 +10,9 @@ Partial Public Class Actualizador
     ''' Exit Sub leaves the public tables as they were.
     ''' </summary>
     Private Sub ComparaDatos()
-        Dim vDiferencis As DataTable
-        Dim I As Object
-        Dim vCadena As String
+        Dim vDiferencias As DataTable
+        Dim vFilaDif As Object
+        Dim vFiltro As String
         Try
 
             'Creamos el comparador a Vacia
@@ -69,16 +69,16 @@ Partial Public Class Actualizador
             ' empty, execution falls through and only the type 5 pass can add rows.
             If vtn.Rows.Count > 0 And vtc.Rows.Count = 0 Then
                 vDifAplicarVacia = vtn
-                For Each I In vDifAplicarVacia.Rows
-                    I("OkOrigen") = True
+                For Each vFilaDif In vDifAplicarVacia.Rows
+                    vFilaDif("OkOrigen") = True
                 Next
                 GoTo LFin
             End If
 
             If vtn.Rows.Count = 0 And vtc.Rows.Count > 0 Then
                 vDifAplicarCliente = vtc
-                For Each I In vDifAplicarCliente.Rows
-                    I("OkOrigen") = True
+                For Each vFilaDif In vDifAplicarCliente.Rows
+                    vFilaDif("OkOrigen") = True
                 Next
                 GoTo LFin
             End If
@@ -87,9 +87,9 @@ Partial Public Class Actualizador
 #Disable Warning BC42016
                 ' A row is matched on table, field, both keys and type. A null key must be matched
                 ' with IS NULL, because an equality test never matches a null.
-                vCadena = "Tabla = " & SQLString(vRN("Tabla")) & " AND Campo = " & SQLString(vRN("Campo")) & " AND " & IIf(IsDBNull(vRN("ClaveOrigen")), "ClaveOrigen IS NULL", "ClaveOrigen = " & SQLString(vRN("ClaveOrigen"))) & " AND " & IIf(IsDBNull(vRN("ClaveDestino")), "ClaveDestino IS NULL", "ClaveDestino = " & SQLString(vRN("ClaveDestino"))) & " AND " & "TipoDiferencia = " & SQLString(vRN("TipoDiferencia"))
+                vFiltro = "Tabla = " & SQLString(vRN("Tabla")) & " AND Campo = " & SQLString(vRN("Campo")) & " AND " & IIf(IsDBNull(vRN("ClaveOrigen")), "ClaveOrigen IS NULL", "ClaveOrigen = " & SQLString(vRN("ClaveOrigen"))) & " AND " & IIf(IsDBNull(vRN("ClaveDestino")), "ClaveDestino IS NULL", "ClaveDestino = " & SQLString(vRN("ClaveDestino"))) & " AND " & "TipoDiferencia = " & SQLString(vRN("TipoDiferencia"))
 #Enable Warning BC42016
-                Dim vFilas() As DataRow = vtc.Select(vCadena)
+                Dim vFilas() As DataRow = vtc.Select(vFiltro)
                 If vFilas.Length = 0 Then
                     Try
                         vDifAplicarVacia.Rows.Add(vRN("Tabla"), vRN("Campo"), vRN("ClaveOrigen"), vRN("ClaveDestino"), vRN("TipoDiferencia"), True, vRN("ValorOrigen"), False, vRN("ValorDestino"))
@@ -149,9 +149,9 @@ Partial Public Class Actualizador
 
             For Each vRN As DataRow In vtc.Rows
 #Disable Warning BC42016
-                vCadena = "Tabla = " & SQLString(vRN("Tabla")) & " AND Campo = " & SQLString(vRN("Campo")) & " AND " & IIf(IsDBNull(vRN("ClaveOrigen")), "ClaveOrigen IS NULL", "ClaveOrigen = " & SQLString(vRN("ClaveOrigen"))) & " AND " & IIf(IsDBNull(vRN("ClaveDestino")), "ClaveDestino IS NULL", "ClaveDestino = " & SQLString(vRN("ClaveDestino"))) & " AND " & "TipoDiferencia = " & SQLString(vRN("TipoDiferencia"))
+                vFiltro = "Tabla = " & SQLString(vRN("Tabla")) & " AND Campo = " & SQLString(vRN("Campo")) & " AND " & IIf(IsDBNull(vRN("ClaveOrigen")), "ClaveOrigen IS NULL", "ClaveOrigen = " & SQLString(vRN("ClaveOrigen"))) & " AND " & IIf(IsDBNull(vRN("ClaveDestino")), "ClaveDestino IS NULL", "ClaveDestino = " & SQLString(vRN("ClaveDestino"))) & " AND " & "TipoDiferencia = " & SQLString(vRN("TipoDiferencia"))
 #Enable Warning BC42016
-                Dim vFilas() As DataRow = vtn.Select(vCadena)
+                Dim vFilas() As DataRow = vtn.Select(vFiltro)
                 If vFilas.Length = 0 Then
                     Try
                         vDifAplicarCliente.Rows.Add(vRN("Tabla"), vRN("Campo"), vRN("ClaveOrigen"), vRN("ClaveDestino"), vRN("TipoDiferencia"), True, vRN("ValorOrigen"), False, vRN("ValorDestino"))
@@ -179,10 +179,10 @@ Partial Public Class Actualizador
                 End If
             Next
 
-            vDiferencis = New DataView(pComparadorVacias.Diferencias.Tables("Diferencias"), "TipoDiferencia = 5 AND ClaveOrigen <> '<Todos>'", "", DataViewRowState.CurrentRows).ToTable()
-            Dim vOk2 As Boolean
-            For Each vRN As DataRow In vDiferencis.Rows
-                vOk2 = False
+            vDiferencias = New DataView(pComparadorVacias.Diferencias.Tables("Diferencias"), "TipoDiferencia = 5 AND ClaveOrigen <> '<Todos>'", "", DataViewRowState.CurrentRows).ToTable()
+            Dim vIncluir As Boolean
+            For Each vRN As DataRow In vDiferencias.Rows
+                vIncluir = False
 
                 Dim vValorCampoVacia = Nothing
                 Dim vValorCampoCliente = Nothing
@@ -190,7 +190,7 @@ Partial Public Class Actualizador
                 ' If the field does not exist in the customer's table, the row is kept without
                 ' reading values.
                 If IsBlank(gCnCliente.Valor("SELECT Name FROM sys.columns WHERE object_id=object_id(" & SQLString(vRN("Tabla")) & ") and name = " & SQLString(vRN("Campo")))) Then
-                    vOk2 = True
+                    vIncluir = True
                 Else
                     Try
                         ' Both databases are read live. Any failure to read keeps the row.
@@ -198,23 +198,23 @@ Partial Public Class Actualizador
                         vValorCampoCliente = gCnCliente.Valor("SELECT " & vRN("Campo") & " FROM " & vRN("Tabla") & " WHERE " & vRN("ClaveOrigen"))
 
                     Catch ex As Exception
-                        vOk2 = True
+                        vIncluir = True
                     End Try
                 End If
-                If Not vOk2 Then
+                If Not vIncluir Then
                     If vValorCampoVacia IsNot Nothing And vValorCampoCliente Is Nothing Then
-                        vOk2 = True
+                        vIncluir = True
                     ElseIf vValorCampoVacia Is Nothing And vValorCampoCliente IsNot Nothing Then
-                        vOk2 = True
+                        vIncluir = True
                     ElseIf vValorCampoVacia Is Nothing And vValorCampoCliente Is Nothing Then
-                        vOk2 = True
+                        vIncluir = True
                     Else
                         If Not vValorCampoCliente.Equals(vValorCampoVacia) Then
-                            vOk2 = True
+                            vIncluir = True
                         End If
                     End If
                 End If
-                If vOk2 Then
+                If vIncluir Then
                     ' When no customer value was read, the comparator's destination value is used
                     ' instead.
                     If vValorCampoCliente Is Nothing Then
