@@ -194,17 +194,17 @@ Partial Public Class Actualizador
     Private Sub ActualizaTipoDato(ByVal aRows As DataView, ByRef aMensajes As Collection)
         ' Saves the scripter options so they can be restored at the end, or before the console-mode
         ' rethrow.
-        Dim vScrppterActual As Boolean = ScripterBD.Options.Bindings
+        Dim vScripterBindingsActual As Boolean = ScripterBD.Options.Bindings
         Dim vScripterDefaultActual As Boolean = ScripterBD.Options.Default
         Dim vScriptCrearTipo As StringCollection
         Dim vScriptVacia As StringCollection
         Dim vScript As String
-        Dim vTabla As String
+        Dim vNombreTipo As String
         Dim vOkAplicada As Boolean
-        Dim vCampo As String = ""
+        Dim vPalabra As String = ""
         Dim vTipoBase As String = ""
         Dim vTipoNulo As String = ""
-        Dim vCampoEspecial As String = ""
+        Dim vDefault As String = ""
 
         Dim vReg As Long = 0
         Dim vTotal As Long = 0
@@ -219,31 +219,31 @@ Partial Public Class Actualizador
                 pSMOVacia.UserDefinedDataTypes.Refresh()
                 vTotal = aRows.Count
                 For Each vR As DataRowView In aRows
-                    vTabla = vR("Name").ToString
+                    vNombreTipo = vR("Name").ToString
                     ' Progress is taken before the count is incremented. With 3 of 10 types done,
                     ' it shows 30.
-                    ActualizaEstado("Actualizando Tipo de Dato " & vTabla, 100 * vReg / vTotal)
+                    ActualizaEstado("Actualizando Tipo de Dato " & vNombreTipo, 100 * vReg / vTotal)
                     vOkAplicada = True
-                    vScriptVacia = pSMOVacia.UserDefinedDataTypes(vTabla).Script(ScripterBD.Options)
+                    vScriptVacia = pSMOVacia.UserDefinedDataTypes(vNombreTipo).Script(ScripterBD.Options)
                     ' Creates the type in the pCnTmp database only when it is missing there.
-                    pCnTmp.ExecuteSqlWithError("IF NOT EXISTS(SELECT * FROM sys.types WHERE name = N" & SQLString(vTabla) & ") BEGIN" & vbCrLf & Unir(vScriptVacia, "") & vbCrLf & "END")
+                    pCnTmp.ExecuteSqlWithError("IF NOT EXISTS(SELECT * FROM sys.types WHERE name = N" & SQLString(vNombreTipo) & ") BEGIN" & vbCrLf & Unir(vScriptVacia, "") & vbCrLf & "END")
                     ' An empty name means the client lacks the type, so it goes to the creation
                     ' branch.
-                    If VGetString(pCnCliente.Valor("Select name From sys.types where name=N" & SQLString(vTabla))) <> "" Then
+                    If VGetString(pCnCliente.Valor("Select name From sys.types where name=N" & SQLString(vNombreTipo))) <> "" Then
                         If Not vR("NoActualizar") Then
                             ' Si existe, creamos el script para comparar, y si no, aplicamos
-                            If pSMOCliente.UserDefinedDataTypes(vTabla) Is Nothing Then
+                            If pSMOCliente.UserDefinedDataTypes(vNombreTipo) Is Nothing Then
                                 pSMOCliente.UserDefinedDataTypes.Refresh()
                             End If
-                            pSMOCliente.UserDefinedDataTypes(vTabla).Refresh()
-                            vScriptCrearTipo = pSMOCliente.UserDefinedDataTypes(vTabla).Script(ScripterBD.Options)
+                            pSMOCliente.UserDefinedDataTypes(vNombreTipo).Refresh()
+                            vScriptCrearTipo = pSMOCliente.UserDefinedDataTypes(vNombreTipo).Script(ScripterBD.Options)
                             ' Types whose scripts differ are dropped and recreated in one
                             ' transaction. If DROP TYPE fails, the type is instead changed through
                             ' zCambiaTipoDatoTabla.
                             If Not ComparaScripts(vScriptCrearTipo, vScriptVacia) Then
                                 Try
                                     pCnCliente.BeginTrans()
-                                    pCnCliente.ExecuteSqlWithError("DROP TYPE [" & Replace(vTabla, "]", "]]") & "]")
+                                    pCnCliente.ExecuteSqlWithError("DROP TYPE [" & Replace(vNombreTipo, "]", "]]") & "]")
                                     pCnCliente.ExecuteSqlWithError(vScriptVacia)
                                     pCnCliente.CommitTrans()
                                 Catch e As Exception
@@ -258,18 +258,18 @@ Partial Public Class Actualizador
                                             ' The base type is the token after FROM. For "CREATE
                                             ' TYPE [dbo].[T] FROM [varchar](50) NULL" it is
                                             ' "[varchar](50)".
-                                            Dim vSCript_Split() As String = vScript.Split(" "c)
-                                            For vCont As Integer = 0 To vSCript_Split.Length - 1
-                                                vCampo = vSCript_Split(vCont)
+                                            Dim vPalabras() As String = vScript.Split(" "c)
+                                            For vCont As Integer = 0 To vPalabras.Length - 1
+                                                vPalabra = vPalabras(vCont)
                                                 If vTipoBase = "FROM" Then
-                                                    vTipoBase = vCampo
+                                                    vTipoBase = vPalabra
                                                     Exit For
                                                 End If
-                                                If vCampo = "FROM" Then
-                                                    vTipoBase = vCampo
+                                                If vPalabra = "FROM" Then
+                                                    vTipoBase = vPalabra
                                                 End If
                                             Next
-                                            If pSMOVacia.UserDefinedDataTypes(vTabla).Nullable Then
+                                            If pSMOVacia.UserDefinedDataTypes(vNombreTipo).Nullable Then
                                                 vTipoNulo = "NULL"
                                             Else
                                                 vTipoNulo = "NOT NULL"
@@ -277,7 +277,7 @@ Partial Public Class Actualizador
                                         End If
                                     Next
                                     Try
-                                        vCampoEspecial = pSMOVacia.UserDefinedDataTypes(vTabla).Default
+                                        vDefault = pSMOVacia.UserDefinedDataTypes(vNombreTipo).Default
                                         ' Drops these routines and recreates them from the
                                         ' reference database so the client runs the reference
                                         ' version of zCambiaTipoDatoTabla.
@@ -293,7 +293,7 @@ Partial Public Class Actualizador
                                         pCnCliente.ExecuteSqlWithError(pSMOVacia.StoredProcedures("ZCambiaTipoDatoTabla").Script)
                                         ' Arguments are the type name, base type, nullability, 1
                                         ' and the default, with single quotes doubled.
-                                        pCnCliente.ExecuteSqlWithError("EXEC zCambiaTipoDatoTabla '" & Replace(vTabla, "'", "''") & "' , '" & Replace(vTipoBase, "'", "''") & "' , '" & Replace(vTipoNulo, "'", "''") & "', 1, '" & Replace(vCampoEspecial, "'", "''") & "'")
+                                        pCnCliente.ExecuteSqlWithError("EXEC zCambiaTipoDatoTabla '" & Replace(vNombreTipo, "'", "''") & "' , '" & Replace(vTipoBase, "'", "''") & "' , '" & Replace(vTipoNulo, "'", "''") & "', 1, '" & Replace(vDefault, "'", "''") & "'")
                                         ' Rebinds the defaults scripted for the reference type.
                                         For Each vScript In vScriptVacia
                                             If InStr(vScript, "sp_bindefault") > 0 Then
@@ -302,21 +302,21 @@ Partial Public Class Actualizador
                                         Next
 
                                     Catch ex As Exception
-                                        aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "Tipo de Dato: " & vTabla, ex.Message, Unir(vScriptVacia, "")))
+                                        aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "Tipo de Dato: " & vNombreTipo, ex.Message, Unir(vScriptVacia, "")))
                                         vOkAplicada = False
                                     End Try
                                 End Try
                             End If
                         End If
                     Else
-                        Dim vExisteTabla As Boolean = False
+                        Dim vNoCrear As Boolean = False
                         ' When NoCrear is set, a type missing on the client is not created.
-                        If Not IsBlank(vR("NoCrear")) AndAlso CBool(vR("NoCrear")) Then vExisteTabla = True
-                        If Not vExisteTabla Then
+                        If Not IsBlank(vR("NoCrear")) AndAlso CBool(vR("NoCrear")) Then vNoCrear = True
+                        If Not vNoCrear Then
                             Try
                                 pCnCliente.ExecuteSqlWithError(vScriptVacia)
                             Catch e As Exception
-                                aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "Tipo de Dato: " & vTabla, e.Message, Unir(vScriptVacia, "")))
+                                aMensajes.Add(New Mensaje(eTiposMensajesActualizador.eError, ePasosActualizador.ActualizacionEstructura, "Tipo de Dato: " & vNombreTipo, e.Message, Unir(vScriptVacia, "")))
                                 vOkAplicada = False
                             End Try
                         End If
@@ -330,7 +330,7 @@ Partial Public Class Actualizador
 
                     If gModo = eModoEjecucion.eModoCrear Then
                         Dim vTipoDeDato As UserDefinedDataType
-                        vTipoDeDato = pSMOVacia.UserDefinedDataTypes(vTabla)
+                        vTipoDeDato = pSMOVacia.UserDefinedDataTypes(vNombreTipo)
                         For Each vEP As ExtendedProperty In vTipoDeDato.ExtendedProperties
                             Dim vNombre As String = vTipoDeDato.Name & "." & vEP.Name
                             Dim vScripts As StringCollection = vEP.Script(ScripterBD.Options)
@@ -343,14 +343,14 @@ Partial Public Class Actualizador
             End If
         Catch ex As Exception
             If pModoConsola Then
-                ScripterBD.Options.Bindings = vScrppterActual
+                ScripterBD.Options.Bindings = vScripterBindingsActual
                 ScripterBD.Options.Default = vScripterDefaultActual
                 Throw New Exception("Actualizador.ActualizaTipoDato:" & ex.Message)
             Else
                 MsgBox(ex.Message, vbExclamation, "Actualizador.ActualizaTipoDato")
             End If
         End Try
-        ScripterBD.Options.Bindings = vScrppterActual
+        ScripterBD.Options.Bindings = vScripterBindingsActual
         ScripterBD.Options.Default = vScripterDefaultActual
     End Sub
 
