@@ -20,9 +20,9 @@ Partial Public Class Actualizador
 
         ' These scripter options are shared, so their values are saved here and restored after the
         ' Try, or before the console-mode rethrow.
-        Dim tmpOpciones1 As Boolean = ScripterBD.Options.Bindings
-        Dim tmpOpciones2 As Boolean = ScripterBD.Options.Default
-        Dim tmpOpciones3 As Boolean = ScripterBD.Options.NoCollation
+        Dim bindingsOriginal As Boolean = ScripterBD.Options.Bindings
+        Dim defaultOriginal As Boolean = ScripterBD.Options.Default
+        Dim noCollationOriginal As Boolean = ScripterBD.Options.NoCollation
 
         Try
 
@@ -188,9 +188,9 @@ Partial Public Class Actualizador
             ' In console mode the error is rethrown with the method name as a prefix. Otherwise it
             ' is shown in a message box and the method returns.
             If pModoConsola Then
-                ScripterBD.Options.Bindings = tmpOpciones1
-                ScripterBD.Options.Default = tmpOpciones2
-                ScripterBD.Options.NoCollation = tmpOpciones3
+                ScripterBD.Options.Bindings = bindingsOriginal
+                ScripterBD.Options.Default = defaultOriginal
+                ScripterBD.Options.NoCollation = noCollationOriginal
                 Throw New Exception("Actualizador.ActualizaTipoDatoTabla:" & ex.Message)
             Else
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Actualizador.ActualizaTipoDatoTabla")
@@ -198,15 +198,15 @@ Partial Public Class Actualizador
 
         End Try
 
-        ScripterBD.Options.Bindings = tmpOpciones1
-        ScripterBD.Options.Default = tmpOpciones2
-        ScripterBD.Options.NoCollation = tmpOpciones3
+        ScripterBD.Options.Bindings = bindingsOriginal
+        ScripterBD.Options.Default = defaultOriginal
+        ScripterBD.Options.NoCollation = noCollationOriginal
 
     End Sub
 
 
-    Private Sub ActualizaEstado(ByVal aString As String, ByRef aPorcentaje As Integer)
-        RaiseEvent EstadoProceso(aString, aPorcentaje)
+    Private Sub ActualizaEstado(ByVal aMensaje As String, ByRef aPorcentaje As Integer)
+        RaiseEvent EstadoProceso(aMensaje, aPorcentaje)
     End Sub
 
 End Class
