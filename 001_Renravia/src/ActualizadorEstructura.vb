@@ -11,7 +11,6 @@ Partial Public Class Actualizador
 #Region " XML Schemas"
 
     Private Sub ActualizaXMLSchemaCollection(ByVal aRows As DataView, ByRef aMensajes As Collection)
-        Dim lError As String = ""
         Dim lCon As Long = 0
         Dim ltop As Long = 0
         Dim lScript As String
@@ -131,8 +130,8 @@ Partial Public Class Actualizador
         Try
             Dim lColeccion As New Specialized.StringCollection
 
-            Dim constraints As New Specialized.StringCollection
-            Dim defaults As New Specialized.StringCollection
+            Dim unbinds As New Specialized.StringCollection
+            Dim drops As New Specialized.StringCollection
 
             ' Drops are switched on and DRI off, so this first pass produces only the drop
             ' statements.
@@ -141,7 +140,7 @@ Partial Public Class Actualizador
             ScripterBD.Options.DriAll = False
             ScripterBD.Options.DriChecks = False
 
-            defaults = pSMO.Databases(aBBDD).Tables(aTabla).Script(ScripterBD.Options)
+            drops = pSMO.Databases(aBBDD).Tables(aTabla).Script(ScripterBD.Options)
             Dim ltabla As DataTable
             'No podemos utilizar el sysobjects porque despues no podriamos lanzar el script del default
             ltabla = pCnVacia.DataTable("select sc.name columna, so.name from sys.columns sc inner join sys.objects so on sc.default_object_id = so.object_id and sc.object_id = so.parent_object_id where sc.object_id=object_id(N'" & Replace(aTabla, "'", "''") & "') order by sc.column_id")
@@ -151,8 +150,8 @@ Partial Public Class Actualizador
                     ' just before the last drop statement SMO produced. For example, [A, B]
                     ' becomes [A, X, B], and then [A, X, Y, B]. If SMO returns no drop statements,
                     ' Count - 1 is -1 and the Insert throws.
-                    defaults.Insert(defaults.Count - 1, "IF  EXISTS (SELECT * FROM dbo.sysobjects WHERE id = OBJECT_ID(N'[" & lr("Name") & "]') AND type = 'D') ALTER TABLE [dbo].[" & aTabla & "] DROP CONSTRAINT [" & lr("Name") & "]" & vbCrLf)
-                    constraints.Add("IF EXISTS (SELECT * FROM sys.columns WHERE object_id = OBJECT_ID(N'" & aTabla & "') AND name = N'" & lr("Columna") & "' AND default_object_id <> 0) EXECUTE sp_unbindefault N'[" & aTabla & "].[" & lr("Columna") & "]'")
+                    drops.Insert(drops.Count - 1, "IF  EXISTS (SELECT * FROM dbo.sysobjects WHERE id = OBJECT_ID(N'[" & lr("Name") & "]') AND type = 'D') ALTER TABLE [dbo].[" & aTabla & "] DROP CONSTRAINT [" & lr("Name") & "]" & vbCrLf)
+                    unbinds.Add("IF EXISTS (SELECT * FROM sys.columns WHERE object_id = OBJECT_ID(N'" & aTabla & "') AND name = N'" & lr("Columna") & "' AND default_object_id <> 0) EXECUTE sp_unbindefault N'[" & aTabla & "].[" & lr("Columna") & "]'")
                 Next
             End If
 
@@ -229,7 +228,7 @@ Partial Public Class Actualizador
             ScripterBD.Options.DriIndexes = False
             ScripterBD.Options.Bindings = False
 
-            Dim Constraints2 As Specialized.StringCollection = pSMO.Databases(aBBDD).Tables(aTabla).Script(ScripterBD.Options)
+            Dim constraints As Specialized.StringCollection = pSMO.Databases(aBBDD).Tables(aTabla).Script(ScripterBD.Options)
             ScripterBD.Options.PrimaryObject = True
             'Buscamos las columnas implícitas
             Dim strSql As String
@@ -246,7 +245,7 @@ Partial Public Class Actualizador
             End If
 
             Dim s As String
-            For Each s In defaults
+            For Each s In drops
                 lColeccion.Add(s)
             Next
 
@@ -257,12 +256,12 @@ Partial Public Class Actualizador
             For Each s In ldefaults
                 lColeccion.Add(s)
             Next
-            ' The unbind statements and the default scripts are paired by index. Constraints2 must
-            ' hold at least as many entries as constraints, or the indexing throws. Any extra
-            ' Constraints2 entries are dropped.
-            For ii As Integer = 0 To constraints.Count - 1
+            ' The unbind statements and the default scripts are paired by index. The constraints
+            ' collection must hold at least as many entries as unbinds, or the indexing throws.
+            ' Any extra constraints entries are dropped.
+            For ii As Integer = 0 To unbinds.Count - 1
+                lColeccion.Add(unbinds(ii))
                 lColeccion.Add(constraints(ii))
-                lColeccion.Add(Constraints2(ii))
             Next
 
             Return lColeccion
@@ -357,16 +356,16 @@ Partial Public Class Actualizador
     ''' is on commas, so a column name must not contain one. Empty input gives "".
     ''' </summary>
     Private Function ActuCampos(ByVal aCampos As String, ByVal aTbo As String, ByVal aTbd As String) As String
-        Dim strSql As String = aCampos
+        Dim lResto As String = aCampos
         Dim lNom As String = ""
-        Dim lPosic As Long = InStr(strSql, ",")
+        Dim lPosic As Long = InStr(lResto, ",")
         Do While lPosic
-            lNom = lNom & aTbd & "." & Left(strSql, lPosic - 1) & "=" & aTbo & "." & Left(strSql, lPosic - 1) & ", "
-            strSql = LTrim(Right(strSql, Len(strSql) - lPosic))
-            lPosic = InStr(strSql, ",")
+            lNom = lNom & aTbd & "." & Left(lResto, lPosic - 1) & "=" & aTbo & "." & Left(lResto, lPosic - 1) & ", "
+            lResto = LTrim(Right(lResto, Len(lResto) - lPosic))
+            lPosic = InStr(lResto, ",")
         Loop
-        If Len(strSql) > 0 Then
-            lNom = lNom & aTbd & "." & strSql & "=" & aTbo & "." & strSql
+        If Len(lResto) > 0 Then
+            lNom = lNom & aTbd & "." & lResto & "=" & aTbo & "." & lResto
         End If
         ActuCampos = lNom
     End Function
@@ -380,7 +379,7 @@ Partial Public Class Actualizador
         Try
             Dim Script As String
 
-            Dim ltError As Boolean = True
+            Dim lPrimerError As Boolean = True
             Dim ltabla As DataTable = pCnCliente.DataTable("Select * From zActualizador_Scripts_Clientes " & _
                                                         "Where Ejecutar<>0 " & _
                                                         "Order By Actualizador Desc,Orden")
@@ -399,9 +398,9 @@ Partial Public Class Actualizador
                                 pSMOCliente.ExecuteNonQuery(Script)
                                 lReintentar = False
                             Catch ex As Exception
-                                If ltError Then
-                                    ltError = False
-                                    ' ltError is shared by every script in the run. The first
+                                If lPrimerError Then
+                                    lPrimerError = False
+                                    ' lPrimerError is shared by every script in the run. The first
                                     ' failure anywhere triggers one recompile and a retry of that
                                     ' same script. Every later failure is recorded without a
                                     ' retry. If the recompile itself throws, the outer catch ends
