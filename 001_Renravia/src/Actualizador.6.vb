@@ -3,7 +3,6 @@ Option Explicit On
 
 Imports System.IO
 Imports System.Data.SqlClient
-Imports Renravia.CambiosEstructura
 Imports Microsoft.SqlServer.TransactSql.ScriptDom
 Imports Microsoft.SqlServer.Dac
 Imports System.Runtime.CompilerServices
