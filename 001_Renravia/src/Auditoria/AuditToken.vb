@@ -12,7 +12,7 @@ Namespace Auditoria
    Public LogUser As String
    Public LogGroup As String
    Public LogEventLogType As String
-   Public DataMangerLogOn As Boolean
+   Public DataManagerLogOn As Boolean
    Public EntityLogOn As Boolean
    Public ProcessLogOn As Boolean
    ''' <summary>
@@ -43,7 +43,7 @@ Namespace Auditoria
                   ByVal aLogToMail As AuditMailLog, _
                   ByVal aLogUser As String, _
                   ByVal aLogGroup As String, _
-                  ByVal aDataMangerLogOn As Boolean, _
+                  ByVal aDataManagerLogOn As Boolean, _
                   ByVal aEntityLogOn As Boolean, _
                   ByVal aProcessLogOn As Boolean, _
                   ByVal aFilter As String, _
@@ -66,7 +66,7 @@ Namespace Auditoria
          LogEventLogType = aLogEventLogType
       End If
 
-      DataMangerLogOn = aDataMangerLogOn
+      DataManagerLogOn = aDataManagerLogOn
       EntityLogOn = aEntityLogOn
       ProcessLogOn = aProcessLogOn
       DMErrorLogOn = aDMErrorLogOn
