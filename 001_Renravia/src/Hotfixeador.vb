@@ -297,15 +297,12 @@ Public Class Hotfixeador
     Private Sub AñadeScriptPreHotfix(ByVal writer As StringBuilder, aVersion4 As Boolean)
         Try
             If pHotFixInputPreSqlFile IsNot Nothing AndAlso File.Exists(pHotFixInputPreSqlFile) Then
-                Dim stpre As String = File.ReadAllText(pHotFixInputPreSqlFile)
-                writer.AppendLine(stpre)
+                writer.AppendLine(File.ReadAllText(pHotFixInputPreSqlFile))
             ElseIf pHotFixInputPreSqlFileDatos IsNot Nothing AndAlso File.Exists(pHotFixInputPreSqlFileDatos) Then
                 If aVersion4 Then
-                    Dim stpre As String = File.ReadAllText(pHotFixInputPreSqlFileEstructura)
-                    writer.AppendLine(stpre)
+                    writer.AppendLine(File.ReadAllText(pHotFixInputPreSqlFileEstructura))
                 End If
-                Dim stpreDatos As String = File.ReadAllText(pHotFixInputPreSqlFileDatos)
-                writer.AppendLine(stpreDatos)
+                writer.AppendLine(File.ReadAllText(pHotFixInputPreSqlFileDatos))
             End If
         Catch ex As Exception
             Throw New InvalidOperationException("HotFix.AñadeScriptPreHotfix:" & ex.Message, ex)
@@ -324,8 +321,7 @@ Public Class Hotfixeador
             writer.AppendLine(script)
             'Scripts del actualizador_objetos, cuando se informan
             If pHotFixStaticDataActualizadorObjetosPath IsNot Nothing Then
-                Dim staticdatoactobj As String = File.ReadAllText(pHotFixStaticDataActualizadorObjetosPath)
-                writer.AppendLine(staticdatoactobj)
+                writer.AppendLine(File.ReadAllText(pHotFixStaticDataActualizadorObjetosPath))
             End If
         Catch ex As Exception
             Throw New InvalidOperationException("HotFix.AñadeStaticData:" & ex.Message, ex)
