@@ -217,7 +217,7 @@ Public Class Generador
     Dim vRet As Boolean
     Dim vMensaje As String = ""
     Dim vSMO As ServerConnection
-    Dim vSdisqlServer As Server
+    Dim vSmoServer As Server
     Dim vSmoDb As Database
 
     Try
@@ -227,15 +227,15 @@ Public Class Generador
       RaiseEvent Estado("Obteniendo conexion SMO", 0)
       vSMO = New ServerConnection(New SqlConnection(gCnVacia.ConnectString))
       RaiseEvent Estado("ServerConnection location:" & vSMO.GetType().Assembly.Location, 0)
-      vSdisqlServer = New Server(vSMO)
+      vSmoServer = New Server(vSMO)
       RaiseEvent Estado("Obteniendo base de datos SMO", 0)
-      RaiseEvent Estado("Server location:" & vSdisqlServer.GetType().Assembly.Location, 0)
+      RaiseEvent Estado("Server location:" & vSmoServer.GetType().Assembly.Location, 0)
 
       'Manera de forzar la carga de TODOS los objetos en el servidor SQL 
       'de la base, cuando estaban en la base maestra
-      vSdisqlServer.SetDefaultInitFields(True)
+      vSmoServer.SetDefaultInitFields(True)
 
-      vSmoDb = New Database(vSdisqlServer, My.Settings.BBDDVacia)
+      vSmoDb = New Database(vSmoServer, My.Settings.BBDDVacia)
       RaiseEvent Estado("Precargando objetos SMO", 0)
       RaiseEvent Estado("Database location:" & vSmoDb.GetType().Assembly.Location, 0)
       vSmoDb.PrefetchObjects()
@@ -256,7 +256,7 @@ Public Class Generador
       '### Fin ticket 29786
       Dim vDvSrv As New DataView(pDtJMO, "xtype = 'D'", "Orden", DataViewRowState.CurrentRows)
 
-      Dim vScr As New Scripter(vSdisqlServer)
+      Dim vScr As New Scripter(vSmoServer)
       vScr.PrefetchObjects = True
       vScr.Options.Bindings = True
       vScr.Options.Default = True
@@ -306,7 +306,7 @@ Public Class Generador
       '----------------------------- comparaciones  sintéticas -----------------------------
       vNumObjeto = 0
       ' A fresh Scripter with NoCollation keeps collation clauses out of the type scripts.
-      vScr = New Scripter(vSdisqlServer)
+      vScr = New Scripter(vSmoServer)
       vScr.PrefetchObjects = True
       vScr.Options.Bindings = True
       vScr.Options.Default = True

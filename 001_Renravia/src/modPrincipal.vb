@@ -77,16 +77,16 @@ Module modPrincipal
         Dim vHotfixEntidad As Boolean = False
         Dim vPathScriptsAEjecutar As String = Nothing
         Dim vEliminarDesactivadas As Boolean = False
-        Dim vScriptCreartTableStructure As String = Nothing
-        Dim vTableCreatetTableStructure As String = Nothing
+        Dim vScriptCreateTableStructure As String = Nothing
+        Dim vTableCreateTableStructure As String = Nothing
         Dim vScriptAlterScriptStatus As String = Nothing
         ' Used when /sdt, /tdt or /hct are not given. Only the /hct value is used by the /ah mode;
         ' the other two go to Hotfixeador.
         Dim vTiempoDeployTables As Int32 = 60
         Dim vTiempoDeployScripts As Int32 = 60
         Dim vHotfixComplementaryTimeout As Int32 = 600
-        Dim vUtilizaTransacccionesSQLsPersonalizados As Boolean = False
-        Dim vUtilizaTransacccionesSQLsHotfix As Boolean = False
+        Dim vUtilizaTransaccionesSQLsPersonalizados As Boolean = False
+        Dim vUtilizaTransaccionesSQLsHotfix As Boolean = False
         ' True unless /ncs is given.
         Dim vIncorporarScriptsComplementarios As Boolean = True
 
@@ -186,10 +186,10 @@ Module modPrincipal
                         vCrearConstraints = True
                     ElseIf String.Compare(NumParm, "/gv4", True) = 0 Then
                         'Generar hotfix para bbdd v4
-                        vUtilizaTransacccionesSQLsPersonalizados = True
+                        vUtilizaTransaccionesSQLsPersonalizados = True
                     ElseIf String.Compare(NumParm, "/gv5", True) = 0 Then
                         'Generar hotfix para bbdd v5
-                        vUtilizaTransacccionesSQLsHotfix = True
+                        vUtilizaTransaccionesSQLsHotfix = True
                     ElseIf String.Compare(NumParm, "/log", True) = 0 Then
                         'Guardar Log
                         vGuardarLog = True
@@ -269,13 +269,13 @@ Module modPrincipal
                         If String.Compare(NumParm, "/scs", True) = 0 AndAlso (I + 1 <= args.Length - 1) Then
                             'Script de creación de la estructura de tablas
                             I += 1
-                            vScriptCreartTableStructure = args(I)
+                            vScriptCreateTableStructure = args(I)
                         End If
 
                         If String.Compare(NumParm, "/tcs", True) = 0 AndAlso (I + 1 <= args.Length - 1) Then
                             'Tabla de creación de la estructura de tablas
                             I += 1
-                            vTableCreatetTableStructure = args(I)
+                            vTableCreateTableStructure = args(I)
                         End If
 
                         If String.Compare(NumParm, "/sdao", True) = 0 AndAlso (I + 1 <= args.Length - 1) Then
@@ -570,10 +570,10 @@ Module modPrincipal
                 End If
                 ' This mode needs no server, database or credentials. It neither calls Conecta nor
                 ' writes My.Settings; every value goes straight to Hotfixeador.
-                Dim vHotFixEador As Global.Hotfixeador.Hotfixeador = New Global.Hotfixeador.Hotfixeador(vStoreDeploy, vTableDeploy, vHotfixCodeType, vHotfixValor, vHotfixEntidad, vPathScriptsAEjecutar,
-                                                                  vEliminarDesactivadas, gDebug, vScriptCreartTableStructure, vTableCreatetTableStructure, vScriptAlterScriptStatus,
-                                                                  vTiempoDeployTables, vTiempoDeployScripts, vUtilizaTransacccionesSQLsPersonalizados, vUtilizaTransacccionesSQLsHotfix)
-                vHotFixEador.Generar()
+                Dim vHotfixeador As Global.Hotfixeador.Hotfixeador = New Global.Hotfixeador.Hotfixeador(vStoreDeploy, vTableDeploy, vHotfixCodeType, vHotfixValor, vHotfixEntidad, vPathScriptsAEjecutar,
+                                                                  vEliminarDesactivadas, gDebug, vScriptCreateTableStructure, vTableCreateTableStructure, vScriptAlterScriptStatus,
+                                                                  vTiempoDeployTables, vTiempoDeployScripts, vUtilizaTransaccionesSQLsPersonalizados, vUtilizaTransaccionesSQLsHotfix)
+                vHotfixeador.Generar()
             ElseIf gModo = eModoEjecucion.eModoProcesosPersonalizados Then
                 'Volvemos a activar la consola
                 AttachConsole(-1)
